@@ -1,0 +1,26 @@
+Public Class PictureBoxEx
+
+    Public Sub New()
+        MyBase.New()
+        
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+        SetStyle(ControlStyles.UserPaint, True)
+        SetStyle(ControlStyles.AllPaintingInWmPaint, True)
+        SetStyle(ControlStyles.DoubleBuffer, True)
+        SetStyle(ControlStyles.Selectable, True)
+        
+        'Add any initialization after the InitializeComponent() call
+        
+    End Sub
+
+    Event InputKey(ByVal keyData As Keys)
+    ''' <summary>
+    ''' Returning True for every key keeps arrows and Tab as input here instead of moving focus, and
+    ''' InputKey sees each one.
+    ''' </summary>
+    Protected Overrides Function IsInputKey(ByVal keyData As System.Windows.Forms.Keys) As Boolean
+        RaiseEvent InputKey(keyData)
+        Return True
+    End Function
+End Class
