@@ -21,7 +21,9 @@ Partial Public MustInherit Class BaseDeviceGroup
 #End Region
 
 #Region " Properties "
-    Public ReadOnly Property DeviceManager() As DeviceManager
+    Public MustOverride ReadOnly Property Type() As DEV_TYPE
+
+    Public ReadOnly Property DeviceManager() As DeviceManager Implements IDeviceGroup.DeviceManager
         Get
             Return _DeviceManager
         End Get
@@ -31,7 +33,7 @@ Partial Public MustInherit Class BaseDeviceGroup
     ''' <summary>
     ''' An index past the end gives Nothing.
     ''' </summary>
-    Public ReadOnly Property Device(ByVal Index As Integer) As IDevice
+    Default Public ReadOnly Property Device(ByVal Index As Integer) As IDevice
         Get
             If Index < pDevices.Count Then
                 Return pDevices.Item(Index)
@@ -45,7 +47,7 @@ Partial Public MustInherit Class BaseDeviceGroup
     ''' Linear search by serial. If nothing matches, the loop ends with no Return, so the
     ''' property gives Nothing.
     ''' </summary>
-    Public ReadOnly Property Device(ByVal Serial As String) As IDevice
+    Default Public ReadOnly Property Device(ByVal Serial As String) As IDevice
         Get
             Dim I As Integer
             For I = 0 To pDevices.Count - 1

@@ -4,6 +4,7 @@
 Public Interface IDeviceGroup
     Inherits IEnumerable, IDisposable, ICollection, IDeviceGroupEvents
 
+    ReadOnly Property DeviceManager() As DeviceManager
     Function AddDevice(Optional ByVal Serial As String = "") As IDevice
     ''' <summary>
     ''' Removal works by position or by device. GetDevice looks a device up by name.

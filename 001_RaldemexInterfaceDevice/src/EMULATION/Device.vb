@@ -6,6 +6,14 @@ Namespace EMULATION
 Partial Public Class Device
     Inherits BaseDevice
 
+    Private _ReadMonitor As Boolean = False
+    Private _ReadQueue As New Queue
+
+    Public Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Serial As String)
+        MyBase.New(DeviceGroup)
+        pSerial = Serial
+    End Sub
+
 #Region " Properties "
     <Category("Read Monitor"), Description("The read monitor listens for incoming data and raises a DataReceived event for processing.")> _
     Public Property ReadMonitor() As Boolean

@@ -358,6 +358,7 @@ Fail:
 #End Region
 
 #Region "Dependency Properties & Events"
+        Private _Device As Device
         Private _toPacket As Packets.Packet
         Private _withPackets() As Packets.Packet
         Private _withPacketCol As Packets.PacketCol

@@ -47,6 +47,14 @@ Namespace FTD2XX
         Private _RX_Stop As New ManualResetEvent(False)
 #End Region
 
+#Region "Constructor"
+        Public Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Serial As String, ByVal Description As String)
+            MyBase.New(DeviceGroup)
+            pSerial = Serial
+            pDescription = Description
+        End Sub
+#End Region
+
 #Region "Public Properties"
         <Category("FTD2XX"), Description("The status of the device's EEPROM.")> _
         Public ReadOnly Property EEPROM_Status() As FT_EEPROM

@@ -294,8 +294,8 @@ Namespace Packets
                                     Case "col"
                                         'Item is a PacketCol
                                         Dim Debug As String = _
-                                                _PacketColManager.Item(.GetAttribute("name")).ToString
-                                        Me.Add(_PacketColManager.Item(.GetAttribute("name")), _
+                                                _PacketColManager.PacketCol(.GetAttribute("name")).ToString
+                                        Me.Add(_PacketColManager.PacketCol(.GetAttribute("name")), _
                                                 WaitBefore, WaitAfter, .GetAttribute("data"))
 
                                     Case "file"
@@ -324,7 +324,7 @@ Namespace Packets
                                     ' Commands are taken by name from the device manager's
                                     ' CommandManager.
                                     Case "cmd"
-                                        Me.Add(_PacketColManager.Device.DeviceGroup.DeviceManager.CommandManager.Item(.GetAttribute("name")), WaitBefore, WaitAfter)
+                                        Me.Add(_PacketColManager.Device.DeviceGroup.DeviceManager.CommandManager.Command(.GetAttribute("name")), WaitBefore, WaitAfter)
 
                                     ' Unknown item types and other element names are skipped
                                     ' without error.

@@ -26,6 +26,17 @@ Partial Public Class Device
 
 #End Region
 
+#Region " Constructor "
+
+    Public Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Serial As String)
+        MyBase.New(DeviceGroup)
+        pSerial = Serial
+        _RxClient = New NetClient(CType(Me, IDevice), NETCLIENT_TYPE.RX)
+        _TxClient = New NetClient(CType(Me, IDevice), NETCLIENT_TYPE.TX)
+    End Sub
+
+#End Region
+
 #Region " Public Properties "
 
     ''' <summary>

@@ -13,6 +13,17 @@ Partial Public Class Device
 
 #Region " Attributes "
 
+    ''' <summary>
+    ''' Overlapped I/O (FILE_FLAG_OVERLAPPED) or plain blocking I/O on the port handle.
+    ''' </summary>
+    Friend Enum MODE As Byte
+        NON_OVERLAPPED = 0
+        OVERLAPPED = 1
+    End Enum
+
+    Friend _Port As COM_PORT
+    Friend _Mode As MODE
+
     'Handle to the serial port
     Friend _RS As IntPtr
 
@@ -45,6 +56,20 @@ Partial Public Class Device
     Friend _ReadThread As Thread                         'Comumnication Thread for receive data 
     Private _RX_Stop As New AutoResetEvent(False)       'Sinaling that we should stop the thread
     Private _Disposed As Boolean
+
+#End Region
+#Region " Constructor "
+
+    Public Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Port As COM_PORT)
+        MyBase.New(DeviceGroup)
+        _Port = Port
+        pSerial = Port.ToString
+        _BaudRate = 9600
+        _DataBits = 8
+        _Parity = DATA_PARITY.NO_PARITY
+        _StopBits = DATA_STOP_BITS.STOP_BIT_1
+        _Timeout = 500
+    End Sub
 
 #End Region
 #Region " Public Properties "

@@ -43,6 +43,36 @@ Partial Public Class Device
 
 #End Region
 
+#Region " Constructor "
+
+    ''' <summary>
+    ''' Takes the connection type, number and addresses from the resource string, which ends at
+    ''' its first null.
+    ''' </summary>
+    Friend Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Resource As String)
+        MyBase.New(DeviceGroup)
+
+        Dim Parts() As String = Resource.Split(CChar(vbNullChar))(0).Trim.Split(New String() {"::"}, StringSplitOptions.None)
+        Dim Name As String = Parts(0).TrimEnd("0123456789".ToCharArray)
+
+        If [Enum].IsDefined(GetType(CONNECTION_TYPE), Name.ToUpper) Then _ConnectionType = CType([Enum].Parse(GetType(CONNECTION_TYPE), Name.ToUpper), CONNECTION_TYPE)
+        _ConnectionNumber = CByte(Val(Parts(0).Substring(Name.Length)))
+        pSerial = Resource.Split(CChar(vbNullChar))(0).Trim
+
+        Select Case _ConnectionType
+            Case CONNECTION_TYPE.GPIB
+                _GPIBAddress = Parts(1)
+            Case CONNECTION_TYPE.USB
+                _VendorID = Convert.ToInt32(Parts(1), 16)
+                _ProductID = Convert.ToInt32(Parts(2), 16)
+                pSerial = Parts(3)
+            Case CONNECTION_TYPE.TCPIP
+                _TCPIPAddress = Parts(1)
+        End Select
+    End Sub
+
+#End Region
+
 #Region " Public Properties "
 
     ''' <summary>
