@@ -10,8 +10,6 @@ Imports Raldemex.Interface.Databus.Traffic
 Partial Public Class Script
     Inherits System.Windows.Forms.Form
 
-    Private _VertPos()() As Single
-
     Private Sub Preview_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         sbpStatus.Icon = New Icon(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(Me.GetType, "Stopped.ico"))
@@ -290,20 +288,17 @@ Partial Public Class Script
     End Function
 
     ''' <summary>
-    ''' Response and non-response words use a checkerboard hatch over transparent, so they look
-    ''' different from solid command and data words of the same colour.
+    ''' Response (status) words use a checkerboard hatch over transparent, so they look different
+    ''' from solid command and data words of the same colour.
     ''' </summary>
     Private Function GetMarkerBrush(ByVal Marker As Marker) As Brush
 
         Select Case Marker.Type
-            Case MARKER_TYPE.COMMAND_WORD : Return New SolidBrush(GetColor(Color.Red))
+            Case MARKER_TYPE.RX_COMMAND_WORD, MARKER_TYPE.TX_COMMAND_WORD : Return New SolidBrush(GetColor(Color.Red))
             Case MARKER_TYPE.DATA_WORD : Return New SolidBrush(GetColor(Color.Green))
-            Case MARKER_TYPE.MESSAGE : Return New SolidBrush(GetColor(Color.Magenta))
+            Case MARKER_TYPE.MESSAGE, MARKER_TYPE.MESSAGE_BC2RT, MARKER_TYPE.MESSAGE_RT2BC, MARKER_TYPE.MESSAGE_RT2RT : Return New SolidBrush(GetColor(Color.Magenta))
             Case MARKER_TYPE.GAP : Return New SolidBrush(GetColor(Color.Blue))
-            Case MARKER_TYPE.NONRESPONSE_W1_WORD : Return New HatchBrush(HatchStyle.SmallCheckerBoard, GetColor(Color.Red), Color.Transparent)
-            Case MARKER_TYPE.NONRESPONSE_W2_WORD : Return New HatchBrush(HatchStyle.SmallCheckerBoard, GetColor(Color.Red), Color.Transparent)
-            Case MARKER_TYPE.RESPONSE_W1_WORD : Return New HatchBrush(HatchStyle.SmallCheckerBoard, GetColor(Color.Green), Color.Transparent)
-            Case MARKER_TYPE.RESPONSE_W2_WORD : Return New HatchBrush(HatchStyle.SmallCheckerBoard, GetColor(Color.Green), Color.Transparent)
+            Case MARKER_TYPE.STATUS_WORD : Return New HatchBrush(HatchStyle.SmallCheckerBoard, GetColor(Color.Green), Color.Transparent)
             Case Else : Return New SolidBrush(Color.Transparent)
         End Select
 
@@ -312,14 +307,11 @@ Partial Public Class Script
     Private Function GetMarkerPen(ByVal Marker As Marker) As Pen
 
         Select Case Marker.Type
-            Case MARKER_TYPE.COMMAND_WORD : Return New Pen(GetColor(Color.Red))
+            Case MARKER_TYPE.RX_COMMAND_WORD, MARKER_TYPE.TX_COMMAND_WORD : Return New Pen(GetColor(Color.Red))
             Case MARKER_TYPE.DATA_WORD : Return New Pen(GetColor(Color.Green))
-            Case MARKER_TYPE.MESSAGE : Return New Pen(GetColor(Color.Magenta))
+            Case MARKER_TYPE.MESSAGE, MARKER_TYPE.MESSAGE_BC2RT, MARKER_TYPE.MESSAGE_RT2BC, MARKER_TYPE.MESSAGE_RT2RT : Return New Pen(GetColor(Color.Magenta))
             Case MARKER_TYPE.GAP : Return New Pen(GetColor(Color.Blue))
-            Case MARKER_TYPE.NONRESPONSE_W1_WORD : Return New Pen(GetColor(Color.Red))
-            Case MARKER_TYPE.NONRESPONSE_W2_WORD : Return New Pen(GetColor(Color.Red))
-            Case MARKER_TYPE.RESPONSE_W1_WORD : Return New Pen(GetColor(Color.Green))
-            Case MARKER_TYPE.RESPONSE_W2_WORD : Return New Pen(GetColor(Color.Red))
+            Case MARKER_TYPE.STATUS_WORD : Return New Pen(GetColor(Color.Green))
             Case Else : Return New Pen(Color.Transparent)
         End Select
 
@@ -543,7 +535,7 @@ Partial Public Class Script
             With _WordMarkers.Marker(index)
                 ' Only command, data, gap and message entries are stops. Response and non-response
                 ' words are stepped over.
-                If .Type = MARKER_TYPE.COMMAND_WORD Or .Type = MARKER_TYPE.DATA_WORD Or .Type = MARKER_TYPE.GAP Or .Type = MARKER_TYPE.MESSAGE Then
+                If .Type = MARKER_TYPE.RX_COMMAND_WORD Or .Type = MARKER_TYPE.TX_COMMAND_WORD Or .Type = MARKER_TYPE.DATA_WORD Or .Type = MARKER_TYPE.GAP Or .Type = MARKER_TYPE.MESSAGE Then
                     SelectMarker(_WordMarkers.Marker(index), True)
                     Exit For
                 End If

@@ -7,12 +7,6 @@ Imports System.Threading
 Partial Public Class Script
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' These positions are indexed by stream and then level. Period values select the level, and
-    ''' levels 1 and 2 bound the marker rectangles.
-    ''' </summary>
-    Private _VertPos()() As Single                                        ' vertical positions (per stream)
-
     Private Sub picBus_InputKey(ByVal keyData As System.Windows.Forms.Keys) Handles picBus.InputKey
         ' Use keyboard to navigate markers (left/right for previous/next, with ctrl for word/message, up/down to zoom, home and end for first/last marker)
         Dim CentreLineOffset As Single = picBus.Width / 2 - _Time * _ScaleX
@@ -575,10 +569,10 @@ Partial Public Class Script
                 ' Store Marker as Appropriate
                 Select Case this.Markers.Marker(i).Type
 
-                    Case MarkerType.Command, MarkerType.Data, MarkerType.Set, MarkerType.Status      ' Add to Word Collection
+                    Case MARKER_TYPE.RX_COMMAND_WORD, MARKER_TYPE.TX_COMMAND_WORD, MARKER_TYPE.DATA_WORD, MARKER_TYPE.STATUS_WORD      ' Add to Word Collection
                         _WordMarkers.Add(this.Markers.Marker(i))
 
-                    Case MarkerType.MessageStart, MarkerType.MessageEnd, MarkerType.Comment, MarkerType.Gap
+                    Case MARKER_TYPE.MESSAGE, MARKER_TYPE.MESSAGE_BC2RT, MARKER_TYPE.MESSAGE_RT2BC, MARKER_TYPE.MESSAGE_RT2RT, MARKER_TYPE.GAP
 
                         ' This threshold of 20 matches the one in picBus_InputKey. Message markers
                         ' are shown, and Ctrl+arrows move by message, only below 20; word
@@ -595,7 +589,7 @@ Partial Public Class Script
 
                         _MessageMarkers.Add(this.Markers.Marker(i))
 
-                    Case MarkerType.Time       ' Add Cycle Time to Collection
+                    Case MARKER_TYPE.TIME       ' Add Cycle Time to Collection
                         this.Markers.Marker(i).Visible = True
 
                         _TimeMarkers.Add(this.Markers.Marker(i))

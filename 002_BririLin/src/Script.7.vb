@@ -469,7 +469,7 @@ RestartGen:
                     If Cmd.Length > 1 Then
                         ' The marker text is everything after the first space, taken with its
                         ' original case. Any ";" and what follows was already removed.
-                        m = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(6, Markers.TYPE), Mid(ItmData, InStr(ItmData, " ") + 1), CStr(n) & "," & CStr(ItmProtocol))
+                        m = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(6, MARKER_TYPE), Mid(ItmData, InStr(ItmData, " ") + 1), CStr(n) & "," & CStr(ItmProtocol))
                         _LineMap(n) = m
                     Else
                         ErrorCount += 1
@@ -486,14 +486,14 @@ RestartGen:
                     Dim MessageMarkers As MarkerCollection = _TG.Streams(CInt(CurrentBus)).Markers.GetMarkers(m.Start, m.End)
                     For AddressLength = 0 To MessageMarkers.Count - 1
                         Select Case MessageMarkers.Marker(AddressLength).Type
-                            Case CType(3, Markers.TYPE)
-                                m.Type = CType(8, Markers.TYPE)
+                            Case CType(3, MARKER_TYPE)
+                                m.Type = CType(8, MARKER_TYPE)
                                 Exit For
-                            Case CType(2, Markers.TYPE)
-                                If AddressLength + 1 < MessageMarkers.Count AndAlso MessageMarkers.Marker(AddressLength + 1).Type = CType(3, Markers.TYPE) Then
-                                    m.Type = CType(9, Markers.TYPE)
+                            Case CType(2, MARKER_TYPE)
+                                If AddressLength + 1 < MessageMarkers.Count AndAlso MessageMarkers.Marker(AddressLength + 1).Type = CType(3, MARKER_TYPE) Then
+                                    m.Type = CType(9, MARKER_TYPE)
                                 Else
-                                    m.Type = CType(7, Markers.TYPE)
+                                    m.Type = CType(7, MARKER_TYPE)
                                 End If
                                 Exit For
                         End Select
@@ -504,24 +504,24 @@ RestartGen:
                     'tm t|m|b message
 
                     If Cmd.Length > 1 Then
-                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(1, Markers.TYPE), Mid(ItmData, InStr(ItmData, " ") + 1), CStr(n) & "," & CStr(ItmProtocol))
+                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(1, MARKER_TYPE), Mid(ItmData, InStr(ItmData, " ") + 1), CStr(n) & "," & CStr(ItmProtocol))
                         Select Case Cmd(1).ToUpper
                             Case "T"
-                                TimeMarker.SubType = CType(1, Markers.SUB_TYPE)
+                                TimeMarker.SubType = CType(1, MARKER_SUBTYPE)
                                 ' Adding 3 skips the command, the space and the one-letter
                                 ' subtype. For example, "tm t Start" gives text "Start". Any other
                                 ' subtype letter keeps the full remainder as text with the default
                                 ' subtype.
                                 TimeMarker.Text = Mid(ItmData, InStr(ItmData, " ") + 3)
                             Case "B"
-                                TimeMarker.SubType = CType(2, Markers.SUB_TYPE)
+                                TimeMarker.SubType = CType(2, MARKER_SUBTYPE)
                                 TimeMarker.Text = Mid(ItmData, InStr(ItmData, " ") + 3)
                             Case "M"
-                                TimeMarker.SubType = CType(0, Markers.SUB_TYPE)
+                                TimeMarker.SubType = CType(0, MARKER_SUBTYPE)
                                 TimeMarker.Text = Mid(ItmData, InStr(ItmData, " ") + 3)
                         End Select
                     Else
-                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(1, Markers.TYPE), "", CStr(n) & "," & CStr(ItmProtocol))
+                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(1, MARKER_TYPE), "", CStr(n) & "," & CStr(ItmProtocol))
                     End If
 
                 Case "end"

@@ -47,8 +47,8 @@ Partial Public Class Script
             AddHandler dev.PacketDataReceived, AddressOf Device_PacketDataReceived
 
             ' Load the packet definitions into the devices default packet definition manager (RX and TX)
-            ret = dev.PacketDefManager(Raldemex.Interface.Device.DIRECTION.RX).Load(System.Windows.Forms.Application.StartupPath + "\SOAR Packet Read Defs.xml", False)
-            ret = dev.PacketDefManager(Raldemex.Interface.Device.DIRECTION.TX).Load(System.Windows.Forms.Application.StartupPath + "\SOAR Packet Write Defs.xml", False)
+            ret = dev.PacketDefManager(Raldemex.Interface.Device.DIRECTION.READ).Load(System.Windows.Forms.Application.StartupPath + "\SOAR Packet Read Defs.xml", False)
+            ret = dev.PacketDefManager(Raldemex.Interface.Device.DIRECTION.WRITE).Load(System.Windows.Forms.Application.StartupPath + "\SOAR Packet Write Defs.xml", False)
         Next
 
         ' If no devices were found tell the user
@@ -346,6 +346,52 @@ CannotSave:
 
         End If
 
+    End Function
+
+    ''' <summary>
+    ''' The next BTG byte: two 0.5 µs steps of both buses, bits 7-6 bus A and 5-4 bus B for the
+    ''' first step, 3-2 and 1-0 for the second. With Compress checked, a run of steps that repeat
+    ''' the last pair sent goes as &amp;HC0 Or (count - 1), 3 being no state, for up to 64 steps.
+    ''' </summary>
+    Private Function GetNextBTGByte(ByVal bytTraffic()() As SIGNAL_STATE, ByRef CurrentIndex As Integer) As Byte
+        Dim Count As Integer = 0
+
+        If mnuTrafficCompress.Checked And CurrentIndex > 0 Then
+            Do While Count < 64 AndAlso CurrentIndex + Count < bytTraffic(0).Length AndAlso _
+                GetState(bytTraffic, 0, CurrentIndex + Count) = _LastStateA AndAlso GetState(bytTraffic, 1, CurrentIndex + Count) = _LastStateB
+                Count += 1
+            Loop
+        End If
+
+        _LastByteWasCompressed = Count > 1
+        If _LastByteWasCompressed Then
+            CurrentIndex += Count
+            Return &HC0 Or (Count - 1)
+        End If
+
+        GetNextBTGByte = (GetState(bytTraffic, 0, CurrentIndex) << 6) Or (GetState(bytTraffic, 1, CurrentIndex) << 4) Or _
+            (GetState(bytTraffic, 0, CurrentIndex + 1) << 2) Or GetState(bytTraffic, 1, CurrentIndex + 1)
+        _LastStateA = GetState(bytTraffic, 0, CurrentIndex + 1)
+        _LastStateB = GetState(bytTraffic, 1, CurrentIndex + 1)
+        CurrentIndex += 2
+    End Function
+
+    ''' <summary>
+    ''' The next HTG byte: four steps of bus A, the first in bits 7-6.
+    ''' </summary>
+    Private Function GetNextHTGByte(ByVal bytTraffic()() As SIGNAL_STATE, ByRef CurrentIndex As Integer) As Byte
+        For i As Integer = 0 To 3
+            GetNextHTGByte = GetNextHTGByte Or (GetState(bytTraffic, 0, CurrentIndex + i) << (6 - 2 * i))
+        Next
+        CurrentIndex += 4
+    End Function
+
+    ''' <summary>
+    ''' A bus's state at a step; idle past the end of its traffic.
+    ''' </summary>
+    Private Function GetState(ByVal bytTraffic()() As SIGNAL_STATE, ByVal Bus As Integer, ByVal Index As Integer) As Byte
+        If bytTraffic(Bus) Is Nothing OrElse Index >= bytTraffic(Bus).Length Then Return SIGNAL_STATE.IDLE
+        Return bytTraffic(Bus)(Index)
     End Function
 
 #End Region

@@ -400,18 +400,18 @@ Partial Public Class Script
 
         'set the last selected marker to be the correct type
         Select Case Marker.Type
-            Case Raldemex.Interface.Databus.Traffic.MarkerType.MESSAGE_RT2BC, _
-            Raldemex.Interface.Databus.Traffic.MarkerType.MESSAGE_BC2RT, _
-            Raldemex.Interface.Databus.Traffic.MarkerType.MESSAGE_RT2RT, _
-            Raldemex.Interface.Databus.Traffic.MarkerType.MESSAGE_MC
+            Case Raldemex.Interface.Databus.Traffic.MARKER_TYPE.RX_COMMAND_WORD, _
+            Raldemex.Interface.Databus.Traffic.MARKER_TYPE.TX_COMMAND_WORD, _
+            Raldemex.Interface.Databus.Traffic.MARKER_TYPE.DATA_WORD, _
+            Raldemex.Interface.Databus.Traffic.MARKER_TYPE.STATUS_WORD
                 _LastWordSelectedMarker = Marker
                 btnMoveNextWord.Enabled = True
                 btnMovePreviousWord.Enabled = True
 
-            Case Raldemex.Interface.Databus.Traffic.MarkerType.MC, _
-            Raldemex.Interface.Databus.Traffic.MarkerType.MC_RT2BC, _
-            Raldemex.Interface.Databus.Traffic.MarkerType.MC_BC2RT, _
-            Raldemex.Interface.Databus.Traffic.MarkerType.MC_RT2RT
+            Case Raldemex.Interface.Databus.Traffic.MARKER_TYPE.MESSAGE, _
+            Raldemex.Interface.Databus.Traffic.MARKER_TYPE.MESSAGE_RT2BC, _
+            Raldemex.Interface.Databus.Traffic.MARKER_TYPE.MESSAGE_BC2RT, _
+            Raldemex.Interface.Databus.Traffic.MARKER_TYPE.MESSAGE_RT2RT
                 _LastMessageSelectedMarker = Marker
                 btnMoveNextMessage.Enabled = True
                 btnMovePreviousMessage.Enabled = True
@@ -603,7 +603,7 @@ Partial Public Class Script
             With _TG.Streams(S)
                 'for each marker
                 For M = 0 To .Markers.Count - 1
-                    If .Markers.Marker(M).Type = Raldemex.Interface.Databus.Traffic.MarkerType.TIME Then
+                    If .Markers.Marker(M).Type = Raldemex.Interface.Databus.Traffic.MARKER_TYPE.TIME Then
                         'this is a time marker so add it to the menu
                         If .Markers.Marker(M).Text = "" Then
                             MI = BaseMenuCol.Add("<no name>")

@@ -14,11 +14,11 @@ Public Class Word
 
         Select Case _Marker.Type
             ' Marker.Text holds the word in hex. Any other marker type leaves _Word as Nothing.
-            Case MARKER_TYPE.Command, MARKER_TYPE.VECTOR_WORD
+            Case MARKER_TYPE.RX_COMMAND_WORD, MARKER_TYPE.TX_COMMAND_WORD
                 _Word = New CommandWord(CInt("&H" & _Marker.Text), 0)
-            Case MARKER_TYPE.Data
+            Case MARKER_TYPE.DATA_WORD
                 _Word = New DataWord(CInt("&H" & _Marker.Text), BUS.A, Raldemex.Interface.Databus.PARITY.None)
-            Case MARKER_TYPE.Status
+            Case MARKER_TYPE.STATUS_WORD
                 _Word = New StatusWord(CInt("&H" & _Marker.Text), 0)
         End Select
 
