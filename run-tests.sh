@@ -2,7 +2,8 @@
 # Builds every project and runs the xunit tests under Mono; the last line reads "N passed, N failed".
 set -euo pipefail
 cd "$(dirname "$0")"
-export MONO_IOMAP=all
+export MONO_IOMAP=all LD_LIBRARY_PATH="$PWD/stubs/bin" PATH="$PWD/stubs:$PATH"
+make -s -C stubs
 dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 log=$(mktemp)

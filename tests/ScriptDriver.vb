@@ -1,0 +1,57 @@
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports BririLin
+Imports Raldemex.Interface.Device
+
+''' <summary>
+''' Opens and drives BririLin's Script form as Global.Main shows it.
+''' </summary>
+Friend Module ScriptDriver
+
+    Friend Function OpenScript(Optional ByVal ScriptFile As String = "") As Script
+        Dim Form As Script
+        If [Global]._DeviceGroup Is Nothing Then [Global]._DeviceGroup = [Global]._DeviceManager.AddDeviceGroup(DEV_TYPE.FTD2XX)
+        [Global]._DeviceGroup.Refresh()
+        [Global].AutoScript = ScriptFile
+        Form = New Script
+        Form.Show()
+        Application.DoEvents()
+        Form.mnuEditDynamicUpdate.Checked = False
+        Return Form
+    End Function
+
+    Friend Function Field(ByVal Form As Script, ByVal Name As String) As Object
+        Return GetType(Script).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form)
+    End Function
+
+    ''' <summary>
+    ''' Sets the script's text and regenerates it through View > Refresh.
+    ''' </summary>
+    Friend Sub Regenerate(ByVal Form As Script, ByVal Text As String)
+        Form.txtScript.Text = Text
+        Form.mnuViewRefresh.PerformClick()
+        WaitForGenerator(Form)
+    End Sub
+
+    Friend Sub WaitForGenerator(ByVal Form As Script)
+        Dim Thread As Thread = Field(Form, "_GenBitStreamThread")
+        Do While CBool(Field(Form, "_ProcessGen")) OrElse (Thread IsNot Nothing AndAlso Thread.IsAlive)
+            Application.DoEvents()
+            Threading.Thread.Sleep(5)
+        Loop
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' Clicks a link label as the user does.
+    ''' </summary>
+    Friend Sub ClickLink(ByVal Link As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Link, New Object() {EventArgs.Empty})
+    End Sub
+
+    Friend Function Status(ByVal Form As Script) As String
+        Return Form.stbPreview.Panels(1).Text & " | " & Form.stbPreview.Panels(2).Text & " | " & Form.lblTime.Text
+    End Function
+
+End Module
