@@ -33,7 +33,7 @@ Partial Public MustInherit Class BaseDeviceGroup
     ''' <summary>
     ''' An index past the end gives Nothing.
     ''' </summary>
-    Default Public ReadOnly Property Device(ByVal Index As Integer) As IDevice
+    Default Public ReadOnly Property Device(ByVal Index As Integer) As IDevice Implements IDeviceGroup.Device
         Get
             If Index < pDevices.Count Then
                 Return pDevices.Item(Index)
@@ -47,7 +47,7 @@ Partial Public MustInherit Class BaseDeviceGroup
     ''' Linear search by serial. If nothing matches, the loop ends with no Return, so the
     ''' property gives Nothing.
     ''' </summary>
-    Default Public ReadOnly Property Device(ByVal Serial As String) As IDevice
+    Default Public ReadOnly Property Device(ByVal Serial As String) As IDevice Implements IDeviceGroup.Device
         Get
             Dim I As Integer
             For I = 0 To pDevices.Count - 1

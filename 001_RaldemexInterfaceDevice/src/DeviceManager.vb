@@ -506,7 +506,8 @@ Imports Raldemex.[Interface].Device.REMOTE
                            Return ErrorNo.INVALID_XML_ELEMENT
                    End Select
 
-                   .Read()
+                   ' An inline manager read out whole has already moved the reader past its element.
+                   If xmlrdNew Is xmlrd Then xmlrdNew = Nothing Else .Read()
                Loop
            End With
 

@@ -5,6 +5,8 @@ Public Interface IDeviceGroup
     Inherits IEnumerable, IDisposable, ICollection, IDeviceGroupEvents
 
     ReadOnly Property DeviceManager() As DeviceManager
+    Default ReadOnly Property Device(ByVal Index As Integer) As IDevice
+    Default ReadOnly Property Device(ByVal Serial As String) As IDevice
     Function AddDevice(Optional ByVal Serial As String = "") As IDevice
     ''' <summary>
     ''' Removal works by position or by device. GetDevice looks a device up by name.

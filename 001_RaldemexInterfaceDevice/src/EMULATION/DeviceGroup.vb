@@ -44,7 +44,6 @@ Public Class DeviceGroup
     Public Overrides Function RemoveDevice(ByVal Device As IDevice) As Integer
         ' The device is closed before it leaves the group and before the removal event is raised.
         Device.Close(True)
-        pDevices.Remove(Device)
         OnDevice_Removed(Device)
     End Function
 

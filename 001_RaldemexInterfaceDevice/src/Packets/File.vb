@@ -75,6 +75,7 @@ Namespace Packets
         Public Sub New(ByVal FileName As String, ByVal PacketDef As PacketDef, Optional ByVal Interval As Integer = 0)
             _Name = FileName
             _PacketDef = PacketDef
+            If Not PacketDef Is Nothing Then _Device = PacketDef.PacketDefManager.Device
             _Interval = Interval
         End Sub
 
@@ -109,6 +110,7 @@ Namespace Packets
             Dim FileStream As New FileStream(_Name, FileMode.Open)
             Dim BinaryReader As New BinaryReader(FileStream)
             Dim Ret As Integer
+            If Not _Device Is Nothing Then _Device.OnPlaybackStarted()
             If _PacketDef Is Nothing Then
                 Ret = WriteChunk(BinaryReader)
             Else
@@ -116,10 +118,12 @@ Namespace Packets
             End If
             BinaryReader.Close()
             FileStream.Close()
+            _Device.OnPlaybackStopped()
             Return Ret
 L0:
             If BinaryReader IsNot Nothing Then BinaryReader.Close()
             If FileStream IsNot Nothing Then FileStream.Close()
+            If Not _Device Is Nothing Then _Device.OnPlaybackStopped()
             Return 15
         End Function
 

@@ -58,7 +58,6 @@ Public Class DeviceGroup
         ' A forced close runs first so the network clients are disconnected before the device
         ' leaves the collection. Its result is not checked.
         Call Device.Close(True)
-        pDevices.Remove(Device)
         OnDevice_Removed(Device)
 
         Return DEVICE_ERROR.COMMAND_SUCCESS
