@@ -461,6 +461,7 @@ L1:
 					_Device.OnPacketDataWritten(_Current.PacketDef, Data, _Current.Count)
 				End If
 				_Current.Count = 0
+				_Group.Clear()
 				_Group.Count = 0
 			Else
 				_Group.PacketDef = _Current.PacketDef
