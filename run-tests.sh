@@ -4,6 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all LD_LIBRARY_PATH="$PWD/stubs/bin" PATH="$PWD/stubs:$PATH"
 make -s -C stubs
+export FTD2XX_DEVICES="FT0001:Traffic Generator A,FT0002:Traffic Generator B" FTD2XX_DIR="$(mktemp -d)"
 dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 log=$(mktemp)

@@ -92,7 +92,7 @@ Public Class PacketTests
         AddHandler Device.RawDataWritten, Sub(s, e) Written.Add(BitConverter.ToString(e.Bytes, 0, e.Count))
         AddHandler Device.PlaybackStarted, Sub(s, e) Written.Add("started")
         AddHandler Device.PlaybackStopped, Sub(s, e) Written.Add("stopped")
-        Assert.Equal(0, Device.PacketColManager.Load(TestFiles.Write("cols.xml", _
+        Assert.Equal(0, Device.PacketColManager.Load(TestFiles.Write("playcols.xml", _
             "<packetcolmanager><packetcol name=""inner"" parameters=""a;b""><item name=""FIX"" data=""{1}{0}"" waitafter=""5""/></packetcol>" & _
             "<packetcol name=""outer""><item type=""col"" name=""inner"" data=""0A0B""/><item type=""file"" name=""" & Data & """ chunksize=""3""/></packetcol></packetcolmanager>")))
 

@@ -4,7 +4,7 @@ Namespace FTD2XX
 
 ''' <summary>
 ''' FTDI D2XX driver declarations (FTD2XX.DLL). Handles, counts and status codes are 32-bit
-''' values; String buffers are filled in place by the driver.
+''' values; String and Byte buffers are filled in place by the driver.
 ''' </summary>
 Friend Module API
 
@@ -54,8 +54,8 @@ Friend Module API
 
     Friend Declare Function FT_OpenEx Lib "FTD2XX.DLL" (ByVal pArg1 As String, ByVal Flags As Integer, ByRef ftHandle As Integer) As Integer
     Friend Declare Function FT_Close Lib "FTD2XX.DLL" (ByVal ftHandle As Integer) As Integer
-    Friend Declare Function FT_Read Lib "FTD2XX.DLL" (ByVal ftHandle As Integer, ByVal lpBuffer As String, ByVal BytesToRead As Integer, ByRef BytesReturned As Integer) As Integer
-    Friend Declare Function FT_Write Lib "FTD2XX.DLL" (ByVal ftHandle As Integer, ByVal lpBuffer As String, ByVal BytesToWrite As Integer, ByRef BytesWritten As Integer) As Integer
+    Friend Declare Function FT_Read Lib "FTD2XX.DLL" (ByVal ftHandle As Integer, ByVal lpBuffer() As Byte, ByVal BytesToRead As Integer, ByRef BytesReturned As Integer) As Integer
+    Friend Declare Function FT_Write Lib "FTD2XX.DLL" (ByVal ftHandle As Integer, ByVal lpBuffer() As Byte, ByVal BytesToWrite As Integer, ByRef BytesWritten As Integer) As Integer
     ''' <summary>
     ''' FT_ListDevices with FT_LIST_BY_INDEX: Index is the device's position, Buffer gets its
     ''' serial or description.

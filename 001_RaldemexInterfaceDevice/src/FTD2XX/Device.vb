@@ -360,15 +360,10 @@ Namespace FTD2XX
 
         Public Overrides Function Write(ByVal Buffer() As Byte, Optional ByRef BytesWritten As Integer = 0) As Int32
             Dim lRet As Long
-            Dim sBuffer As String
-            Dim enc As Encoding = Encoding.GetEncoding(1252)
 
             If pStatus <> DEV_STATUS.OPEN Then Return 13
 
-            ' Code page 1252 is single-byte, so sBuffer.Length equals Buffer.Length.
-            sBuffer = enc.GetString(Buffer)
-
-            lRet = API.FT_Write(_Handle, sBuffer, sBuffer.Length, BytesWritten)
+            lRet = API.FT_Write(_Handle, Buffer, Buffer.Length, BytesWritten)
 
             If lRet <> 0 Then
                 ProcessError(lRet)
@@ -382,9 +377,7 @@ Namespace FTD2XX
         End Function
 
         Public Overrides Function Read(ByRef Buffer() As Byte, ByVal BytesToRead As Integer, Optional ByRef BytesRead As Integer = 0) As Int32
-            Dim enc As Encoding = Encoding.GetEncoding(1252)
             Dim lRet As Long
-            Dim sBuffer As New String(" "c, BytesToRead)
 
             If pStatus <> DEV_STATUS.OPEN Then Return 13
 
@@ -392,16 +385,16 @@ Namespace FTD2XX
             ' stay as passed in.
             If RxQueueSize > 0 Then
 
-                lRet = API.FT_Read(_Handle, sBuffer, BytesToRead, BytesRead)
+                ReDim Buffer(BytesToRead - 1)
+                lRet = API.FT_Read(_Handle, Buffer, BytesToRead, BytesRead)
 
                 If (lRet <> 0) Then
                     ProcessError(lRet)
                     Return 16
                 End If
 
-                ' sBuffer is BytesToRead characters long, so Buffer gets that length. Only the
-                ' first BytesRead bytes hold received data.
-                Buffer = enc.GetBytes(sBuffer)
+                ' Buffer is BytesToRead bytes long. Only the first BytesRead bytes hold received
+                ' data.
                 OnRawDataReceived(Buffer, BytesRead)
 
                 Return 0
@@ -520,14 +513,10 @@ Namespace FTD2XX
         Private Sub ProcessReadThread()
             Dim lBytesRead As Long
             Dim lBytesToRead As Long
-            Dim enc As Encoding
             Dim iResult As Int32
-            Dim sBuffer As String
             Dim bBuffer() As Byte
 
             Dim [handles](1) As WaitHandle
-            enc = Encoding.GetEncoding(1252)
-            sBuffer = New String(" "c, _ReadMonitorMaxBufferSize)
             [handles](0) = _RX_Stop
             [handles](1) = _RX_Event
 
@@ -550,6 +539,8 @@ Namespace FTD2XX
                 ' WaitAny returns the lowest signalled index, so a stop request wins over pending
                 ' data.
                 If WaitHandle.WaitAny([handles]) = 0 Then Exit Sub
+                ' The driver sets the event again when more bytes arrive.
+                _RX_Event.Reset()
 
                 ' At most _ReadMonitorMaxBufferSize bytes are taken per pass. With 1024, a queue
                 ' of 300 reads 300, and a queue of 5000 reads 1024 and leaves the rest for later
@@ -560,7 +551,8 @@ Namespace FTD2XX
                     lBytesToRead = RxQueueSize
                 End If
 
-                iResult = API.FT_Read(_Handle, sBuffer, CInt(lBytesToRead), lBytesRead)
+                ReDim bBuffer(CInt(lBytesToRead) - 1)
+                iResult = API.FT_Read(_Handle, bBuffer, CInt(lBytesToRead), lBytesRead)
 
                 If iResult <> 0 Then
                     ProcessError(iResult)
@@ -570,9 +562,7 @@ Namespace FTD2XX
                 End If
 
                 If lBytesRead > 0 Then
-                    ' Only the first lBytesRead characters are converted. The rest of sBuffer
-                    ' holds older data.
-                    bBuffer = enc.GetBytes(sBuffer.ToCharArray, 0, lBytesRead)
+                    ' Only the first lBytesRead bytes hold received data.
                     OnRawDataReceived(bBuffer, lBytesRead)
                 End If
 
