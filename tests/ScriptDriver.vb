@@ -9,12 +9,18 @@ Imports Raldemex.Interface.Device
 ''' </summary>
 Friend Module ScriptDriver
 
-    Friend Function OpenScript(Optional ByVal ScriptFile As String = "") As Script
-        Dim Form As Script
+    ''' <summary>
+    ''' Main's part: the FTD2XX group refreshed, and the script named on the command line.
+    ''' </summary>
+    Friend Function NewScript(Optional ByVal ScriptFile As String = "") As Script
         If [Global]._DeviceGroup Is Nothing Then [Global]._DeviceGroup = [Global]._DeviceManager.AddDeviceGroup(DEV_TYPE.FTD2XX)
         [Global]._DeviceGroup.Refresh()
         [Global].AutoScript = ScriptFile
-        Form = New Script
+        Return New Script
+    End Function
+
+    Friend Function OpenScript(Optional ByVal ScriptFile As String = "") As Script
+        Dim Form As Script = NewScript(ScriptFile)
         Form.Show()
         Application.DoEvents()
         Form.mnuEditDynamicUpdate.Checked = False

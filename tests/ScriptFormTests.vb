@@ -105,7 +105,7 @@ Public Class ScriptFormTests
             Environment.SetEnvironmentVariable("PATH", Path)
         End Try
         Assert.Equal("BririLin.chm", IO.File.ReadAllText(TestFiles.Folder & "help.txt").Trim)
-        Assert.Contains("cyclecount", IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BririLin.chm")))
+        Assert.Contains("cyclecount", IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Script).Assembly.Location), "BririLin.chm")))
     End Sub
 
 End Class

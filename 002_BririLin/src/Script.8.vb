@@ -103,6 +103,8 @@ Partial Public Class Script
         If dev Is Nothing Then Exit Sub
         ' Opens the device on demand, so selecting a device is enough to connect to it.
         If dev.Status <> DEV_STATUS.OPEN Then dev.Open()
+        ' The device's "F7" packet, which stops the traffic, is only seen while it is read.
+        If Not dev.ReadMonitor Then dev.ReadMonitor = True
         dev.Write(New Byte() {15, 0}, 0)
         Application.DoEvents()
     End Sub

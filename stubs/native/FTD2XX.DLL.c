@@ -140,16 +140,24 @@ static void set_event(uint32_t low)
         mono_runtime_invoke(method, NULL, args, &exc);
 }
 
+/* The watcher joins the runtime only while it sets the event, so that it never holds up a
+   garbage collection while it sleeps. */
+static void set_event_attached(uint32_t low)
+{
+    MonoThread *thread = mono_thread_attach(mono_get_root_domain());
+    set_event(low);
+    mono_thread_detach(thread);
+}
+
 static void *watch(void *arg)
 {
     DEVICE *d = arg;
     long seen = -1, size;
 
-    mono_thread_attach(mono_get_root_domain());
     while (d->watching) {
         size = input_size(d);
         if (size > d->offset && size != seen)
-            set_event(d->event);
+            set_event_attached(d->event);
         seen = size;
         usleep(5000);
     }

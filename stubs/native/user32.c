@@ -1,6 +1,6 @@
 /*
  * Stand-in for user32.dll under Mono: the two calls BririLin makes, answered by the Mono Windows
- * Forms runtime that loaded this library.
+ * Forms runtime that loaded this library, in the application domain of the calling thread.
  *   SendMessage(hWnd, EM_LINEFROMCHAR, -1 or a character index, 0): the zero-based line of that
  *     character (the caret's for -1) in the text box hWnd; other messages answer 0.
  *   PostMessage: queues the message for a window of this process; 0 when there is none.
@@ -10,8 +10,6 @@
 #include <mono/metadata/assembly.h>
 #include <mono/metadata/class.h>
 #include <mono/metadata/object.h>
-#include <mono/metadata/threads.h>
-#include <mono/metadata/appdomain.h>
 
 #define EM_LINEFROMCHAR 0xC9
 
@@ -42,7 +40,6 @@ int SendMessage(int hWnd, int wMsg, int wParam, int lParam)
     int index = wParam;
 
     (void)lParam;
-    mono_thread_attach(mono_get_root_domain());
     if (wMsg != EM_LINEFROMCHAR)
         return 0;
     box = call(forms_class("Control"), "FromHandle", 1, NULL, args);
@@ -65,8 +62,6 @@ int PostMessage(int hWnd, int wMsg, int wParam, int lParam)
     void *args[4] = { &handle, &wMsg, &w, &l };
     MonoObject *ret;
 
-    mono_thread_attach(mono_get_root_domain());
-    args[0] = &handle;
     if (!call(forms_class("Control"), "FromHandle", 1, NULL, args))
         return 0;
     ret = call(forms_class("XplatUI"), "PostMessage", 4, NULL, args);
