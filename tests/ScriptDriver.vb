@@ -56,6 +56,23 @@ Friend Module ScriptDriver
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Link, New Object() {EventArgs.Empty})
     End Sub
 
+    ''' <summary>
+    ''' A key pressed on the preview.
+    ''' </summary>
+    Friend Sub Press(ByVal Form As Script, ByVal Key As Keys)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.picBus, New Object() {New KeyEventArgs(Key)})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' A double-click on a script line.
+    ''' </summary>
+    Friend Sub DoubleClickLine(ByVal Form As Script, ByVal Line As Integer)
+        Form.txtScript.Select(Form.txtScript.GetFirstCharIndexFromLine(Line), 0)
+        GetType(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.txtScript, New Object() {EventArgs.Empty})
+        Application.DoEvents()
+    End Sub
+
     Friend Function Status(ByVal Form As Script) As String
         Return Form.stbPreview.Panels(1).Text & " | " & Form.stbPreview.Panels(2).Text & " | " & Form.lblTime.Text
     End Function

@@ -16,11 +16,18 @@ Public Class PictureBoxEx
 
     Event InputKey(ByVal keyData As Keys)
     ''' <summary>
-    ''' Returning True for every key keeps arrows and Tab as input here instead of moving focus, and
-    ''' InputKey sees each one.
+    ''' Returning True for every key keeps arrows and Tab as input here instead of moving focus.
     ''' </summary>
     Protected Overrides Function IsInputKey(ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        RaiseEvent InputKey(keyData)
         Return True
     End Function
+
+    ''' <summary>
+    ''' InputKey sees each key pressed once, with its modifiers; the runtime may ask IsInputKey more
+    ''' than once a key.
+    ''' </summary>
+    Protected Overrides Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs)
+        RaiseEvent InputKey(e.KeyData)
+        MyBase.OnKeyDown(e)
+    End Sub
 End Class

@@ -62,6 +62,7 @@ RestartGen:
         _ProcessGen = True
 
         Dim Lines() As String = txtScript.Lines
+        Dim Text As String = txtScript.Text
 
         For n As Integer = 0 To Lines.Length - 1
 
@@ -536,11 +537,11 @@ RestartGen:
 
 NextLine:
 
-            ' This is a running character offset of each line's start in the text, with 2 added
-            ' for the CR LF terminator. For example, after "cc 2" (4 chars) the next line starts
-            ' at offset 6. Blank and comment lines still pass through here, so the offset stays
-            ' aligned.
-            ItmProtocol = ItmProtocol + (Lines(n).Length + 2)
+            ' This is a running character offset of each line's start in the text: the next line
+            ' starts after this line's line feed, whether the line ends in CR LF or LF alone. For
+            ' example, after "cc 2" and CR LF the next line starts at offset 6. Blank and comment
+            ' lines still pass through here, so the offset stays aligned.
+            ItmProtocol = Text.IndexOf(vbLf, ItmProtocol) + 1
 
             ' Only the current bus is checked. Lines after the one that crosses the limit are not
             ' parsed.

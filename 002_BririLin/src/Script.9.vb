@@ -621,7 +621,7 @@ Partial Public Class Script
         Next
 
         'if THERE are no items then add a suitable filler in place so the user knows whats going on
-        If mnuEditGotoTimeMarker.MenuItems.Count = 0 Then mnuEditGotoTimeMarker.MenuItems.Add("<none defined>")
+        If BaseMenuCol.Count = 0 Then BaseMenuCol.Add("<none defined>")
 
     End Sub
 

@@ -2,7 +2,8 @@
  * Stand-in for user32.dll under Mono: the two calls BririLin makes, answered by the Mono Windows
  * Forms runtime that loaded this library, in the application domain of the calling thread.
  *   SendMessage(hWnd, EM_LINEFROMCHAR, -1 or a character index, 0): the zero-based line of that
- *     character (the caret's for -1) in the text box hWnd; other messages answer 0.
+ *     character (the caret's for -1) in the text box hWnd, counted from its text; other messages
+ *     answer 0.
  *   PostMessage: queues the message for a window of this process; 0 when there is none.
  */
 #include <stdint.h>
@@ -37,7 +38,9 @@ int SendMessage(int hWnd, int wMsg, int wParam, int lParam)
     intptr_t handle = (uint32_t)hWnd;
     void *args[1] = { &handle };
     MonoObject *box, *ret;
-    int index = wParam;
+    MonoString *text;
+    mono_unichar2 *chars;
+    int index = wParam, line = 0, i;
 
     (void)lParam;
     if (wMsg != EM_LINEFROMCHAR)
@@ -51,9 +54,14 @@ int SendMessage(int hWnd, int wMsg, int wParam, int lParam)
             return 0;
         index = *(int *)mono_object_unbox(ret);
     }
-    args[0] = &index;
-    ret = call(forms_class("TextBoxBase"), "GetLineFromCharIndex", 1, box, args);
-    return ret ? *(int *)mono_object_unbox(ret) : 0;
+    text = (MonoString *)call(forms_class("Control"), "get_Text", 0, box, NULL);
+    if (!text)
+        return 0;
+    chars = mono_string_chars(text);
+    for (i = 0; i < index && i < mono_string_length(text); i++)
+        if (chars[i] == '\n')
+            line++;
+    return line;
 }
 
 int PostMessage(int hWnd, int wMsg, int wParam, int lParam)
