@@ -1,0 +1,51 @@
+Imports Raldemex.Interface.Device
+Imports Xunit
+
+''' <summary>
+''' L10 through the VISA stand-in, which lists the resources VISA_RESOURCES names.
+''' </summary>
+Public Class VisaTests
+
+    <Fact>
+    Public Sub InstrumentsAreListedOpenedWrittenAndRead()
+        Environment.SetEnvironmentVariable("VISA_RESOURCES", "GPIB0::12::INSTR,USB0::0x1234::0x0012::SN01::INSTR,TCPIP0::127.0.0.1::inst0::INSTR")
+        Dim Group As VISA.DeviceGroup = New DeviceManager().AddDeviceGroup(DEV_TYPE.VISA)
+        Dim Text As String = Nothing
+
+        Assert.True(Group.DriverAvailable)
+        Assert.Equal(0, Group.Refresh())
+        Assert.Equal(3, Group.Count)
+        Dim Gpib As VISA.Device = Group(0), Usb As VISA.Device = Group("SN01"), Tcpip As VISA.Device = Group(2)
+        Assert.Equal(VISA.CONNECTION_TYPE.GPIB, Gpib.ConnectionType)
+        Assert.Equal("12", Gpib.GPIBAddress)
+        Assert.Equal(&H1234, Usb.VendorID)
+        Assert.Equal(&H12, Usb.ProductID)
+        Assert.Equal("USB0::0x1234::0x0012::SN01::INSTR", Usb.Resource)
+        Assert.Equal("127.0.0.1", Tcpip.TCPIPAddress)
+
+        Assert.Equal(0, Usb.Open())
+        Assert.Equal("Stand-in,Instrument,USB0::0x1234::0x0012::SN01::INSTR,1.0" & vbLf, Usb.Description)
+        Assert.Equal(0, Usb.Write("MEAS:VOLT?" & vbLf))
+        Assert.Equal(0, Usb.Read(Text, 100))
+        Assert.Equal("MEAS:VOLT?" & vbLf, Text)
+        Assert.Equal(14, Usb.Open())
+        Assert.Equal(0, Usb.Close())
+        Assert.Equal(13, Usb.Write("*RST"))
+    End Sub
+
+    <Fact>
+    Public Sub AnInstrumentNoLongerListedFailsToOpen()
+        Environment.SetEnvironmentVariable("VISA_RESOURCES", "GPIB0::7::INSTR")
+        Dim Group As IDeviceGroup = New DeviceManager().AddDeviceGroup(DEV_TYPE.VISA)
+        Group.Refresh()
+        Dim Device As IDevice = Group(0)
+        Dim Status As Integer
+        AddHandler Device.DeviceError, Sub(s, e) Status = e.Error
+
+        Environment.SetEnvironmentVariable("VISA_RESOURCES", "GPIB0::8::INSTR")
+        Assert.Equal(DEV_ERROR.DEVICE_OPEN_FAILED, CType(Device.Open(), DEV_ERROR))
+        Assert.Equal(DEV_STATUS.PROBLEM, Device.Status)
+        Assert.Equal(&HBFFF0011, Status)
+    End Sub
+
+End Class
