@@ -169,6 +169,7 @@ Namespace Commands
                 ' The root element's "name" attribute becomes the manager's Name.
                 _Name = .GetAttribute("name")
                 Dim Command, Category, Description As String
+                Dim Consumed As Boolean
                 .Read()
                 Do While (.LocalName.ToLower() <> "commandmanager")
                     Select Case .LocalName.ToLower
@@ -190,15 +191,18 @@ Namespace Commands
                             ' ReadInnerXml moves the reader past this element, and the body is
                             ' stored as the raw inner markup.
                             Add(Command, .ReadInnerXml, Category, Description)
+                            Consumed = True
                         Case "library"
                             ' Library blocks accumulate, separated by blank lines, and are placed
                             ' at the <Library> marker.
                             _Library &= .ReadInnerXml & vbCrLf & vbCrLf
+                            Consumed = True
                         Case ""
                         Case Else
                             Return 18
                     End Select
-                    .Read()
+                    ' ReadInnerXml has already moved the reader past the element it read.
+                    If Consumed Then Consumed = False Else .Read()
                 Loop
 
             End With

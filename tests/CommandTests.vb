@@ -1,0 +1,58 @@
+Imports System.Windows.Forms
+Imports Raldemex.Interface.Device
+Imports Xunit
+
+''' <summary>
+''' L11: commands loaded with a configuration are compiled (by the vbnc stand-in) and run against an
+''' emulated device.
+''' </summary>
+Public Class CommandTests
+
+    <Fact>
+    Public Sub LoadedCommandsActOnAnEmulatedDevice()
+        Dim Manager As New DeviceManager
+        Dim Written As New List(Of String)
+        Dim Results() As String = Nothing
+        Assert.Equal(0, Manager.Load(TestFiles.Write("commands.xml", _
+            "<devicemanager><commandmanager name=""tools""><library>" & vbLf & _
+            "Public Shared Function Unit(ByVal Manager As DeviceManager) As IDevice" & vbLf & "Return Manager.GetDevice(""Unit"")" & vbLf & "End Function" & vbLf & _
+            "</library><command name=""Open Unit"">" & vbLf & "Return Unit(_DeviceManager).Open()" & vbLf & _
+            "</command><command name=""Send"">" & vbLf & "_Params = New String() {Unit(_DeviceManager).Status.ToString}" & vbLf & "Return Unit(_DeviceManager).Write(New Byte() {1, 2})" & vbLf & _
+            "</command></commandmanager>" & _
+            "<packetcolmanager name=""cols""><packetcol name=""run""><item type=""cmd"" name=""Send""/></packetcol></packetcolmanager>" & _
+            "<devicegroup type=""0""><device serial=""000001"" name=""Unit"" packetcol=""cols""/></devicegroup></devicemanager>")))
+        Dim Device As IDevice = Manager.GetDevice("Unit")
+        AddHandler Device.RawDataWritten, Sub(s, e) Written.Add(BitConverter.ToString(e.Bytes))
+
+        Assert.True(Manager.CommandManager.Compiled)
+        Assert.Equal(0, Manager.Execute("Open_Unit"))
+        Assert.Equal(DEV_STATUS.OPEN, Device.Status)
+        Assert.Equal(0, Manager.Execute("Send", Results))
+        Assert.Equal(New String() {"OPEN"}, Results)
+        Assert.Equal(0, Device.WritePacketCol("run"))
+        Assert.Equal(New String() {"01-02", "01-02"}, Written.ToArray)
+        Assert.Equal(DEV_ERROR.COMMAND_NOT_FOUND, CType(Manager.Execute("Close"), DEV_ERROR))
+    End Sub
+
+    <Fact>
+    Public Sub ACommandThatDoesNotCompileFailsTheLoad()
+        Dim Manager As New DeviceManager
+        Dim Shown As String = Nothing
+        TestFiles.Write("broken.xml", "<commandmanager><command name=""Broken"">" & vbLf & "Return Nothing.Missing" & vbLf & "</command></commandmanager>")
+        Using Closer As New Timer With {.Interval = 100}
+            AddHandler Closer.Tick, Sub(s, e)
+                                        For Each Open As Form In Application.OpenForms
+                                            Shown = Open.Text
+                                            Open.Close()
+                                            Exit For
+                                        Next
+                                    End Sub
+            Closer.Start()
+            Assert.Equal(DEV_ERROR.XML_COMMANDS_COMPILE_FAIL, CType(Manager.Load(TestFiles.Write("uses-broken.xml", "<devicemanager><commandmanager file=""broken.xml""/></devicemanager>")), DEV_ERROR))
+        End Using
+        Assert.Equal("Debug Compile Fail Warning", Shown)
+        Assert.False(Manager.CommandManager.Compiled)
+        Assert.Equal(CInt(Commands.CMD_ERROR.INVALID), Manager.Execute("Broken"))
+    End Sub
+
+End Class
