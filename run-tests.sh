@@ -9,7 +9,10 @@ dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 log=$(mktemp)
 status=0
-mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Debug/net48/Tests.dll -parallel none -noshadow -noappdomain 2>&1 | tee "$log" || status=$?
+# The tests run in a network namespace of their own with only loopback, so the net servers'
+# host address is loopback and nothing they send leaves this machine.
+unshare --net sh -c 'ip link set lo up && exec "$@"' sh \
+    mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Debug/net48/Tests.dll -parallel none -noshadow -noappdomain 2>&1 | tee "$log" || status=$?
 summary=$(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$log" | tail -1)
 read -r total errors failed skipped <<<"$(echo "$summary" | grep -oE '[0-9]+' | tr '\n' ' ')"
 echo "$((total - failed - skipped)) passed, $((failed + errors)) failed"

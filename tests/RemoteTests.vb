@@ -1,0 +1,86 @@
+Imports Raldemex.Interface.Device
+Imports Xunit
+
+''' <summary>
+''' L7: a REMOTE device reads and writes an emulated device through its net servers. run-tests.sh
+''' runs the tests in a network namespace of their own, where this host's address is loopback.
+''' </summary>
+Public Class RemoteTests
+
+    Private Shared Function WaitFor(ByVal Seen As List(Of String), ByVal Text As String) As Boolean
+        For i As Integer = 1 To 200
+            SyncLock Seen
+                If Seen.Contains(Text) Then Return True
+            End SyncLock
+            Threading.Thread.Sleep(10)
+        Next
+        Return False
+    End Function
+
+    Private Shared Sub Note(ByVal Seen As List(Of String), ByVal Text As String)
+        SyncLock Seen
+            Seen.Add(Text)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The served device, its servers started by its configuration, and a REMOTE device in another
+    ''' manager whose configuration points it at them.
+    ''' </summary>
+    Private Shared Function Connect(ByVal Seen As List(Of String), ByRef Served As EMULATION.Device) As IDevice
+        Dim Server As New DeviceManager, Client As New DeviceManager
+        Served = Server.AddDeviceGroup(DEV_TYPE.EMULATION).AddDevice("S1")
+        Dim ServedDevice As EMULATION.Device = Served
+        AddHandler Served.NetServerStarted, Sub(s, e) Note(Seen, "started")
+        AddHandler Served.NetServerClientConnected, Sub(s, e) Note(Seen, "connected")
+        AddHandler Served.NetServerClientDisconnected, Sub(s, e) Note(Seen, "disconnected")
+        AddHandler Served.RawDataWritten, Sub(s, e) Note(Seen, "served wrote " & BitConverter.ToString(e.Bytes, 0, e.Count))
+        Assert.Equal(0, Server.Load(TestFiles.Write("served.xml", "<devicemanager><devicegroup type=""0""><device serial=""S1"" readmonitor=""true"" netstart=""true"" open=""true""/></devicegroup></devicemanager>")))
+        Assert.True(Served.RxNetServer.Running)
+
+        Assert.Equal(0, Client.Load(TestFiles.Write("remote.xml", "<devicemanager><devicegroup type=""1""><device serial=""R1"" open=""true""" & _
+            " rxipaddress=""" & Served.RxNetServer.IPAddress & """ rxport=""" & Served.RxNetServer.Port & """" & _
+            " txipaddress=""" & Served.TxNetServer.IPAddress & """ txport=""" & Served.TxNetServer.Port & """/></devicegroup></devicemanager>")))
+        Dim Remote As IDevice = Client("R1")
+        AddHandler Remote.RawDataReceived, Sub(s, e) Note(Seen, "remote read " & BitConverter.ToString(e.Bytes, 0, e.Count))
+        AddHandler Remote.RawDataWritten, Sub(s, e) Note(Seen, "remote wrote " & BitConverter.ToString(e.Bytes, 0, e.Count))
+        Assert.Equal(DEV_STATUS.OPEN, Remote.Status)
+        Assert.True(WaitFor(Seen, "connected"))
+        Return Remote
+    End Function
+
+    <Fact>
+    Public Sub BytesGoBothWaysThroughARemoteDevice()
+        Dim Seen As New List(Of String), Served As EMULATION.Device = Nothing
+        Dim Remote As IDevice = Connect(Seen, Served)
+
+        Served.RaiseRawDataRecieved(New Byte() {1, 2, 3}, 3)
+        Assert.True(WaitFor(Seen, "remote read 01-02-03"))
+        Served.Write(New Byte() {4, 5})
+        Assert.True(WaitFor(Seen, "remote wrote 04-05"))
+        Assert.Equal(0, Remote.Write(New Byte() {9, 8}))
+        Assert.True(WaitFor(Seen, "served wrote 09-08"))
+        Assert.Equal(2, Seen.FindAll(Function(t) t = "started").Count)
+        Assert.Equal(0, Remote.Close())
+        Assert.Equal(13, Remote.Write(New Byte() {1}))
+    End Sub
+
+    <Fact>
+    Public Sub ARemoteDeviceWhoseServerGoesAwayHasAProblem()
+        Dim Seen As New List(Of String), Served As EMULATION.Device = Nothing
+        Dim Remote As IDevice = Connect(Seen, Served)
+        Dim Result As Integer
+
+        Served.RxNetServer.Running = False
+        Served.TxNetServer.Running = False
+        Assert.True(WaitFor(Seen, "disconnected"))
+        For i As Integer = 1 To 50
+            Result = Remote.Write(New Byte() {7})
+            If Remote.Status = DEV_STATUS.PROBLEM Then Exit For
+            Threading.Thread.Sleep(20)
+        Next
+        Assert.Equal(DEV_STATUS.PROBLEM, Remote.Status)
+        Assert.Equal(DEV_ERROR.WRITE_FAILED, CType(Result, DEV_ERROR))
+    End Sub
+
+End Class
