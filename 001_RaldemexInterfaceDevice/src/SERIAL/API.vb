@@ -292,7 +292,7 @@ Friend Module API
         ByVal lpEventAttributes As IntPtr, _
         ByVal bManualReset As Integer, _
         ByVal bInitalState As Integer, _
-        ByVal lpName As String _
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpName As String _
     ) As IntPtr
 
     ''' <summary>

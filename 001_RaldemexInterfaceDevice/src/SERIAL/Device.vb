@@ -535,6 +535,7 @@ Partial Public Class Device
                 ' Sized to exactly BytesToRead bytes. It must stay alive until the overlapped read
                 ' ends.
                 ReDim _RxBuf(BytesToRead - 1)
+                Buffer = _RxBuf
 
                 Result = API.ReadFile(_RS, _RxBuf, BytesToRead, BytesRead, _OvlR)
 
@@ -623,6 +624,14 @@ Partial Public Class Device
 
     'DEV READER process
     Private Sub ProcessReadThread()
+        Dim Buffer() As Byte = Nothing
+        Dim BytesRead As Integer
+
+        ' Each read waits up to the read timeout, so a stop request is seen within it.
+        Do Until _RX_Stop.WaitOne(0)
+            BytesRead = 0
+            If Read(Buffer, 0, BytesRead) = DEVICE_ERROR.COMMAND_SUCCESS AndAlso BytesRead > 0 Then OnRawDataReceived(Buffer, BytesRead)
+        Loop
     End Sub
 
     Private Sub StopReadThread()
