@@ -7,10 +7,10 @@ Imports Xunit
 ''' </summary>
 Public Class RemoteTests
 
-    Private Shared Function WaitFor(ByVal Seen As List(Of String), ByVal Text As String) As Boolean
+    Private Shared Function WaitFor(ByVal Seen As List(Of String), ByVal Text As String, Optional ByVal Times As Integer = 1) As Boolean
         For i As Integer = 1 To 200
             SyncLock Seen
-                If Seen.Contains(Text) Then Return True
+                If Seen.FindAll(Function(t) t = Text).Count >= Times Then Return True
             End SyncLock
             Threading.Thread.Sleep(10)
         Next
@@ -45,7 +45,8 @@ Public Class RemoteTests
         AddHandler Remote.RawDataReceived, Sub(s, e) Note(Seen, "remote read " & BitConverter.ToString(e.Bytes, 0, e.Count))
         AddHandler Remote.RawDataWritten, Sub(s, e) Note(Seen, "remote wrote " & BitConverter.ToString(e.Bytes, 0, e.Count))
         Assert.Equal(DEV_STATUS.OPEN, Remote.Status)
-        Assert.True(WaitFor(Seen, "connected"))
+        ' One client connects to each of the two servers.
+        Assert.True(WaitFor(Seen, "connected", 2))
         Return Remote
     End Function
 
