@@ -146,13 +146,12 @@ Namespace M1553
             If Node.HasAttribute("responsetime") Then RTResponseTime = Val(Node.GetAttribute("responsetime"))
         End Sub
 
+        ' An emulated RT's data word holds the same raw value and name as a bus controller's.
         Public Class DataWord
-            Public ReadOnly Raw As Integer
-            Public ReadOnly Name As String
+            Inherits BusController.DataWord
 
             Friend Sub New(ByVal Node As XmlElement)
-                Raw = CInt("&H" & Node.GetAttribute("raw"))
-                Name = Node.GetAttribute("name")
+                MyBase.New(Node)
             End Sub
         End Class
 
