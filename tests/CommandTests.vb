@@ -38,7 +38,7 @@ Public Class CommandTests
     Public Sub ACommandThatDoesNotCompileFailsTheLoad()
         Dim Manager As New DeviceManager
         Dim Shown As String = Nothing
-        TestFiles.Write("broken.xml", "<commandmanager><command name=""Broken"">" & vbLf & "Return Nothing.Missing" & vbLf & "</command></commandmanager>")
+        TestFiles.Write("broken.xml", "<commandmanager><command name=""Broken"">" & vbLf & "Return Undeclared" & vbLf & "</command></commandmanager>")
         Using Closer As New Timer With {.Interval = 100}
             AddHandler Closer.Tick, Sub(s, e)
                                         For Each Open As Form In Application.OpenForms
@@ -53,6 +53,26 @@ Public Class CommandTests
         Assert.Equal("Debug Compile Fail Warning", Shown)
         Assert.False(Manager.CommandManager.Compiled)
         Assert.Equal(CInt(Commands.CMD_ERROR.INVALID), Manager.Execute("Broken"))
+    End Sub
+
+    <Fact>
+    Public Sub ASecondCommandManagerCompilesBesideTheFirst()
+        Dim First As New DeviceManager, Second As New DeviceManager
+
+        Assert.Equal(0, First.CommandManager.Load(TestFiles.Write("one.xml", "<commandmanager><command name=""One"">Return 1</command></commandmanager>")))
+        Assert.Equal(0, Second.CommandManager.Load(TestFiles.Write("two.xml", "<commandmanager><command name=""Two"">Return 2</command></commandmanager>")))
+        Assert.Equal(1, First.Execute("One"))
+        Assert.Equal(2, Second.Execute("Two"))
+    End Sub
+
+    <Fact>
+    Public Sub BodiesAndLibrariesAreTheirElementsText()
+        Dim Manager As New DeviceManager
+
+        Assert.Equal(0, Manager.CommandManager.Load(TestFiles.Write("text.xml", "<commandmanager><library><![CDATA[" & vbLf & _
+            "Public Shared Function Less(ByVal A As Integer, ByVal B As Integer) As Boolean" & vbLf & "Return A < B" & vbLf & "End Function" & vbLf & "]]></library>" & _
+            "<command name=""Join"">" & vbLf & "Return If(""A"" &amp; ""B"" = ""AB"" And Less(1, 2) And 1 &lt; 2, 7, 0)" & vbLf & "</command></commandmanager>")))
+        Assert.Equal(7, Manager.Execute("Join"))
     End Sub
 
 End Class

@@ -159,4 +159,53 @@ Public Class DeviceManagerTests
         Assert.Null(Manager.FileName)
     End Sub
 
+    <Fact>
+    Public Sub ClearRemovesEveryGroupType()
+        Dim Manager As New DeviceManager
+        Manager.AddDeviceGroup(DEV_TYPE.EMULATION)
+        Manager.AddDeviceGroup(DEV_TYPE.SERIAL)
+
+        Manager.Clear()
+        Assert.Equal(0, Manager.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AReferencedFileWithADeclarationLoads()
+        Dim Manager As New DeviceManager
+        TestFiles.Write("declared.xml", "<?xml version=""1.0""?>" & vbLf & "<!-- read definitions -->" & vbLf & Defs)
+
+        Assert.Equal(0, Manager.Load(TestFiles.Write("uses-declared.xml", "<devicemanager><packetdefmanager name=""rx"" direction=""read"" file=""declared.xml""/>" & _
+            "<devicegroup type=""0""><device serial=""000001"" readpacketdef=""rx""/></devicegroup></devicemanager>")))
+        Assert.Equal(2, Manager("000001")(DIRECTION.READ).Count)
+    End Sub
+
+    ''' <summary>
+    ''' L6: the monitors of a reloaded or cleared emulator no longer answer.
+    ''' </summary>
+    <Fact>
+    Public Sub AReloadedEmulatorAnswersOnceAndAClearedOneNotAtAll()
+        Dim Manager As New DeviceManager
+        Dim Device As EMULATION.Device = Manager.AddDeviceGroup(DEV_TYPE.EMULATION).AddDevice("000001")
+        Dim Answers As Integer
+        Dim File As String = TestFiles.Write("emulated.xml", Defs)
+        Dim Emulator As String = TestFiles.Write("emulator.xml", "<emulator enabled=""true""><monitor devicename=""Unit"" direction=""write"">" & _
+            "<response todef=""PING"" withdef=""PING"" withdata=""0909"" devicename=""Unit""/></monitor></emulator>")
+        Device.Name = "Unit"
+        Device.PacketDefManager(DIRECTION.READ).Load(File)
+        Device.PacketDefManager(DIRECTION.WRITE).Load(File)
+        AddHandler Device.PacketDataReceived, Sub(s, e) Threading.Interlocked.Increment(Answers)
+        Device.ReadMonitor = True
+        Device.Open()
+
+        Assert.Equal(0, Manager.Emulator.Load(Emulator))
+        Assert.Equal(0, Manager.Emulator.Load(Emulator))
+        Device.Write(New Byte() {&HA5, 1, 2})
+        Threading.Thread.Sleep(300)
+        Assert.Equal(1, Answers)
+        Manager.Emulator.Clear()
+        Device.Write(New Byte() {&HA5, 1, 2})
+        Threading.Thread.Sleep(300)
+        Assert.Equal(1, Answers)
+    End Sub
+
 End Class

@@ -137,4 +137,24 @@ Public Class PacketTests
         IO.File.Delete(TestFiles.Folder & "l5_tx.log")
     End Sub
 
+    <Fact>
+    Public Sub AsciiDefinitionsAreFoundByTheirTextHeader()
+        Dim Seen As New List(Of String)
+        Dim Device As EMULATION.Device = NewDevice("", Seen)
+        Assert.Equal(0, Device.PacketDefManager(DIRECTION.READ).Load(TestFiles.Write("ascii.xml", "<packetdefmanager definitiontype=""1""><packetdef name=""HELLO"" header=""HI"" datalength=""2""/></packetdefmanager>")))
+
+        Device.RaiseRawDataRecieved(New Byte() {&H48, &H49, &H30, &H31}, 4)
+        Assert.Equal(New String() {"HELLO 30-31 x1"}, Seen.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownBytesAreCountedEachWay()
+        Dim Device As EMULATION.Device = NewDevice("<packetdef name=""FIX"" header=""A501"" datalength=""1""/>", New List(Of String))
+
+        Device.RaiseRawDataRecieved(New Byte() {&H99, &H98, &H97, &HA5, 1, 2}, 6)
+        Device.Write(New Byte() {&H99, &H98, &H97, &HA5, 1, 2})
+        Assert.Equal(3L, Device.TotalUnknownPacketBytesRead)
+        Assert.Equal(3L, Device.TotalUnknownPacketBytesWritten)
+    End Sub
+
 End Class

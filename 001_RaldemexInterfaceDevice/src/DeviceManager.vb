@@ -171,9 +171,8 @@ Imports Raldemex.[Interface].Device.REMOTE
 	Public Function Clear() As Integer
 		Dim I As Integer
 
-		' Only groups with type values 0 to 3 are removed, and the result of each removal is
-		' ignored.
-		For I = 0 To 3
+		' Every group type is removed, and the result of each removal is ignored.
+		For I = 0 To 4
 			Me.RemoveDeviceGroup(CByte(I))
 		Next
 	End Function

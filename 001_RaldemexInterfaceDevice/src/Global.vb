@@ -125,8 +125,8 @@ Module [Global]
 
     ''' <summary>
     ''' Tries FileName as given, then relative to Path, then in this assembly's folder. On
-    ''' success FileName is replaced by the full path and the returned reader has already read
-    ''' its first node. Missing or unopenable files give Nothing.
+    ''' success FileName is replaced by the full path and the returned reader is on its root
+    ''' element. Missing or unopenable files give Nothing.
     ''' </summary>
     Public Function GetXMLReader(ByRef FileName As String, Optional ByVal Path As String = "") As System.Xml.XmlTextReader
         Dim FI As IO.FileInfo
@@ -149,7 +149,7 @@ Module [Global]
                 FS = New IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read)
                 XmlRd = New System.Xml.XmlTextReader(FS)
                 XmlRd.XmlResolver = Nothing
-                XmlRd.Read()
+                XmlRd.MoveToContent()
 
                 Return XmlRd
 

@@ -95,8 +95,8 @@ Namespace Commands
         End Function
 
         ''' <summary>
-        ''' Every assembly loaded in the AppDomain is referenced, so command bodies can use any type
-        ''' already loaded.
+        ''' Every assembly loaded in the AppDomain from a file is referenced, so command bodies can
+        ''' use any type already loaded.
         ''' </summary>
         Public Function Compile() As CompilerErrorCollection
             Dim vbp As New VBCodeProvider
@@ -109,7 +109,7 @@ Namespace Commands
                 .MainClass = "Factory"
                 .IncludeDebugInformation = True
                 For Each a As Assembly In AppDomain.CurrentDomain.GetAssemblies
-                    .ReferencedAssemblies.Add(a.Location)
+                    If a.Location <> "" Then .ReferencedAssemblies.Add(a.Location)
                 Next
             End With
             Dim cr As CompilerResults = icc.CompileAssemblyFromSource(vbcp, GetCommandSource)
@@ -188,20 +188,20 @@ Namespace Commands
                             Else
                                 Description = ""
                             End If
-                            ' ReadInnerXml moves the reader past this element, and the body is
-                            ' stored as the raw inner markup.
-                            Add(Command, .ReadInnerXml, Category, Description)
+                            ' ReadElementContentAsString moves the reader past this element, and
+                            ' the body is stored as its text content.
+                            Add(Command, .ReadElementContentAsString, Category, Description)
                             Consumed = True
                         Case "library"
                             ' Library blocks accumulate, separated by blank lines, and are placed
                             ' at the <Library> marker.
-                            _Library &= .ReadInnerXml & vbCrLf & vbCrLf
+                            _Library &= .ReadElementContentAsString & vbCrLf & vbCrLf
                             Consumed = True
                         Case ""
                         Case Else
                             Return 18
                     End Select
-                    ' ReadInnerXml has already moved the reader past the element it read.
+                    ' ReadElementContentAsString has already moved the reader past the element it read.
                     If Consumed Then Consumed = False Else .Read()
                 Loop
 

@@ -60,6 +60,9 @@ Namespace EMULATION
         End Function
 
         Public Sub Clear()
+            For Each Monitor As EmulatorMonitor In _Monitors
+                Monitor.Dispose()
+            Next
             _Monitors.Clear()
         End Sub
 #End Region

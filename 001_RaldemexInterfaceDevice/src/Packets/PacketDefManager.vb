@@ -247,7 +247,7 @@ Namespace Packets
 					_Unknown.DataLength += 1
 
 					'  and see if we can identify it yet...
-					key = BytesToHexString(_Unknown.Data, _Unknown.DataLength, 0)
+					key = GetCode(_Unknown.Data, _Unknown.DataLength)
 					' The lookup runs after every byte, so the first header that equals the bytes
 					' so far wins. A header that begins with another registered header is never
 					' reached.
@@ -477,6 +477,9 @@ L1:
 			If _Unknown.DataLength > 0 Then
 				ReDim Data(_Unknown.DataLength - 1)
 				Array.Copy(_Unknown.Data, Data, _Unknown.DataLength)
+				For i As Integer = 1 To _Unknown.DataLength
+					If _Direction = DIRECTION.READ Then _Device.OnUnknownPacketByteReceived() Else _Device.OnUnknownPacketByteWritten()
+				Next
 				If _Direction = DIRECTION.READ Then
 					_Device.OnPacketDataReceived(Nothing, Data, 1)
 				Else
