@@ -48,8 +48,7 @@ Public Class FTD2XXTests
         AddHandler Device.DeviceReset, Sub(s, e) Note(Seen, "reset")
 
         Assert.Equal(0, Device.Open())
-        Assert.Equal(&H403, Device.VendorID)
-        Assert.Equal(&H6001, Device.ProductID)
+        Assert.Equal(FTD2XX.Device.FT_TYPE.FT_232I, Device.FTType)
         Assert.Equal(FTD2XX.Device.FT_EEPROM.OK, Device.EEPROM_Status)
         Assert.Equal(0, Device.Write(New Byte() {&HF0, 0, &H80, &H9D, &HFF}))
         Assert.Equal(New Byte() {&HF0, 0, &H80, &H9D, &HFF}, IO.File.ReadAllBytes(Folder & "FT0002.out"))
@@ -109,6 +108,30 @@ Public Class FTD2XXTests
         Assert.Equal(10, Other.Open())
         Assert.Equal(DEV_STATUS.PROBLEM, Other.Status)
         Assert.Equal(New Integer() {3}, Errors.ToArray)
+        Assert.Equal(0, Device.Close())
+    End Sub
+
+    ''' <summary>
+    ''' A read monitor set while the device is closed, as a configuration sets it, starts one
+    ''' reader at Open, which reports each arrival once.
+    ''' </summary>
+    <Fact>
+    Public Sub AReadMonitorSetWhileClosedReadsEachArrivalOnceFromOpen()
+        Dim Group As IDeviceGroup = New DeviceManager().AddDeviceGroup(DEV_TYPE.FTD2XX)
+        Group.Refresh()
+        Dim Device As FTD2XX.Device = Group("FT0002")
+        Dim Seen As New List(Of String), Expected As New List(Of String)
+        AddHandler Device.DeviceError, Sub(s, e) Note(Seen, "error " & e.ErrorString)
+        AddHandler Device.RawDataReceived, Sub(s, e) Note(Seen, BitConverter.ToString(e.Bytes, 0, e.Count))
+
+        Device.ReadMonitor = True
+        Threading.Thread.Sleep(100)
+        Assert.Equal(0, Device.Open())
+        For i As Byte = 1 To 10
+            Feed(i, &HF7)
+            Expected.Add(BitConverter.ToString(New Byte() {i, &HF7}))
+            Assert.Equal(Expected.ToArray, WaitFor(Seen, i))
+        Next
         Assert.Equal(0, Device.Close())
     End Sub
 

@@ -84,4 +84,53 @@ Public Class RemoteTests
         Assert.Equal(DEV_ERROR.WRITE_FAILED, CType(Result, DEV_ERROR))
     End Sub
 
+    ''' <summary>
+    ''' An open emulated device whose Rx net server, on a port of its own, relays what it reads.
+    ''' </summary>
+    Private Shared Function Served(ByVal Seen As List(Of String), ByVal Port As Integer) As EMULATION.Device
+        Dim Device As EMULATION.Device = New DeviceManager().AddDeviceGroup(DEV_TYPE.EMULATION).AddDevice("S1")
+        AddHandler Device.NetServerClientConnected, Sub(s, e) Note(Seen, "connected")
+        AddHandler Device.NetServerClientDisconnected, Sub(s, e) Note(Seen, "disconnected")
+        Device.ReadMonitor = True
+        Device.Open()
+        Device.RxNetServer.Port = Port
+        Device.RxNetServer.Running = True
+        Return Device
+    End Function
+
+    <Fact>
+    Public Sub AClientThatHangsUpLeavesTheServer()
+        Dim Seen As New List(Of String)
+        Dim Device As EMULATION.Device = Served(Seen, 5790)
+        Dim Client As New Net.Sockets.TcpClient(Device.RxNetServer.IPAddress, Device.RxNetServer.Port)
+        Assert.True(WaitFor(Seen, "connected"))
+
+        Client.Close()
+        Assert.True(WaitFor(Seen, "disconnected"))
+        Assert.Equal(0, Device.RxNetServer.ClientCount)
+    End Sub
+
+    <Fact>
+    Public Sub RelayingGoesOnToTheClientsThatStay()
+        Dim Seen As New List(Of String)
+        Dim Device As EMULATION.Device = Served(Seen, 5791)
+        Dim Gone As New Net.Sockets.TcpClient(Device.RxNetServer.IPAddress, Device.RxNetServer.Port)
+        Dim Stays As New Net.Sockets.TcpClient(Device.RxNetServer.IPAddress, Device.RxNetServer.Port)
+        Dim Got(4) As Byte, Count, Read As Integer
+        Assert.True(WaitFor(Seen, "connected", 2))
+
+        Gone.Close()
+        For i As Byte = 1 To 5
+            Device.RaiseRawDataRecieved(New Byte() {i}, 1)
+            Threading.Thread.Sleep(20)
+        Next
+        Stays.ReceiveTimeout = 2000
+        Do
+            Read = Stays.GetStream.Read(Got, Count, 5 - Count)
+            Count += Read
+        Loop While Read > 0 AndAlso Count < 5
+        Assert.Equal(New Byte() {1, 2, 3, 4, 5}, Got)
+        Stays.Close()
+    End Sub
+
 End Class

@@ -86,4 +86,48 @@ Public Class SerialTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ADirectReadIsCountedAndDecoded()
+        Dim Socat As Process = Pair()
+        Dim OtherEndIn As New IO.FileStream(TestFiles.Folder & "ttyB", IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.ReadWrite, 1)
+        Try
+            Dim Group As IDeviceGroup = New DeviceManager().AddDeviceGroup(DEV_TYPE.SERIAL)
+            Group.Refresh()
+            Dim Port As IDevice = Group("COM1")
+            Dim Raw As New List(Of String), Name As String = Nothing, Data() As Byte = Nothing
+            AddHandler Port.RawDataReceived, Sub(s, e) Raw.Add(BitConverter.ToString(e.Bytes, 0, e.Count))
+            Assert.Equal(0, Port(DIRECTION.READ).Load(TestFiles.Write("serialdefs.xml", "<packetdefmanager><packetdef name=""STATUS"" header=""A5"" datalength=""2""/></packetdefmanager>")))
+            Assert.Equal(0, Port.Open())
+            OtherEndIn.Write(New Byte() {&HA5, 1, 2}, 0, 3)
+            OtherEndIn.Flush()
+            Threading.Thread.Sleep(100)
+
+            Port.ReadPacketDef(Name, Data)
+            Assert.Equal("STATUS", Name)
+            Assert.Equal(New Byte() {1, 2}, Data)
+            Assert.Equal(3L, Port.TotalBytesRead)
+            Assert.Equal(New String() {"A5", "01", "02"}, Raw.ToArray)
+            Assert.Equal(0, Port.Close())
+        Finally
+            OtherEndIn.Dispose()
+            Socat.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub APortOpensWithSpaceParity()
+        Dim Socat As Process = Pair()
+        Try
+            Dim Group As IDeviceGroup = New DeviceManager().AddDeviceGroup(DEV_TYPE.SERIAL)
+            Group.Refresh()
+            Dim Port As SERIAL.Device = Group("COM1")
+            Port.Parity = DATA_PARITY.SPACE_PARITY
+
+            Assert.Equal(0, Port.Open())
+            Assert.Equal(0, Port.Close())
+        Finally
+            Socat.Kill()
+        End Try
+    End Sub
+
 End Class

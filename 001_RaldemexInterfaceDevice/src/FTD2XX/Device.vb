@@ -215,7 +215,8 @@ Namespace FTD2XX
             Set(ByVal value As Boolean)
                 _ReadMonitor = value
                 If value = True Then
-                    StartReadThread()
+                    ' While the device is closed, Open starts the thread.
+                    If pStatus = DEV_STATUS.OPEN Then StartReadThread()
                 Else
                     StopReadThread()
                 End If
@@ -263,7 +264,7 @@ Namespace FTD2XX
                 Return 10
             End If
 
-            lRet = API.FT_GetDeviceInfo(_Handle, CLng(_FTType), lID, ptrSerial, ptrDescription, Nothing)
+            lRet = API.FT_GetDeviceInfo(_Handle, _FTType, lID, ptrSerial, ptrDescription, Nothing)
             If lRet = 0 Then
                 ' The ID holds the vendor in the high 16 bits and the product in the low 16. For
                 ' example, &H04036001 gives &H0403 and &H6001.

@@ -237,6 +237,11 @@ Namespace REMOTE
                 Me.StopClientThread()
                 Exit Sub
             End Try
+            ' Zero bytes means the other side has closed the connection, as a failed EndReceive.
+            If BytesRead = 0 Then
+                Me.StopClientThread()
+                Exit Sub
+            End If
             If BytesRead > 0 Then
                 'The Socket is connected and data has arrived
                 ReDim Buffer(0 To BytesRead - 1)
@@ -262,7 +267,6 @@ Namespace REMOTE
                     End Select
                 End With
             End If
-            ' This is set even when zero bytes arrived, so the thread always goes on.
             _Receive_Event.Set()
         End Sub
 #End Region

@@ -133,12 +133,12 @@ Namespace REMOTE
 
         ''' <summary>
         ''' Sends the same bytes to every connected client. A client whose send fails disconnects
-        ''' itself.
+        ''' itself, so walking backwards keeps the remaining indices valid.
         ''' </summary>
         Public Sub Write(ByRef Buffer() As Byte, ByVal ByteCount As Long)
             If Not _Running Then Exit Sub
             Dim o As Integer
-            For o = 0 To _Clients.Count - 1
+            For o = _Clients.Count - 1 To 0 Step -1
                 Dim aClient As NetClient = _Clients(o)
                 aClient.Write(Buffer, ByteCount)
             Next o

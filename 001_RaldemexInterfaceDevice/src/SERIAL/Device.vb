@@ -305,8 +305,8 @@ Partial Public Class Device
                     ' name keep the port's values.
                     retValue = API.GetCommState(_RS, dcb)
 
-                    dcbControlComport = "NOEM"
-                    ' Picks the letter by parity value: 0 gives "N", 1 "O", 2 "E" and 3 "M".
+                    dcbControlComport = "NOEMS"
+                    ' Picks the letter by parity value: 0 gives "N", 1 "O", 2 "E", 3 "M" and 4 "S".
                     dcbControlComport = dcbControlComport.Substring(CInt(_Parity), 1)
 
                     'build the dcb definition string
@@ -558,6 +558,7 @@ Partial Public Class Device
                                 If Result = 0 Then
                                     Return DEVICE_ERROR.DATA_RECEIVE_ERROR
                                 Else
+                                    OnRawDataReceived(Buffer, BytesRead)
                                     Return DEVICE_ERROR.COMMAND_SUCCESS
                                 End If
 
@@ -571,6 +572,7 @@ Partial Public Class Device
                     End If
                 Else
                     ' ReadFile finished at once, and the call itself set BytesRead.
+                    OnRawDataReceived(Buffer, BytesRead)
                     Return DEVICE_ERROR.COMMAND_SUCCESS
                 End If
 
@@ -630,7 +632,7 @@ Partial Public Class Device
         ' Each read waits up to the read timeout, so a stop request is seen within it.
         Do Until _RX_Stop.WaitOne(0)
             BytesRead = 0
-            If Read(Buffer, 0, BytesRead) = DEVICE_ERROR.COMMAND_SUCCESS AndAlso BytesRead > 0 Then OnRawDataReceived(Buffer, BytesRead)
+            Read(Buffer, 0, BytesRead)
         Loop
     End Sub
 
