@@ -6,13 +6,15 @@
  *                   SERIAL.out  collects what FT_Write sends;
  *                   SERIAL.in   bytes a user appends here become readable after FT_OpenEx.
  * When bytes arrive it sets the event given to FT_SetEventNotification, through the Mono runtime
- * that loaded it. EEPROM data is kept per device while the process runs; other calls succeed.
+ * that loaded it, which must run with MONO_THREADS_SUSPEND=preemptive. EEPROM data is kept per device while the process runs; other calls succeed.
  */
+#define _GNU_SOURCE
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <stdint.h>
 #include <unistd.h>
+#include <time.h>
 #include <pthread.h>
 #include <sys/stat.h>
 #include <mono/jit/jit.h>
@@ -141,7 +143,9 @@ static void set_event(uint32_t low)
 }
 
 /* The watcher joins the runtime only while it sets the event, so that it never holds up a
-   garbage collection while it sleeps. */
+   garbage collection while it sleeps. Joining and leaving like this needs Mono's preemptive
+   thread suspension (MONO_THREADS_SUSPEND=preemptive, as start.sh and run-tests.sh set it):
+   with the default hybrid suspension a collection at that moment can hang the process. */
 static void set_event_attached(uint32_t low)
 {
     MonoThread *thread = mono_thread_attach(mono_get_root_domain());
@@ -170,6 +174,22 @@ static void stop_watching(DEVICE *d)
         d->watching = 0;
         pthread_join(d->watcher, NULL);
     }
+}
+
+/* When the runtime unloads this library (or the process exits), the watchers of devices left
+   open stop first: a watcher still running would return into unmapped code. */
+__attribute__((destructor)) static void stop_all(void)
+{
+    struct timespec until;
+    int i;
+
+    clock_gettime(CLOCK_REALTIME, &until);
+    until.tv_sec += 1;
+    for (i = 0; i < count; i++)
+        if (devices[i].watching) {
+            devices[i].watching = 0;
+            pthread_timedjoin_np(devices[i].watcher, NULL, &until);
+        }
 }
 
 static void copy(char *to, const char *from)
