@@ -134,4 +134,9 @@ Public Class GeneratorTests
         Assert.False(Second.Selected)
     End Sub
 
+    <Fact>
+    Public Sub AWordHasAsManyPeriodsWithBadParityAsWithGood()
+        Assert.Equal(Generator.GetWordPeriods(New DataWord(&H1234, BUS.A)).Count, Generator.GetWordPeriods(New DataWord(&H1234, BUS.A, PARITY.BAD)).Count)
+    End Sub
+
 End Class

@@ -51,7 +51,6 @@ Public Class NavigationTests
     <Fact>
     Public Sub TimeMarkerMenusListAndGoToTheirMarkers()
         Using Form As Script = Open()
-            GetType(Menu).GetMethod("OnPopup", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Type() {GetType(EventArgs)}, Nothing)
             GetType(MenuItem).GetMethod("OnPopup", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.mnuEditGotoTimeMarker, New Object() {EventArgs.Empty})
             Assert.Equal(New String() {"Start", "Mid"}, Form.mnuEditGotoTimeMarker.MenuItems.Cast(Of MenuItem).Select(Function(m) m.Text).ToArray)
             Form.mnuEditGotoTimeMarker.MenuItems(1).PerformClick()

@@ -1,5 +1,8 @@
 Imports System.Windows.Forms
 Imports BririLin
+Imports Raldemex.Interface.Databus.M1553
+Imports Raldemex.Interface.Databus.Traffic
+Imports Raldemex.Interface.Databus.Traffic.M1553
 Imports Xunit
 
 Public Class ScriptFormTests
@@ -106,6 +109,38 @@ Public Class ScriptFormTests
         End Try
         Assert.Equal("BririLin.chm", IO.File.ReadAllText(TestFiles.Folder & "help.txt").Trim)
         Assert.Contains("cyclecount", IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Script).Assembly.Location), "BririLin.chm")))
+    End Sub
+
+    <Fact>
+    Public Sub BadParityStaysOnItsOwnWord()
+        Using Form As Script = OpenScript()
+            Regenerate(Form, "cw 5/r/3/2 p" & vbCrLf & "cw 6/t/1/1")
+            Dim Sent As PeriodCollection = CType(Field(Form, "_TG"), Generator).Streams(0).Markers.GetMarkers(20, 20).Marker(0).GetPeriods
+            Dim Good As PeriodCollection = Generator.GetWordPeriods(New CommandWord(&H3421, BUS.A))
+
+            Assert.Equal(Good.Periods(Good.Count - 1).Value, Sent.Periods(Sent.Count - 1).Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnEditDuringGenerationRestartsItFromTheTop()
+        Using Form As Script = OpenScript()
+            Form.txtScript.Text = String.Join(vbCrLf, Enumerable.Repeat("dw 1234", 2000))
+            Form.mnuViewRefresh.PerformClick()
+            Do Until CBool(Field(Form, "_ProcessGen"))
+                Threading.Thread.Sleep(1)
+            Loop
+
+            Regenerate(Form, "gap 5")
+            Assert.Equal("No Invalid Commands | No Errors | 0.000µs of 5.000µs", Status(Form))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnOpenedScriptHasNothingToSave()
+        Using Form As Script = OpenScript(TestFiles.Write("unchanged.txt", BcToRt))
+            Assert.False(CBool(Field(Form, "_ScriptChanged")))
+        End Using
     End Sub
 
 End Class

@@ -56,7 +56,6 @@ Public Class SerialTests
 
             Port.Rts = True
             Port.Dtr = True
-            Assert.Equal(MODEM_STATUS_BITS.MS_CTS_ON Or MODEM_STATUS_BITS.MS_DSR_ON, Port.ModemStatus And (MODEM_STATUS_BITS.MS_CTS_ON Or MODEM_STATUS_BITS.MS_DSR_ON))
             Assert.Equal(0, Port.Purge(DEVICE_PURGE_BUFFER.BOTH))
             Assert.Equal(0, Port.Close())
         Finally

@@ -6,7 +6,7 @@ Imports Xunit
 
 ''' <summary>
 ''' P7 and P8 through the Script form and the FTD2XX stand-in's device FT0001, the first one the
-''' Device menu lists and selects.
+''' Device menu lists and selects, with the packet definitions the program loads into it.
 ''' </summary>
 Public Class TrafficTests
 
@@ -19,7 +19,6 @@ Public Class TrafficTests
         Dim Device As FTD2XX.Device = [Global]._DeviceGroup.Device("FT0001")
         Assert.Equal("FT0001", Form.mnuFileDevice.MenuItems(0).Text)
         Assert.Equal(DEV_STATUS.OPEN, Device.Status)
-        Device.PacketDefManager(DIRECTION.READ).Load(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Script).Assembly.Location), "SOAR Packet Read Defs.xml"))
         Regenerate(Form, Script)
         IO.File.WriteAllBytes(Output, New Byte() {})
         Return Form

@@ -170,6 +170,15 @@ Partial Public Class Script
 
     End Sub
 
+    Private Sub picBus_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles picBus.Resize
+
+        ' The form's Resize can come before the preview has its final size, so the pixel paths
+        ' follow the preview's own size too.
+        RedrawCentreLine(False)
+        RedrawGrid(False)
+
+    End Sub
+
     Private Sub Preview_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
 
         ' The FORM loading state is cleared on activation, which re-enables clicks, dragging and
@@ -213,7 +222,7 @@ Partial Public Class Script
 
         ' _Path always has exactly two entries, one per bus.
         For index As Integer = 0 To 1
-            pGraphics.DrawPath(New Pen(GetColor(Color.Lime)), _Path(index))
+            pGraphics.DrawPath(OnePixelPen(New Pen(GetColor(Color.Lime))), _Path(index))
         Next index
 
         For index As Integer = 0 To _WordMarkers.Count - 1
@@ -225,14 +234,14 @@ Partial Public Class Script
 
         For index As Integer = 0 To _MessageMarkers.Count - 1
             If _MessageMarkers.Marker(index).Visible Then
-                pGraphics.DrawRectangle(GetMarkerPen(_MessageMarkers.Marker(index)), _MessageMarkers.Marker(index).Rect.X, _MessageMarkers.Marker(index).Rect.Y, _MessageMarkers.Marker(index).Rect.Width, _MessageMarkers.Marker(index).Rect.Height)
+                pGraphics.DrawRectangle(OnePixelPen(GetMarkerPen(_MessageMarkers.Marker(index))), _MessageMarkers.Marker(index).Rect.X, _MessageMarkers.Marker(index).Rect.Y, _MessageMarkers.Marker(index).Rect.Width, _MessageMarkers.Marker(index).Rect.Height)
                 pGraphics.FillRectangle(GetMarkerBrush(_MessageMarkers.Marker(index)), _MessageMarkers.Marker(index).Rect)
             End If
             If _MessageMarkers.Marker(index).Selected Then pSelected = _MessageMarkers.Marker(index).Rect
         Next
 
         ' The selection outline extends 2 px above and below the marker.
-        If Not pSelected.IsEmpty Then pGraphics.DrawRectangle(New Pen(GetColor(Color.White)), pSelected.X, pSelected.Y - 2, pSelected.Width, pSelected.Height + 4)
+        If Not pSelected.IsEmpty Then pGraphics.DrawRectangle(OnePixelPen(New Pen(GetColor(Color.White))), pSelected.X, pSelected.Y - 2, pSelected.Width, pSelected.Height + 4)
 
         ' Time markers use translation only, so their text and dash pattern are not stretched by
         ' the zoom. Their x is multiplied by _ScaleX by hand instead.
@@ -301,6 +310,16 @@ Partial Public Class Script
             Case MARKER_TYPE.STATUS_WORD : Return New HatchBrush(HatchStyle.SmallCheckerBoard, GetColor(Color.Green), Color.Transparent)
             Case Else : Return New SolidBrush(Color.Transparent)
         End Select
+
+    End Function
+
+    ''' <summary>
+    ''' The pen, narrowed by the X zoom of the signal transform so that it draws one pixel wide.
+    ''' </summary>
+    Private Function OnePixelPen(ByVal Pen As Pen) As Pen
+
+        Pen.ScaleTransform(1 / _ScaleX, 1)
+        Return Pen
 
     End Function
 
@@ -490,7 +509,11 @@ Partial Public Class Script
 
     Private Sub txtScript_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtScript.KeyDown
 
-        If e.KeyCode = Keys.A And e.Control Then txtScript.SelectAll()
+        If e.KeyCode = Keys.A And e.Control Then
+            txtScript.SelectAll()
+            ' The key goes no further, so the text box does not move the caret afterwards.
+            e.SuppressKeyPress = True
+        End If
 
     End Sub
 

@@ -742,6 +742,8 @@ Partial Public Class Script
 
         ' Read In the Newly Selected File
         txtScript.Text = DataIn.ReadToEnd()
+        ' Setting the text is no edit of the user's, so nothing is there to save yet.
+        _ScriptChanged = False
 
         fsIn.Close()
         DataIn.Close()

@@ -39,6 +39,11 @@ Partial Public Class Script
 
 RestartGen:
 
+        ' A restarted generation reads the text from its start again, with no counts kept from
+        ' the pass it replaces.
+        ItmProtocol = 0
+        ErrorCount = 0
+        InvalidCommandCount = 0
         LineNumber = GetTextBoxCurrentLine(txtScript) - 1
 
         ' The generator is emptied and its length zeroed so that a rebuild starts from nothing.
@@ -79,6 +84,8 @@ RestartGen:
             End If
 
             Dim ItmError As String = Nothing
+            ' Each word starts with good parity; a "p" token sets bad parity for its own line.
+            WordParity = CType(0, PARITY)
 
             Dim ItmData As String = Lines(n).Trim
 

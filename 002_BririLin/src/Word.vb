@@ -136,6 +136,10 @@ Public Class Word
     Private Sub Word_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         lblDescription.Text = _Marker.ToString
         _Periods = _Marker.GetPeriods
+        ' The pens are narrowed by the paint's X scale, so that they draw one pixel wide.
+        _Pen.ScaleTransform(1 / _XScale, 1)
+        _RawPen.ScaleTransform(1 / _XScale, 1)
+        _SelectedPen.ScaleTransform(1 / _XScale, 1)
 
         ' Indexed by the numeric signal state, so state values must be 0 to 2. State 1 is drawn
         ' highest because a smaller Y is higher on screen.

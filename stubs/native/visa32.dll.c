@@ -18,6 +18,7 @@
 #define VI_ERROR_TMO ((int)0xBFFF0015)
 #define MAX_RESOURCES 16
 #define FIRST_VI 100
+#define DESCRIPTION_SIZE 1024         /* the buffer the library hands in, which it reads whole */
 
 static char resources[MAX_RESOURCES][256];
 static int count;
@@ -48,6 +49,13 @@ static int find(const char *expr, int from)
 
 static char expression[256];
 
+/* The resource name, with the rest of the caller's buffer cleared. */
+static void describe(char *desc, int index)
+{
+    memset(desc, 0, DESCRIPTION_SIZE);
+    strcpy(desc, resources[index]);
+}
+
 int viOpenDefaultRM(int *session)
 {
     *session = 1;
@@ -67,7 +75,7 @@ int viFindRsrc(int session, const char *expr, int *list, int *matches, char *des
     if (!*matches)
         return VI_ERROR_RSRC_NFOUND;
     found = find(expr, 0);
-    strcpy(desc, resources[found]);
+    describe(desc, found);
     next_found = found + 1;
     *list = 2;
     return 0;
@@ -79,7 +87,7 @@ int viFindNext(int list, char *desc)
     found = find(expression, next_found);
     if (found < 0)
         return VI_ERROR_RSRC_NFOUND;
-    strcpy(desc, resources[found]);
+    describe(desc, found);
     next_found = found + 1;
     return 0;
 }

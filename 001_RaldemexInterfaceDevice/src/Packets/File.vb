@@ -70,7 +70,8 @@ Namespace Packets
 
 #Region " Constructors "
         ''' <summary>
-        ''' Packet mode. _Device is not set here, and the PacketDef's format decides the read size.
+        ''' Packet mode. _Device is the PacketDef's device, and the PacketDef's format decides the read
+        ''' size.
         ''' </summary>
         Public Sub New(ByVal FileName As String, ByVal PacketDef As PacketDef, Optional ByVal Interval As Integer = 0)
             _Name = FileName

@@ -107,8 +107,9 @@ Public Class DeviceGroup
             If Result = 0 Then
 
                 'Create a class object.
-                ' The name is read up to its terminating null; the bytes after it are not text.
-                Resource = Marshal.PtrToStringAnsi(Buffer) & vbNullChar
+                Resource = Marshal.PtrToStringAnsi(Buffer, 1024) & vbNullChar
+                ' Length 1024 copies the whole buffer, so the name is followed by its terminating
+                ' null and whatever bytes lie after it.
                 cell = New Device(Me, Resource)
 
                 'Notify the Device Manager about the new device.
@@ -124,7 +125,7 @@ Public Class DeviceGroup
                     If Result = 0 Then
 
                         'Create a class object.
-                        Resource = Marshal.PtrToStringAnsi(Buffer) & vbNullChar
+                        Resource = Marshal.PtrToStringAnsi(Buffer, 1024) & vbNullChar
                         cell = New Device(Me, Resource)
 
                         'Notify the Device Manager about the new device.

@@ -30,12 +30,6 @@ Namespace M1553
             End Get
         End Property
 
-        Public ReadOnly Property Parity() As PARITY
-            Get
-                Return pParity
-            End Get
-        End Property
-
         ''' <summary>
         ''' The first half of the sync: high for command and status words, low for data words.
         ''' </summary>

@@ -175,7 +175,9 @@ Namespace Traffic.M1553
             AddHalf(Periods, IIf(Word.SyncState = SIGNAL_STATE.HIGH, SIGNAL_STATE.LOW, SIGNAL_STATE.HIGH), 1.5)
             For i As Integer = 15 To -1 Step -1
                 If i >= 0 Then Bit = (Word.Raw >> i) And 1 Else Bit = Word.ParityBit
-                AddHalf(Periods, IIf(Bit = 1, SIGNAL_STATE.HIGH, SIGNAL_STATE.LOW), 0.5)
+                ' The parity bit starts a period of its own, so a word's period count does not
+                ' depend on its parity.
+                AddHalf(Periods, IIf(Bit = 1, SIGNAL_STATE.HIGH, SIGNAL_STATE.LOW), 0.5, i >= 0)
                 AddHalf(Periods, IIf(Bit = 1, SIGNAL_STATE.LOW, SIGNAL_STATE.HIGH), 0.5)
             Next
 
@@ -184,8 +186,8 @@ Namespace Traffic.M1553
 #End Region
 
 #Region " Private "
-        Private Shared Sub AddHalf(ByVal Periods As PeriodCollection, ByVal State As SIGNAL_STATE, ByVal Length As Double)
-            If Periods.Count > 0 AndAlso Periods(Periods.Count - 1).Value = State Then
+        Private Shared Sub AddHalf(ByVal Periods As PeriodCollection, ByVal State As SIGNAL_STATE, ByVal Length As Double, Optional ByVal Merge As Boolean = True)
+            If Merge AndAlso Periods.Count > 0 AndAlso Periods(Periods.Count - 1).Value = State Then
                 Periods(Periods.Count - 1).Length += Length
             Else
                 Periods.Add(State, Length)
