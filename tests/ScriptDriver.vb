@@ -40,10 +40,13 @@ Friend Module ScriptDriver
         WaitForGenerator(Form)
     End Sub
 
+    ''' <summary>
+    ''' Messages wait until the generator thread is done: it invalidates the preview from its own
+    ''' thread, which races a paint on this one.
+    ''' </summary>
     Friend Sub WaitForGenerator(ByVal Form As Script)
         Dim Thread As Thread = Field(Form, "_GenBitStreamThread")
         Do While CBool(Field(Form, "_ProcessGen")) OrElse (Thread IsNot Nothing AndAlso Thread.IsAlive)
-            Application.DoEvents()
             Threading.Thread.Sleep(5)
         Loop
         Application.DoEvents()
