@@ -133,15 +133,13 @@ Namespace REMOTE
 
         ''' <summary>
         ''' Sends the same bytes to every connected client. A client whose send fails disconnects
-        ''' itself, so walking backwards keeps the remaining indices valid.
+        ''' itself and leaves _Clients, as does one that hangs up meanwhile, so a copy is walked.
         ''' </summary>
         Public Sub Write(ByRef Buffer() As Byte, ByVal ByteCount As Long)
             If Not _Running Then Exit Sub
-            Dim o As Integer
-            For o = _Clients.Count - 1 To 0 Step -1
-                Dim aClient As NetClient = _Clients(o)
+            For Each aClient As NetClient In _Clients.ToArray
                 aClient.Write(Buffer, ByteCount)
-            Next o
+            Next
         End Sub
 
         Public Overrides Function ToString() As String
