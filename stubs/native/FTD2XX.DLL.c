@@ -6,7 +6,8 @@
  *                   SERIAL.out  collects what FT_Write sends;
  *                   SERIAL.in   bytes a user appends here become readable after FT_OpenEx.
  * When bytes arrive it sets the event given to FT_SetEventNotification, through the Mono runtime
- * that loaded it, which must run with MONO_THREADS_SUSPEND=preemptive. EEPROM data is kept per device while the process runs; other calls succeed.
+ * that loaded it, which must run with MONO_THREADS_SUSPEND=preemptive. EEPROM data is kept per
+ * device while the process runs; other calls succeed.
  */
 #define _GNU_SOURCE
 #include <stdio.h>

@@ -201,7 +201,8 @@ Namespace Commands
                         Case Else
                             Return 18
                     End Select
-                    ' ReadElementContentAsString has already moved the reader past the element it read.
+                    ' ReadElementContentAsString has already moved the reader past the element it
+                    ' read.
                     If Consumed Then Consumed = False Else .Read()
                 Loop
 
