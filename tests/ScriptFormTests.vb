@@ -137,6 +137,16 @@ Public Class ScriptFormTests
     End Sub
 
     <Fact>
+    Public Sub CtrlAOnTheEmptyLastLineSelectsTheWholeScript()
+        Using Form As Script = OpenScript()
+            Form.txtScript.Text = "dw 1" & vbCrLf & "dw 2" & vbCrLf
+            Form.txtScript.Select(Form.txtScript.TextLength, 0)
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.txtScript, New Object() {New KeyEventArgs(Keys.Control Or Keys.A)})
+            Assert.Equal(Form.txtScript.Text, Form.txtScript.SelectedText)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnOpenedScriptHasNothingToSave()
         Using Form As Script = OpenScript(TestFiles.Write("unchanged.txt", BcToRt))
             Assert.False(CBool(Field(Form, "_ScriptChanged")))
