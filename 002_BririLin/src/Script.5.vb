@@ -510,7 +510,8 @@ Partial Public Class Script
     Private Sub txtScript_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtScript.KeyDown
 
         If e.KeyCode = Keys.A And e.Control Then
-            ' Under Mono, SelectAll from an empty selection on the empty last line selects nothing, so it starts from the top.
+            ' Under Mono, SelectAll from an empty selection on the empty last line selects nothing,
+            ' so the selection starts from the top.
             txtScript.Select(0, 0)
             txtScript.SelectAll()
             ' The key goes no further, so the text box does not move the caret afterwards.
