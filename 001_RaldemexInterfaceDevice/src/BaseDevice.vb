@@ -428,12 +428,12 @@ Imports Raldemex.[Interface].Device.REMOTE
         ' that LogPacketData uses.
         If _LogMode = DEV_LOG_MODE.NONE Or _LogMode = DEV_LOG_MODE.RAW_READ Or _LogMode = DEV_LOG_MODE.RAW_READ_WRITE Or _LogMode = DEV_LOG_MODE.RAW_WRITE Then Return 9
 
-        If _FS(Direction) Is Nothing Then
+        If _SW(Direction) Is Nothing Then
             Try
                 ' FileMode.Create truncates any existing file. The stream and writer are
                 ' shared with LogPacketData, so free text and packet lines go into the same
-                ' file.
-                _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
+                ' file. A file that raw logging opened gets its writer here.
+                If _FS(Direction) Is Nothing Then _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
                 _SW(Direction) = New StreamWriter(_FS(Direction))
             Catch ex As Exception
                 OnDeviceError(6, "Cannot Create Log File")
@@ -690,7 +690,7 @@ Imports Raldemex.[Interface].Device.REMOTE
             If Not .GetAttribute("logtimestamp") Is Nothing Then _LogTimeStamp = .GetAttribute("logtimestamp")
             If Not .GetAttribute("rxport") Is Nothing And Not TypeOf Me Is REMOTE.Device Then _RxNetServer.Port = .GetAttribute("rxport")
             If Not .GetAttribute("txport") Is Nothing And Not TypeOf Me Is REMOTE.Device Then _TxNetServer.Port = .GetAttribute("txport")
-            If Not .GetAttribute("netstart") Is Nothing Then
+            If Not .GetAttribute("netstart") Is Nothing And Not TypeOf Me Is REMOTE.Device Then
                 _RxNetServer.Running = .GetAttribute("netstart")
                 _TxNetServer.Running = .GetAttribute("netstart")
             End If
@@ -705,11 +705,11 @@ Imports Raldemex.[Interface].Device.REMOTE
 
 #Region "Private"
     Private Sub LogRawData(ByVal Direction As DIRECTION, ByRef Buffer() As Byte, ByVal ByteCount As Integer)
-        ' Raw modes write the bytes unchanged, with no timestamps or line breaks.
-        If _LogMode = DEV_LOG_MODE.RAW_READ Or _
+        ' Raw modes write the bytes unchanged, with no timestamps or line breaks, in the
+        ' directions that the mode names.
+        If _LogMode = DEV_LOG_MODE.RAW_READ And Direction = DIRECTION.READ Or _
             _LogMode = DEV_LOG_MODE.RAW_READ_WRITE Or _
-            _LogMode = DEV_LOG_MODE.RAW_WRITE Or _
-            _LogMode = DEV_LOG_MODE.RAW_READ_WRITE Then
+            _LogMode = DEV_LOG_MODE.RAW_WRITE And Direction = DIRECTION.WRITE Then
 
             If _FS(Direction) Is Nothing Then
                 Try
@@ -728,13 +728,14 @@ Imports Raldemex.[Interface].Device.REMOTE
     Private Sub LogPacketData(ByVal Direction As DIRECTION, ByVal Packet As Packet, ByVal Count As Integer)
         Dim Str As String = ""
 
-        If _LogMode = DEV_LOG_MODE.PACKET_READ Or _
+        If _LogMode = DEV_LOG_MODE.PACKET_READ And Direction = DIRECTION.READ Or _
             _LogMode = DEV_LOG_MODE.PACKET_READ_WRITE Or _
-            _LogMode = DEV_LOG_MODE.PACKET_WRITE Then
+            _LogMode = DEV_LOG_MODE.PACKET_WRITE And Direction = DIRECTION.WRITE Then
 
-            If _FS(Direction) Is Nothing Then
+            ' A file that raw logging opened has no writer yet, so one is made on it.
+            If _SW(Direction) Is Nothing Then
                 Try
-                    _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
+                    If _FS(Direction) Is Nothing Then _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
                     _SW(Direction) = New StreamWriter(_FS(Direction))
                 Catch ex As Exception
                     OnDeviceError(6, "Cannot Create Log File")

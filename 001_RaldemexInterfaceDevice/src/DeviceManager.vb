@@ -323,7 +323,7 @@ Imports Raldemex.[Interface].Device.REMOTE
 
                .Read()
                'for each element until we find 'devicemanager'
-               Do While Not .LocalName.ToLower = "devicemanager"
+               Do While Not .LocalName.ToLower = "devicemanager" And Not .EOF
                    Select Case .LocalName.ToLower
                        Case "devicegroup"
                            'valid device group element has been found.
@@ -506,6 +506,8 @@ Imports Raldemex.[Interface].Device.REMOTE
                    End Select
 
                    ' An inline manager read out whole has already moved the reader past its element.
+                   ' A reader opened on a referenced file is closed once it has been read.
+                   If Not xmlrdNew Is Nothing And Not xmlrdNew Is xmlrd Then xmlrdNew.Close()
                    If xmlrdNew Is xmlrd Then xmlrdNew = Nothing Else .Read()
                Loop
            End With

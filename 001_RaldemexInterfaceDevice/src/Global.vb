@@ -4,18 +4,21 @@ Module [Global]
     Friend Function BytesToInt(ByRef Bytes() As Byte, ByVal Length As Integer, Optional ByVal Start As Integer = 0) As Integer
         Dim DataPointer As IntPtr
         Dim Int As Int32
-        Dim Data As GCHandle = GCHandle.Alloc(Int, GCHandleType.Pinned)
-
-        DataPointer = Data.AddrOfPinnedObject() ' Get Point to Allocated Memory
-
         ' More than four bytes cannot fit an Int32, so -1 is returned.
         If Length > 4 Then Return -1
 
-        'I don't know why, but I have to reverse the array before copy, and I don't have it backwards (ie: start=0 is start)
-        Array.Reverse(Bytes)
+        Dim Data As GCHandle = GCHandle.Alloc(Int, GCHandleType.Pinned)
+        Dim Reversed(Length - 1) As Byte
+
+        DataPointer = Data.AddrOfPinnedObject() ' Get Point to Allocated Memory
+
+        'The bytes come most significant first, so a copy of them is reversed for the
+        'little-endian Int32, and the caller's array is left as it is
+        Array.Copy(Bytes, Start, Reversed, 0, Length)
+        Array.Reverse(Reversed)
 
         'Copy the data from the managed object to umanaged object
-        Marshal.Copy(Bytes, Start, DataPointer, Length)
+        Marshal.Copy(Reversed, 0, DataPointer, Length)
 
         Int = Marshal.ReadInt32(DataPointer)
 
@@ -38,7 +41,7 @@ Module [Global]
         Marshal.Copy(New Integer() {Int}, 0, DataPointer, 1)
 
         For Index = 3 To 0 Step -1
-            Bytes(Index) = Marshal.ReadByte(New System.IntPtr(DataPointer.ToInt32 + Index))
+            Bytes(Index) = Marshal.ReadByte(DataPointer, Index)
         Next
 
         'Release the Handle, because we are Good Citizens !!!
@@ -154,6 +157,7 @@ Module [Global]
                 Return XmlRd
 
             Catch ex As Exception
+                If Not FS Is Nothing Then FS.Close()
                 Return Nothing
             End Try
         Else

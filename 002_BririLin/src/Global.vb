@@ -80,27 +80,29 @@ Module [Global]
         CmdLine = " " & Command() & " "
         If InStr(CmdLine, " -r ") > 0 Then
             AutoRun = True
-            CmdLine = CmdLine.Replace("-r", "")
+            CmdLine = CmdLine.Replace(" -r ", " ")
         End If
         If InStr(CmdLine, " -h ") > 0 Then
             AutoHide = True
-            CmdLine = CmdLine.Replace("-h", "")
+            CmdLine = CmdLine.Replace(" -h ", " ")
         End If
         If InStr(CmdLine, " -c ") > 0 Then
             AutoClose = True
-            CmdLine = CmdLine.Replace("-c", "")
+            CmdLine = CmdLine.Replace(" -c ", " ")
         End If
         If InStr(CmdLine, " -x ") > 0 Then
             KillApp = True
-            CmdLine = CmdLine.Replace("-x", "")
+            CmdLine = CmdLine.Replace(" -x ", " ")
         End If
         If InStr(CmdLine, " -d ") > 0 Then
             Index1 = InStr(CmdLine, " -d ")
             ' The device name runs from after " -d " to the next space, e.g. " -d A1 s " gives
             ' "A1".
             PreferredDevice = Mid$(CmdLine, Index1 + 4, InStr(Index1 + 5, CmdLine, " ") - Index1 - 4)
-            CmdLine = CmdLine.Replace("-d", "")
-            CmdLine = CmdLine.Replace(PreferredDevice, "")
+            ' Only the switch and the name that follows it are taken out, so a script path that
+            ' holds the same text keeps it.
+            CmdLine = CmdLine.Replace(" -d ", " ")
+            CmdLine = CmdLine.Remove(Index1, PreferredDevice.Length)
         End If
 
         CmdLine = CmdLine.Replace("""", "")

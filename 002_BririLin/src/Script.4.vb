@@ -483,7 +483,7 @@ Partial Public Class Script
         '
         Me.mnuTrafficRestart.Enabled = False
         Me.mnuTrafficRestart.Index = 3
-        Me.mnuTrafficRestart.Shortcut = System.Windows.Forms.Shortcut.F6
+        Me.mnuTrafficRestart.Shortcut = System.Windows.Forms.Shortcut.CtrlShiftF5
         Me.mnuTrafficRestart.Text = "Restart"
         '
         'MenuItem16

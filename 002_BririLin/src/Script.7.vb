@@ -25,8 +25,6 @@ Partial Public Class Script
         Dim WordParity As PARITY
         Dim Pos As Double
 
-        CurrentBus = CType(0, M1553.BUS)
-
         Dim V As Double
         Dim Values() As String
 
@@ -44,6 +42,7 @@ RestartGen:
         ItmProtocol = 0
         ErrorCount = 0
         InvalidCommandCount = 0
+        CurrentBus = CType(0, M1553.BUS)
         LineNumber = GetTextBoxCurrentLine(txtScript) - 1
 
         ' The generator is emptied and its length zeroed so that a rebuild starts from nothing.
@@ -625,6 +624,7 @@ Exception:
         Dim p As Period
 
         If _TG.Streams(0).Position = _TG.Streams(1).Position Then
+            _TGLength = _TG.Streams(0).Position
             Return
         End If
 

@@ -191,6 +191,8 @@ CannotSave:
             ' Check that there is valid traffic
             If _TGLength = 0 Then
                 MsgBox("There is no valid traffic to download!", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "Cannot Download Traffic")
+                _Loading = LOADING_OBJECT.NONE
+                picBus.Invalidate()
                 Return False
             End If
 
@@ -232,7 +234,8 @@ CannotSave:
                 ' In full-duplex mode only stream 0 is encoded, at a 0.02083 step. bytTraffic(1)
                 ' stays Nothing.
                 bytTraffic(0) = _TG.Streams(0).GetStateArray(0.02083)
-                If bytTraffic(0).Length Mod 4 <> 0 Then ReDim Preserve bytTraffic(0)(bytTraffic(0).Length + (bytTraffic(0).Length Mod 4) - 1)
+                ' The array grows to the next multiple of four, for example from 7 to 8.
+                If bytTraffic(0).Length Mod 4 <> 0 Then ReDim Preserve bytTraffic(0)(bytTraffic(0).Length + (4 - bytTraffic(0).Length Mod 4) - 1)
             Else
                 bytTraffic(0) = _TG.Streams(0).GetStateArray(0.5)
                 bytTraffic(1) = _TG.Streams(1).GetStateArray(0.5)

@@ -634,9 +634,11 @@ Partial Public Class Script
 
         'work out the time range that we are handling here
         If _Time > picBus.Width / 2 / _ScaleX Then
-            ' Start only moves once _Time passes the half-width. Nearer zero it keeps its previous
-            ' value, so _Time 60 keeps the old start while the end becomes 160.
+            ' Start only moves once _Time passes the half-width. Nearer zero it is 0, so _Time 60
+            ' gives 0 to 160.
             _WindowStartTime = _Time - ((picBus.Width / 2) / _ScaleX)
+        Else
+            _WindowStartTime = 0
         End If
         _WindowEndTime = _Time + ((picBus.Width / 2) / _ScaleX)
 
@@ -670,7 +672,7 @@ Partial Public Class Script
                 'we expect the first item in the message to be kill
                 'whilst the second will be the target.
                 'if the target is the name then KILL!
-                If KillMessage(0) = "x" And KillMessage(1) = GetSelectedDevice.Serial Then
+                If KillMessage(0) = "x" AndAlso GetSelectedDevice() IsNot Nothing AndAlso KillMessage(1) = GetSelectedDevice.Serial Then
                     [Global].AutoClose = True
                     Close()
                 End If

@@ -297,6 +297,7 @@ Public Class Word
     End Sub
 
     Private Sub picOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles picOK.Click
+        DialogResult = Windows.Forms.DialogResult.OK
         Close()
     End Sub
 
@@ -427,13 +428,20 @@ Retry:
             nextIndex = i - 1
         End If
 
+Retry:
         For i = nextIndex To 1 Step -1
             'If(Periods(N_MOVE).N or TAG).isTransition DO"
             t = _Periods.Periods(i).Tag
+            ' Skips transitions into LOW. Searching past the start starts again from the end.
             If t.Path Is Nothing Then Continue For
             If t.Value = SIGNAL_STATE.LOW Then Continue For
             Exit For
         Next
+
+        If t.Value = SIGNAL_STATE.LOW Then
+            nextIndex = _Periods.Count - 1
+            GoTo Retry
+        End If
 
         t.Selected = True
         picWord.Invalidate()
@@ -452,6 +460,9 @@ Retry:
             'If ((Periods(A-1).N or LENGTH)-O or LENGTH < 20ns) or ((Periods(A).N or LENGTH)+O or LENGTH < 20ns)
             If _Periods.Periods(i - 1).Length - Offset < 0.02 Or _Periods.Periods(i).Length + Offset < 0.02 Then Exit Sub
             _Periods.Periods(i - 1).Length = _Periods.Periods(i - 1).Length - Offset
+        ElseIf _Periods.Periods(i).Length + Offset < 0.02 Then
+            ' A period is never made shorter than 20 ns.
+            Exit Sub
         End If
 
         _Periods.Periods(i).Length = _Periods.Periods(i).Length + Offset

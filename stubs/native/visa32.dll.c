@@ -4,7 +4,8 @@
  *   VISA_RESOURCES  the instruments it lists, as resource strings separated by commas, e.g.
  *                   "GPIB0::12::INSTR,TCPIP0::127.0.0.1::inst0::INSTR"; read at each search and open.
  * An instrument answers "*IDN?" with an identification naming its resource, and any other line with
- * the last line written to it.
+ * the last line written to it. A read shorter than the answer gets its first bytes and the
+ * count-reached status (VI_SUCCESS_MAX_CNT).
  */
 #define _GNU_SOURCE
 #include <stdio.h>
@@ -16,6 +17,7 @@
 #define VI_ERROR_RSRC_NFOUND ((int)0xBFFF0011)
 #define VI_ERROR_INV_OBJECT ((int)0xBFFF000E)
 #define VI_ERROR_TMO ((int)0xBFFF0015)
+#define VI_SUCCESS_MAX_CNT 0x3FFF0006  /* the count was read before the end of the answer */
 #define MAX_RESOURCES 16
 #define FIRST_VI 100
 #define DESCRIPTION_SIZE 1024         /* the buffer the library hands in, which it reads whole */
@@ -144,5 +146,5 @@ int viRead(int vi, char *buffer, int length, int *done)
     written[i] = 0;
     *done = (int)strlen(answer) < length ? (int)strlen(answer) : length;
     memcpy(buffer, answer, *done);
-    return 0;
+    return *done < (int)strlen(answer) ? VI_SUCCESS_MAX_CNT : 0;
 }

@@ -60,18 +60,17 @@ Namespace Commands
         End Sub
 
         ''' <summary>
-        ''' Runs the command without parameters. The Execute result is not returned, so this always
-        ''' yields 0.
+        ''' Runs the command without parameters and returns its Execute result.
         ''' </summary>
         Private Function IWrite() As Integer Implements Packets.IWritable.Write
-            Execute(Nothing)
+            Return Execute(Nothing)
         End Function
 
         ''' <summary>
         ''' ParameterData is not passed on. The command runs without parameters, as in IWrite.
         ''' </summary>
         Private Function IWriteData(ByVal ParameterData() As Byte) As Integer Implements Packets.IWritable.Write
-            Execute(Nothing)
+            Return Execute(Nothing)
         End Function
 
 #End Region

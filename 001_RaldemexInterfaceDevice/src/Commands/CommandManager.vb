@@ -171,7 +171,8 @@ Namespace Commands
                 Dim Command, Category, Description As String
                 Dim Consumed As Boolean
                 .Read()
-                Do While (.LocalName.ToLower() <> "commandmanager")
+                ' A self-closing root leaves the reader at the end of the file.
+                Do While (.LocalName.ToLower() <> "commandmanager") And Not .EOF
                     Select Case .LocalName.ToLower
                         Case "command"
                             ' The name becomes a function name and a Case label in generated
@@ -229,7 +230,9 @@ Fail:
         ''' names _DeviceManager and _Params.
         ''' </summary>
         Private Function GetCommandSource() As String
-            Dim src As String = New StreamReader(Assembly.GetExecutingAssembly.GetManifestResourceStream("Raldemex.Interface.Device.FactoryTemplate.txt")).ReadToEnd()
+            Dim Template As New StreamReader(Assembly.GetExecutingAssembly.GetManifestResourceStream("Raldemex.Interface.Device.FactoryTemplate.txt"))
+            Dim src As String = Template.ReadToEnd()
+            Template.Close()
             Dim executeSrc As String = ""
             Dim commandsSrc As String = ""
 

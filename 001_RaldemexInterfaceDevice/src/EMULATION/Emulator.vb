@@ -113,7 +113,8 @@ Namespace EMULATION
                 If Not .GetAttribute("enabled") Is Nothing Then _Enabled = CType(.GetAttribute("enabled"), Boolean)
                 .Read()
 
-                Do While (.LocalName.ToLower <> "emulator")
+                ' A self-closing root leaves the reader at the end of the file.
+                Do While (.LocalName.ToLower <> "emulator") And Not .EOF
                     Select Case .LocalName.ToLower
                         Case "monitor"
                             ' Empty <monitor/> elements and end tags carry no responses and are
@@ -156,7 +157,10 @@ Namespace EMULATION
                                         .Read()
                                     Loop
                                 Else
+                                    ' ReadOuterXml leaves the reader on the next node, which the
+                                    ' loop then reads as it is.
                                     .ReadOuterXml()
+                                    Continue Do
                                 End If
                             End If
                         Case ""

@@ -213,6 +213,8 @@ Namespace FTD2XX
                 Return _ReadMonitor
             End Get
             Set(ByVal value As Boolean)
+                ' A read monitor already running is kept, so only one thread reads.
+                If value = True And _ReadMonitor And pStatus = DEV_STATUS.OPEN Then Return
                 _ReadMonitor = value
                 If value = True Then
                     ' While the device is closed, Open starts the thread.

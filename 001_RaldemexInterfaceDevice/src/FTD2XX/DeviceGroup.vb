@@ -101,12 +101,13 @@ Namespace FTD2XX
 
             For i = 0 To iNumDevices - 1
                 ' "Unknown" is 7 characters and 249 spaces bring the buffer to 256. If the driver
-                ' writes nothing, the device keeps the serial "Unknown".
+                ' writes nothing, the device keeps the serial "Unknown"; a serial it writes ends at
+                ' its null, after which the rest of the buffer is left over.
                 sSerial = "Unknown" & Space(249)
                 sDescription = Space(256)
                 iResult = API.FT_ListDevices(i, sSerial, &H40000001)
                 iResult = API.FT_ListDevices(i, sDescription, &H40000002)
-                sSerial = sSerial.Replace(vbNullChar, "").Trim
+                sSerial = sSerial.Split(vbNullChar)(0).Trim
                 sDescription = sDescription.Replace(vbNullChar, "").Trim
                 dev = New Device(Me, sSerial, sDescription)
                 OnDevice_Added(dev)

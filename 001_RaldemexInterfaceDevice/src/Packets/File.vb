@@ -108,7 +108,7 @@ Namespace Packets
             If FileInfo.Exists = False Then Return 8
             ' From here any runtime error jumps to L0, which closes whatever was opened.
             On Error GoTo L0
-            Dim FileStream As New FileStream(_Name, FileMode.Open)
+            Dim FileStream As New FileStream(_Name, FileMode.Open, FileAccess.Read)
             Dim BinaryReader As New BinaryReader(FileStream)
             Dim Ret As Integer
             If Not _Device Is Nothing Then _Device.OnPlaybackStarted()

@@ -241,7 +241,8 @@ Namespace Packets
                     ' The loop stops at the first node named packetcol, whether a start or an end
                     ' tag.
                     While .LocalName.ToLower <> "packetcol"
-                        Select Case .LocalName.ToLower
+                        ' End tags, such as that of an item written with one, are passed over.
+                        Select Case If(.NodeType = XmlNodeType.EndElement, "", .LocalName.ToLower)
                             Case "item"
                                 If Not .GetAttribute("waitbefore") Is Nothing Then
                                     WaitBefore = CInt(.GetAttribute("waitbefore"))

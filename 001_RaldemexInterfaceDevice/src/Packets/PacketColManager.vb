@@ -126,8 +126,8 @@ Namespace Packets
 
 				.Read()
 				' The loop ends at the closing root tag, which has the same local name as the
-				' root.
-				Do Until .LocalName.ToLower = "packetcolmanager"
+				' root, or at the end of the file after a self-closing root.
+				Do Until .LocalName.ToLower = "packetcolmanager" Or .EOF
 					Element = .LocalName.ToLower
 					Select Case Element
 						Case "packetcol"

@@ -313,7 +313,8 @@ L0:
 						_DefinitionType = CByte(.GetAttribute("definitiontype"))
 
 				.Read()
-				Do Until .LocalName.ToLower = "packetdefmanager"
+				' A self-closing root leaves the reader at the end of the file.
+				Do Until .LocalName.ToLower = "packetdefmanager" Or .EOF
 					Element = .LocalName.ToLower
 					Select Case Element
 						Case "packetdef"

@@ -201,7 +201,7 @@ Partial Public Class Device
         If Me.CheckNetClient Then
             Try
                 ' The Rx client also serves reads, so it carries traffic in both directions.
-                Me._RxClient.Read(Buffer, BytesToRead)
+                Me._RxClient.Read(Buffer, BytesToRead, BytesRead)
             Catch ex As Exception
                 Return DEVICE_ERROR.DATA_RECEIVE_ERROR
             End Try

@@ -19,13 +19,14 @@ Namespace REMOTE
             Public Socket As Socket = Nothing
             ''' <summary>
             ''' The byte count asked of each BeginReceive. It is set from the constructor argument,
-            ''' while Buffer keeps its declared length.
+            ''' and Buffer is sized to hold it.
             ''' </summary>
             Public BufferSize As Integer
             Public Buffer(256) As Byte
 
             Sub New(Optional ByVal Size As Integer = 256)
                 BufferSize = Size
+                ReDim Buffer(Size)
             End Sub
         End Class
 #End Region
@@ -128,6 +129,8 @@ Namespace REMOTE
 
         Public Sub Disconnect()
             If _Socket Is Nothing Then Exit Sub
+            ' The receive thread ends too; the receive it left pending fails on the closed socket.
+            _Client_Stop.Set()
             _Socket.Close()
             ' A closed socket cannot be reused, so a new one is made and Connect can be called
             ' again. OnDisconnected is raised each time while a socket exists.
@@ -150,13 +153,13 @@ Namespace REMOTE
             End Try
         End Sub
 
-        Public Overloads Sub Read(ByRef Buffer() As Byte, ByVal BytesToRead As Integer)
+        Public Overloads Sub Read(ByRef Buffer() As Byte, ByVal BytesToRead As Integer, Optional ByRef BytesRead As Integer = 0)
             If Not Connected Then Exit Sub
 
             ' A buffer is made only when none is given, sized to BytesToRead.
             If Buffer Is Nothing Then ReDim Buffer(0 To BytesToRead - 1)
             Try
-                _Socket.Receive(Buffer, BytesToRead, SocketFlags.None)
+                BytesRead = _Socket.Receive(Buffer, BytesToRead, SocketFlags.None)
             Catch ex As Exception
                 Me.Disconnect()
             End Try
@@ -233,13 +236,14 @@ Namespace REMOTE
                 BytesRead = State.Socket.EndReceive(ar)
             Catch ex As Exception
                 ' A failed EndReceive means the connection is gone. The thread is stopped and the
-                ' client disconnects.
-                Me.StopClientThread()
+                ' client disconnects, unless a disconnect is under way or done, after which the
+                ' client may hold a new socket.
+                If State.Socket Is _Socket And Not _Client_Stop.WaitOne(0) Then Me.StopClientThread()
                 Exit Sub
             End Try
             ' Zero bytes means the other side has closed the connection, as a failed EndReceive.
             If BytesRead = 0 Then
-                Me.StopClientThread()
+                If State.Socket Is _Socket And Not _Client_Stop.WaitOne(0) Then Me.StopClientThread()
                 Exit Sub
             End If
             If BytesRead > 0 Then
@@ -273,6 +277,9 @@ Namespace REMOTE
 
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
             StopClientThread()
+            ' Disconnect leaves a fresh socket for a later Connect, which a disposed client never
+            ' makes.
+            _Socket.Close()
         End Sub
 #End Region
 

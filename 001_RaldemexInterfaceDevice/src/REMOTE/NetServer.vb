@@ -104,8 +104,10 @@ Namespace REMOTE
             End Try
 
 
-            Me.StartServerThread()
+            ' Set before the first accept is posted, as a connection already queued completes it
+            ' at once.
             _Running = True
+            Me.StartServerThread()
             _Device.OnNetServerStarted()
 
             Return True
@@ -205,6 +207,8 @@ Namespace REMOTE
 
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
             Me.Stop()
+            ' A server never started still holds its listening socket.
+            _Server.Close()
         End Sub
 #End Region
 

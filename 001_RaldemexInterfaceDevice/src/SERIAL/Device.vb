@@ -317,9 +317,9 @@ Partial Public Class Device
                     ' Written after BuildCommDCB so the enum value is the one applied; the codes
                     ' match Win32.
                     dcb.Parity = CType(_Parity, Byte)
-                    ' Assigns the whole bit-field word, replacing every flag BuildCommDCB set. 768
-                    ' is &H300, bits 8 and 9, which are fOutX and fInX.
-                    If _UseXonXoff Then dcb.Bits1 = 768% Else dcb.Bits1 = 0
+                    ' Sets or clears only bits 8 and 9 (768 is &H300), which are fOutX and fInX,
+                    ' and keeps every other flag that BuildCommDCB and the port set.
+                    If _UseXonXoff Then dcb.Bits1 = dcb.Bits1 Or 768% Else dcb.Bits1 = dcb.Bits1 And Not 768%
 
                     'set the com state
                     retValue = API.SetCommState(_RS, dcb)
@@ -327,6 +327,9 @@ Partial Public Class Device
                     ' Only the SetCommState result decides success; the earlier return values are
                     ' overwritten unchecked.
                     If retValue = 0 Then
+                        ' The port is let go, so it is not held open and locked.
+                        API.CloseHandle(_RS)
+                        _RS = New IntPtr(0)
                         OnStatusChanged(DEV_STATUS.PROBLEM)
                         OnDeviceError(retValue, "Error Setting Comm State")
                         Return DEVICE_ERROR.OPEN_FAILED
@@ -350,6 +353,8 @@ Partial Public Class Device
                 End If
 
             Catch ex As Exception
+                If _RS.ToInt32 > 0 Then API.CloseHandle(_RS)
+                _RS = New IntPtr(0)
                 OnStatusChanged(DEV_STATUS.PROBLEM)
                 OnDeviceError(DEVICE_ERROR.OPEN_FAILED, "Open Failed")
                 Return DEVICE_ERROR.OPEN_FAILED
@@ -465,9 +470,9 @@ Partial Public Class Device
                     Return DEVICE_ERROR.DATA_SEND_ERROR
                 End If
 
-                ' Nothing is passed for the count, which overlapped I/O allows; the byte count
-                ' comes from GetOverlappedResult instead.
-                Result = API.WriteFile(_RS, Buffer, Buffer.Length, Nothing, _OvlW)
+                ' A write that completes at once sets BytesWritten here; a pending one gets the
+                ' byte count from GetOverlappedResult.
+                Result = API.WriteFile(_RS, Buffer, Buffer.Length, BytesWritten, _OvlW)
 
                 If Result = 0 Then
                     ' Declare sets SetLastError, so this is the WriteFile error. It must be read
@@ -563,6 +568,10 @@ Partial Public Class Device
                                 End If
 
                             Case &H102S 'Time-Out condition found
+                                ' The pending read is aborted and waited for, so that nothing
+                                ' writes to the buffer or the OVERLAPPED once they are released.
+                                API.PurgeComm(_RS, PURGE_COMM_ERRORS.PURGE_RXABORT)
+                                API.GetOverlappedResult(_RS, _OvlR, BytesRead, 1)
                                 Return DEVICE_ERROR.DATA_RECEIVE_TIMEOUT
 
                             Case Else 'Failure

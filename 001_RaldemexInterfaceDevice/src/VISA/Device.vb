@@ -230,7 +230,10 @@ Partial Public Class Device
                     Return MyBase.Open()
 
                 End If
+                System.Runtime.InteropServices.Marshal.FreeCoTaskMem(Buffer)
             End If
+            ' The session opened above is closed again, as Close refuses a device that is not open.
+            API.viClose(Me._Vi)
         End If
 
         ' Reached after any failed step; Result holds the status of the step that failed.
@@ -347,8 +350,10 @@ Partial Public Class Device
         Result = API.viRead(Me._Vi, ReadBuffer, BytesToRead, BytesRead)
 
         ' -1073807339 is the VISA timeout status, so a read that times out still returns the bytes
-        ' that arrived, reported as success.
-        If Not (Result = 0) And Not (Result = -1073807339) Then
+        ' that arrived, reported as success. Positive statuses are successes too, such as a read
+        ' that filled the count before the end of the message.
+        If Result < 0 And Not (Result = -1073807339) Then
+            Marshal.FreeCoTaskMem(ReadBuffer)
             ProcessError(Result, "Error Reading from VI Device")
             Return DEVICE_ERROR.DATA_RECEIVE_ERROR
         Else

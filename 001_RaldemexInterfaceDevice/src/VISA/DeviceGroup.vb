@@ -134,6 +134,8 @@ Public Class DeviceGroup
                     End If
                 Loop
 
+                ' The find list is a VISA object of its own.
+                API.viClose(ListHandle)
             End If
 
             ' Freed once after all matches, on both the found and not-found paths.
@@ -153,12 +155,12 @@ Public Class DeviceGroup
 
     Private Function CheckDriverAvailability() As Boolean
 
-        ' The status of viOpenDefaultRM is ignored. Only an exception, such as a missing VISA
-        ' library, marks the driver unavailable.
+        ' An error status from viOpenDefaultRM, or an exception such as a missing VISA library,
+        ' marks the driver unavailable.
         Try
 
             'Attempt to Open the Default Resource Manager.
-            API.viOpenDefaultRM(Me._Session)
+            If API.viOpenDefaultRM(Me._Session) < 0 Then Return False
 
             ' The session opened here is the one every Device.Open passes to viOpen.
             Return True
@@ -176,6 +178,7 @@ Public Class DeviceGroup
 
 
     Protected Overloads Overrides Sub Disposing()
+        If _DriverAvailable Then API.viClose(Me._Session)
         System.GC.SuppressFinalize(Me)
     End Sub
 
