@@ -18,8 +18,9 @@ Public Class CommandTests
             "Public Shared Function Unit(ByVal Manager As DeviceManager) As IDevice" & vbLf & "Return Manager.GetDevice(""Unit"")" & vbLf & "End Function" & vbLf & _
             "</library><command name=""Open Unit"">" & vbLf & "Return Unit(_DeviceManager).Open()" & vbLf & _
             "</command><command name=""Send"">" & vbLf & "_Params = New String() {Unit(_DeviceManager).Status.ToString}" & vbLf & "Return Unit(_DeviceManager).Write(New Byte() {1, 2})" & vbLf & _
-            "</command></commandmanager>" & _
-            "<packetcolmanager name=""cols""><packetcol name=""run""><item type=""cmd"" name=""Send""/></packetcol></packetcolmanager>" & _
+            "</command><command name=""Fail"">Return 5</command></commandmanager>" & _
+            "<packetcolmanager name=""cols""><packetcol name=""run""><item type=""cmd"" name=""Send""/></packetcol>" & _
+            "<packetcol name=""fail""><item type=""cmd"" name=""Fail""/></packetcol></packetcolmanager>" & _
             "<devicegroup type=""0""><device serial=""000001"" name=""Unit"" packetcol=""cols""/></devicegroup></devicemanager>")))
         Dim Device As IDevice = Manager.GetDevice("Unit")
         AddHandler Device.RawDataWritten, Sub(s, e) Written.Add(BitConverter.ToString(e.Bytes))
@@ -31,6 +32,7 @@ Public Class CommandTests
         Assert.Equal(New String() {"OPEN"}, Results)
         Assert.Equal(0, Device.WritePacketCol("run"))
         Assert.Equal(New String() {"01-02", "01-02"}, Written.ToArray)
+        Assert.Equal(5, Device.WritePacketCol("fail"))
         Assert.Equal(DEV_ERROR.COMMAND_NOT_FOUND, CType(Manager.Execute("Close"), DEV_ERROR))
     End Sub
 

@@ -160,6 +160,18 @@ Public Class DeviceManagerTests
     End Sub
 
     <Fact>
+    Public Sub EmptySelfClosingRootsLoad()
+        Dim Manager As New DeviceManager
+        Dim Device As IDevice = Manager.AddDeviceGroup(DEV_TYPE.EMULATION).AddDevice("000001")
+
+        Assert.Equal(0, Manager.Load(TestFiles.Write("empty.xml", "<devicemanager/>")))
+        Assert.Equal(0, Device.PacketDefManager(DIRECTION.READ).Load(TestFiles.Write("emptydefs.xml", "<packetdefmanager/>")))
+        Assert.Equal(0, Device.PacketColManager.Load(TestFiles.Write("emptycols.xml", "<packetcolmanager/>")))
+        Assert.Equal(0, Manager.CommandManager.Load(TestFiles.Write("emptycommands.xml", "<commandmanager/>")))
+        Assert.Equal(0, Manager.Emulator.Load(TestFiles.Write("emptyemulator.xml", "<emulator/>")))
+    End Sub
+
+    <Fact>
     Public Sub ClearRemovesEveryGroupType()
         Dim Manager As New DeviceManager
         Manager.AddDeviceGroup(DEV_TYPE.EMULATION)
@@ -188,7 +200,9 @@ Public Class DeviceManagerTests
         Dim Device As EMULATION.Device = Manager.AddDeviceGroup(DEV_TYPE.EMULATION).AddDevice("000001")
         Dim Answers As Integer
         Dim File As String = TestFiles.Write("emulated.xml", Defs)
-        Dim Emulator As String = TestFiles.Write("emulator.xml", "<emulator enabled=""true""><monitor devicename=""Unit"" direction=""write"">" & _
+        ' The first monitor names no device here, and is passed over whole.
+        Dim Emulator As String = TestFiles.Write("emulator.xml", "<emulator enabled=""true""><monitor devicename=""Nobody""><response todef=""PING""/></monitor>" & _
+            "<monitor devicename=""Unit"" direction=""write"">" & _
             "<response todef=""PING"" withdef=""PING"" withdata=""0909"" devicename=""Unit""/></monitor></emulator>")
         Device.Name = "Unit"
         Device.PacketDefManager(DIRECTION.READ).Load(File)

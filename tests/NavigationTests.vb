@@ -64,21 +64,24 @@ Public Class NavigationTests
     End Sub
 
     ''' <summary>
-    ''' P6: Enter on the selected word opens the word editor; a transition moved there rewrites the
-    ''' script line, and the regenerated word carries the changed periods.
+    ''' P6: Enter on the selected word opens the word editor; a transition moved there, and a period
+    ''' shortened down to its 20 ns least, rewrite the script line when OK is clicked, and the
+    ''' regenerated word carries the changed periods.
     ''' </summary>
     <Fact>
     Public Sub WordEditorRewritesTheLineAndTheWordIsRegeneratedWithIt()
         Using Form As Script = Open(), Driver As New Timer With {.Interval = 100}
-            Dim Description As String = Nothing
+            Dim Description As String = Nothing, Result As DialogResult
             AddHandler Driver.Tick, Sub(s, e)
                                         For Each Open As Form In Application.OpenForms
                                             If TypeOf Open Is Word Then
                                                 Driver.Stop()
                                                 Description = CType(Open, Word).lblDescription.Text
-                                                For Each Key As Keys In {Keys.Right Or Keys.Control, Keys.Enter}
+                                                For Each Key As Keys In {Keys.Right Or Keys.Control}.Concat(Enumerable.Repeat(Keys.Right Or Keys.Control Or Keys.Shift, 100))
                                                     GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Open, New Object() {New KeyEventArgs(Key)})
                                                 Next
+                                                GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(CType(Open, Word).picOK, New Object() {EventArgs.Empty})
+                                                Result = Open.DialogResult
                                                 Exit For
                                             End If
                                         Next
@@ -88,12 +91,13 @@ Public Class NavigationTests
             Press(Form, Keys.Enter)
 
             Assert.Equal("Data Word ABCD on Bus B (140.000µs to 160.000µs)", Description)
-            Assert.Equal("dw abcd [0L1.52083,1H1.97917]" & vbTab & "; payload", Form.txtScript.Lines(13))
+            Assert.Equal(DialogResult.OK, Result)
+            Assert.Equal("dw abcd [0L1.52083,1H0.02115]" & vbTab & "; payload", Form.txtScript.Lines(13))
             Form.mnuViewRefresh.PerformClick()
             WaitForGenerator(Form)
             Dim Marker As Marker = CType(Field(Form, "_TG"), Raldemex.Interface.Databus.Traffic.M1553.Generator).Streams(1).Markers.GetMarkers(140, 140).Marker(0)
             Assert.Equal(1.52083, Marker.GetPeriods(0).Length, 5)
-            Assert.Equal(1.97917, Marker.GetPeriods(1).Length, 5)
+            Assert.Equal(0.02115, Marker.GetPeriods(1).Length, 5)
             Assert.Equal("No Errors", Form.stbPreview.Panels(2).Text)
         End Using
     End Sub

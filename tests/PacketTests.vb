@@ -93,7 +93,7 @@ Public Class PacketTests
         AddHandler Device.PlaybackStarted, Sub(s, e) Written.Add("started")
         AddHandler Device.PlaybackStopped, Sub(s, e) Written.Add("stopped")
         Assert.Equal(0, Device.PacketColManager.Load(TestFiles.Write("playcols.xml", _
-            "<packetcolmanager><packetcol name=""inner"" parameters=""a;b""><item name=""FIX"" data=""{1}{0}"" waitafter=""5""/></packetcol>" & _
+            "<packetcolmanager><packetcol name=""inner"" parameters=""a;b""><item name=""FIX"" data=""{1}{0}"" waitafter=""5""></item></packetcol>" & _
             "<packetcol name=""outer""><item type=""col"" name=""inner"" data=""0A0B""/><item type=""file"" name=""" & Data & """ chunksize=""3""/></packetcol></packetcolmanager>")))
 
         Assert.Equal(0, Device.WritePacketCol("outer"))
@@ -101,7 +101,11 @@ Public Class PacketTests
         Assert.Equal(New String() {"A5-0B-0A", "started", "A5-01-02", "A5-03", "stopped", "A5-0D-0C"}, Written.ToArray)
         Written.Clear()
 
-        Assert.Equal(0, Device.WriteFile(Data, "VAR"))
+        ' A file that may not be written to still plays.
+        Process.Start("chattr", "+i " & Data).WaitForExit()
+        Dim Played As Integer = Device.WriteFile(Data, "VAR")
+        Process.Start("chattr", "-i " & Data).WaitForExit()
+        Assert.Equal(0, Played)
         Assert.Equal(New String() {"started", "C1-05-A5-01-02-A5-03", "stopped"}, Written.ToArray)
         Assert.Equal(3, Device.WritePacketCol("missing"))
         Assert.Equal(8, Device.WriteFile(Data & ".none", 2))
@@ -117,11 +121,17 @@ Public Class PacketTests
         Device.LogFileNameRead = "l5_rx.log"
         Device.LogFileNameWrite = "l5_tx.log"
 
-        Device.LogMode = DEV_LOG_MODE.RAW_READ_WRITE
+        Device.LogMode = DEV_LOG_MODE.RAW_READ
         Device.RaiseRawDataRecieved(New Byte() {&HA5, 1, 2, &H33, &H34}, 5)
         Assert.Equal(9, Device.LogFileWrite(DIRECTION.READ, "text"))
+        Device.Write(New Byte() {&HA5, 7, 8})
+        ' Packets go on into the file that raw logging opened, and in the read direction alone.
+        Device.LogMode = DEV_LOG_MODE.PACKET_READ
+        Device.RaiseRawDataRecieved(New Byte() {&HA5, 5, 6}, 3)
+        Device.Write(New Byte() {&HA5, 7, 8})
         Device.Close()
-        Assert.Equal(New Byte() {&HA5, 1, 2, &H33, &H34}, IO.File.ReadAllBytes(TestFiles.Folder & "l5_rx.log"))
+        Assert.Equal(New Byte() {&HA5, 1, 2, &H33, &H34}.Concat(Text.Encoding.ASCII.GetBytes("FIX" & vbTab & "05 06" & vbCrLf)), IO.File.ReadAllBytes(TestFiles.Folder & "l5_rx.log"))
+        Assert.False(IO.File.Exists(TestFiles.Folder & "l5_tx.log"))
         Assert.Equal("33 34", IO.File.ReadAllText(TestFiles.Folder & "l5_rx_UNKNOWN.log").Trim)
 
         Device.Open()

@@ -39,7 +39,7 @@ Public Class RemoteTests
         Assert.True(Served.RxNetServer.Running)
 
         Assert.Equal(0, Client.Load(TestFiles.Write("remote.xml", "<devicemanager><devicegroup type=""1""><device serial=""R1"" open=""true""" & _
-            " rxipaddress=""" & Served.RxNetServer.IPAddress & """ rxport=""" & Served.RxNetServer.Port & """" & _
+            " netstart=""true"" rxipaddress=""" & Served.RxNetServer.IPAddress & """ rxport=""" & Served.RxNetServer.Port & """" & _
             " txipaddress=""" & Served.TxNetServer.IPAddress & """ txport=""" & Served.TxNetServer.Port & """/></devicegroup></devicemanager>")))
         Dim Remote As IDevice = Client("R1")
         AddHandler Remote.RawDataReceived, Sub(s, e) Note(Seen, "remote read " & BitConverter.ToString(e.Bytes, 0, e.Count))
@@ -64,6 +64,13 @@ Public Class RemoteTests
         Assert.Equal(2, Seen.FindAll(Function(t) t = "started").Count)
         Assert.Equal(0, Remote.Close())
         Assert.Equal(13, Remote.Write(New Byte() {1}))
+
+        ' Reopened at once, with a receive buffer larger than the default, it reads a long block.
+        CType(Remote, REMOTE.Device).RxNetClient.BufferSize = 1000
+        Assert.Equal(0, Remote.Open())
+        Assert.True(WaitFor(Seen, "connected", 4))
+        Served.RaiseRawDataRecieved(Enumerable.Repeat(CByte(7), 600).ToArray, 600)
+        Assert.True(WaitFor(Seen, "remote read " & BitConverter.ToString(Enumerable.Repeat(CByte(7), 600).ToArray)))
     End Sub
 
     <Fact>
@@ -82,6 +89,9 @@ Public Class RemoteTests
         Next
         Assert.Equal(DEV_STATUS.PROBLEM, Remote.Status)
         Assert.Equal(DEV_ERROR.WRITE_FAILED, CType(Result, DEV_ERROR))
+        ' Each server's client leaves once, also when its pending receive fails afterwards.
+        Threading.Thread.Sleep(200)
+        Assert.Equal(2, Seen.FindAll(Function(t) t = "disconnected").Count)
     End Sub
 
     ''' <summary>

@@ -68,6 +68,14 @@ Friend Module ScriptDriver
     End Sub
 
     ''' <summary>
+    ''' A menu shortcut pressed on the form.
+    ''' </summary>
+    Friend Sub Shortcut(ByVal Form As Script, ByVal Key As Keys)
+        GetType(Form).GetMethod("ProcessCmdKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, New Object() {New Message, Key})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
     ''' A double-click on a script line.
     ''' </summary>
     Friend Sub DoubleClickLine(ByVal Form As Script, ByVal Line As Integer)

@@ -28,6 +28,8 @@ Public Class ScriptFormTests
         Using Form As Script = OpenScript()
             Regenerate(Form, BcToRt & "bus b" & vbCrLf & "cw 3/t/1/1" & vbCrLf & "resp" & vbCrLf & "sw 3/0" & vbCrLf & "dw abcd ; data" & vbCrLf & "set 0.5 hi" & vbCrLf & "gap 10")
             Assert.Equal("No Invalid Commands | No Errors | 0.000µs of 170.500µs", Status(Form))
+            Regenerate(Form, "dw a 1234" & vbCrLf & "dw b 1234")
+            Assert.Equal("0.000µs of 20.000µs", Form.lblTime.Text)
         End Using
     End Sub
 
@@ -125,14 +127,15 @@ Public Class ScriptFormTests
     <Fact>
     Public Sub AnEditDuringGenerationRestartsItFromTheTop()
         Using Form As Script = OpenScript()
-            Form.txtScript.Text = String.Join(vbCrLf, Enumerable.Repeat("dw 1234", 2000))
+            Form.txtScript.Text = "bus b" & vbCrLf & String.Join(vbCrLf, Enumerable.Repeat("dw 1234", 2000))
             Form.mnuViewRefresh.PerformClick()
-            Do Until CBool(Field(Form, "_ProcessGen"))
+            Do Until CType(Field(Form, "_TG"), Generator).Streams(1).Position > 0
                 Threading.Thread.Sleep(1)
             Loop
 
-            Regenerate(Form, "gap 5")
-            Assert.Equal("No Invalid Commands | No Errors | 0.000µs of 5.000µs", Status(Form))
+            Regenerate(Form, "dw 5")
+            Assert.Equal("No Invalid Commands | No Errors | 0.000µs of 20.000µs", Status(Form))
+            Assert.Equal(1, CType(Field(Form, "_TG"), Generator).Streams(0).Markers.Count)
         End Using
     End Sub
 

@@ -55,7 +55,12 @@ Public Class TrafficTests
         Using Form As Script = OpenWithDevice("set a 1 hi" & vbCrLf & "set a 1 lo" & vbCrLf & "gap 2")
             Form.mnuTrafficCompress.PerformClick()
             Form.mnuTrafficStart.PerformClick()
-            Form.mnuTrafficRestart.PerformClick()
+            Shortcut(Form, Keys.Control Or Keys.Shift Or Keys.F5)
+            ' While the traffic runs, F6 still refreshes the view.
+            Form.txtScript.Text = "gap 7"
+            Shortcut(Form, Keys.F6)
+            WaitForGenerator(Form)
+            Assert.Equal("0.000µs of 7.000µs", Form.lblTime.Text)
             Form.mnuTrafficStop.PerformClick()
             Dim Started() As Byte = {3, &HD8, &H52, 0, 5, 4, &H44, &H88, 0, 0, &H52, 0, 0, 5, 0, 1, 0, 9, &HFF, &HF0, 0, 1, 5}
             Assert.Equal(Started.Concat({CByte(5)}).Concat(Started).Concat({CByte(5)}).ToArray, IO.File.ReadAllBytes(Output))
@@ -70,6 +75,12 @@ Public Class TrafficTests
             Dim Bytes() As Byte = IO.File.ReadAllBytes(Output)
             Assert.Equal(New Byte() {3, &HD8, &H52, 0, 5, 13, &H55, &H55, &H55, 0}, Bytes.Take(10).ToArray)
             Assert.Equal(New Byte() {&H52, 0, 0, 5, 0, 1, 0, 18, &HFF, &HF0, 0, 3, 5}, Bytes.Skip(19).ToArray)
+
+            ' The running traffic stops first (5); then 51 steps of 0.02083 µs make 13 bytes of four.
+            Regenerate(Form, "set a 0.25 hi" & vbCrLf & "gap 0.8")
+            IO.File.WriteAllBytes(Output, New Byte() {})
+            Form.mnuTrafficStart.PerformClick()
+            Assert.Equal(New Byte() {5, 3, &HD8, &H52, 0, 5, 13}, IO.File.ReadAllBytes(Output).Take(7).ToArray)
         End Using
     End Sub
 
@@ -93,6 +104,29 @@ Public Class TrafficTests
         [Global].AutoClose = False
         Assert.False(TimedOut)
         Assert.Equal(New Byte() {&HF0, 0, 0}, IO.File.ReadAllBytes(Output))
+    End Sub
+
+    ''' <summary>
+    ''' With no device selected, a message naming one is let go, and a plain "x" still closes.
+    ''' </summary>
+    <Fact>
+    Public Sub KillMessageForADeviceWithNoneSelectedIsIgnored()
+        Using Form As Script = NewScript(), Guard As New Timer With {.Interval = 5000}
+            AddHandler Guard.Tick, Sub(s, e) Form.Close()
+            Guard.Start()
+            AddHandler Form.Shown, Sub(s, e)
+                                       For Each Item As MenuItem In Form.mnuFileDevice.MenuItems
+                                           Item.Checked = False
+                                       Next
+                                       For Each C As Char In "x FT0001" & vbLf & "x" & vbLf
+                                           PostMessage(Form.Handle.ToInt32, &H400, 0, AscW(C))
+                                       Next
+                                   End Sub
+            Form.ShowDialog()
+            Guard.Stop()
+        End Using
+        Assert.True([Global].AutoClose)
+        [Global].AutoClose = False
     End Sub
 
 End Class
