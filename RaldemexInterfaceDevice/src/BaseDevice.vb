@@ -367,8 +367,8 @@ Imports Raldemex.[Interface].Device.REMOTE
         Dim Buffer() As Byte
 
         Def = GetPacketDef(Name)
-        ' Returns 7 when neither the read nor the write definitions have this name.
-        If Def Is Nothing Then Return 7
+        ' Neither the read nor the write definitions have this name.
+        If Def Is Nothing Then Return DEV_ERROR.PACKET_NAME_NOT_FOUND
 
         ' The buffer is header, then data, then an optional terminator. For example, a 2-byte
         ' header and 3 data bytes give 5 bytes, or 6 bytes when the definition is TERMINATED.
@@ -404,8 +404,8 @@ Imports Raldemex.[Interface].Device.REMOTE
         Dim Col As PacketCol
 
         Col = _PacketColManager(Name)
-        ' Returns 3 when no collection has this name.
-        If Col Is Nothing Then Return 3
+        ' No collection has this name.
+        If Col Is Nothing Then Return DEV_ERROR.OBJECT_NOT_IN_COLLECTION
 
         WritePacketCol = Col.Write(ParameterData)
     End Function
@@ -424,9 +424,9 @@ Imports Raldemex.[Interface].Device.REMOTE
 
 #Region "Logging"
     Public Function LogFileWrite(ByVal Direction As DIRECTION, ByVal Text As String) As Integer Implements IDevice.LogFileWrite
-        ' Returns 9 unless a packet log mode is active. Text is only written in the same modes
+        ' Returns CANNOT_WRITE_TO_FILE unless a packet log mode is active. Text is only written in the same modes
         ' that LogPacketData uses.
-        If _LogMode = DEV_LOG_MODE.NONE Or _LogMode = DEV_LOG_MODE.RAW_READ Or _LogMode = DEV_LOG_MODE.RAW_READ_WRITE Or _LogMode = DEV_LOG_MODE.RAW_WRITE Then Return 9
+        If _LogMode = DEV_LOG_MODE.NONE Or _LogMode = DEV_LOG_MODE.RAW_READ Or _LogMode = DEV_LOG_MODE.RAW_READ_WRITE Or _LogMode = DEV_LOG_MODE.RAW_WRITE Then Return DEV_ERROR.CANNOT_WRITE_TO_FILE
 
         If _SW(Direction) Is Nothing Then
             Try
@@ -436,9 +436,9 @@ Imports Raldemex.[Interface].Device.REMOTE
                 If _FS(Direction) Is Nothing Then _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
                 _SW(Direction) = New StreamWriter(_FS(Direction))
             Catch ex As Exception
-                OnDeviceError(6, "Cannot Create Log File")
+                OnDeviceError(DEV_ERROR.CANNOT_CREATE_FILE, "Cannot Create Log File")
                 ' Returns 0 even though the file could not be created. The failure is reported
-                ' only through error 6 and LastError.
+                ' only through CANNOT_CREATE_FILE and LastError.
                 Return Nothing
             End Try
         End If
@@ -715,7 +715,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                 Try
                     _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
                 Catch ex As Exception
-                    OnDeviceError(6, "Cannot Create Log File")
+                    OnDeviceError(DEV_ERROR.CANNOT_CREATE_FILE, "Cannot Create Log File")
                     Return
                 End Try
             End If
@@ -738,7 +738,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                     If _FS(Direction) Is Nothing Then _FS(Direction) = New FileStream(_DeviceGroup.DeviceManager.LogPath & pLogFileName(Direction), FileMode.Create)
                     _SW(Direction) = New StreamWriter(_FS(Direction))
                 Catch ex As Exception
-                    OnDeviceError(6, "Cannot Create Log File")
+                    OnDeviceError(DEV_ERROR.CANNOT_CREATE_FILE, "Cannot Create Log File")
                     Return
                 End Try
             End If
@@ -794,7 +794,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                 FS = New FileStream(_DeviceGroup.DeviceManager.LogPath & LogFileName, FileMode.Append)
                 SW = New StreamWriter(FS)
             Catch ex As Exception
-                OnDeviceError(6, "Cannot Create Log File")
+                OnDeviceError(DEV_ERROR.CANNOT_CREATE_FILE, "Cannot Create Log File")
                 Return
             End Try
 

@@ -97,7 +97,7 @@ Partial Public MustInherit Class BaseDeviceGroup
                 Implements IDeviceGroup.AddDevice
 
     ''' <summary>
-    ''' Gives result code 3 when the index is past the end. Otherwise it hands the device to the
+    ''' Gives OBJECT_NOT_IN_COLLECTION when the index is past the end. Otherwise it hands the device to the
     ''' overload in the derived class.
     ''' </summary>
     Public Function RemoveDevice(ByVal Index As Integer) As Integer _
@@ -105,7 +105,7 @@ Partial Public MustInherit Class BaseDeviceGroup
         If Index < pDevices.Count Then
             Return RemoveDevice(pDevices.Item(Index))
         Else
-            Return 3
+            Return DEV_ERROR.OBJECT_NOT_IN_COLLECTION
         End If
     End Function
 
@@ -125,7 +125,7 @@ Partial Public MustInherit Class BaseDeviceGroup
         Dim I As Integer
         For Each Dev In Me
             I = Dev.Close(False)
-            If (I <> 0) And (I <> 13) Then CloseAll = I : Exit Function
+            If (I <> 0) And (I <> DEV_ERROR.DEVICE_NOT_OPEN) Then CloseAll = I : Exit Function
         Next
     End Function
 

@@ -54,7 +54,7 @@ Namespace Commands
                 xmlrd.Close()
             Else
                 If Not xmlrd Is Nothing Then xmlrd.Close()
-                Return 8
+                Return DEV_ERROR.FILE_NOT_FOUND
             End If
             Return ret
 
@@ -142,7 +142,7 @@ Namespace Commands
                 stringrd = New IO.StringReader(XML)
                 xmlrd = New Xml.XmlTextReader(stringrd)
             Catch ex As Exception
-                Return 8
+                Return DEV_ERROR.FILE_NOT_FOUND
             End Try
 
             Dim ret As Integer
@@ -200,7 +200,7 @@ Namespace Commands
                             Consumed = True
                         Case ""
                         Case Else
-                            Return 18
+                            Return DEV_ERROR.MALFORMED_XML
                     End Select
                     ' ReadElementContentAsString has already moved the reader past the element it
                     ' read.
@@ -218,10 +218,10 @@ Namespace Commands
                 ' Shows a modal message box on the calling thread before returning 21.
                 MsgBox(debug, MsgBoxStyle.Exclamation, "Debug Compile Fail Warning")
             End If
-            If cre.Count > 0 Then Return 21
+            If cre.Count > 0 Then Return DEV_ERROR.XML_COMMANDS_COMPILE_FAIL
             Return 0
 Fail:
-            Return 18
+            Return DEV_ERROR.MALFORMED_XML
         End Function
 
         ''' <summary>

@@ -54,7 +54,7 @@ Namespace EMULATION
                 xmlrd.Close()
             Else
                 If Not xmlrd Is Nothing Then xmlrd.Close()
-                Return 8
+                Return DEV_ERROR.FILE_NOT_FOUND
             End If
             Return ret
         End Function
@@ -79,7 +79,7 @@ Namespace EMULATION
                 stringrd = New IO.StringReader(XML)
                 xmlrd = New Xml.XmlTextReader(stringrd)
             Catch ex As Exception
-                Return 8
+                Return DEV_ERROR.FILE_NOT_FOUND
             End Try
 
             Dim ret As Integer
@@ -152,7 +152,7 @@ Namespace EMULATION
                                                                 CType(.GetAttribute("loop"), Integer))
                                             Case ""
                                             Case Else
-                                                Return 18
+                                                Return DEV_ERROR.MALFORMED_XML
                                         End Select
                                         .Read()
                                     Loop
@@ -165,7 +165,7 @@ Namespace EMULATION
                             End If
                         Case ""
                         Case Else
-                            Return 18
+                            Return DEV_ERROR.MALFORMED_XML
                     End Select
                     .Read()
                 Loop
@@ -174,7 +174,7 @@ Namespace EMULATION
 
             Return 0
 Fail:
-            Return 18
+            Return DEV_ERROR.MALFORMED_XML
         End Function
 
         Public Sub Dispose() Implements System.IDisposable.Dispose

@@ -256,14 +256,14 @@ Namespace FTD2XX
             Dim ptrSerial As IntPtr
             Dim lRet As Long
 
-            If pStatus = DEV_STATUS.OPEN Then Return 14
+            If pStatus = DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_CLOSED
 
             lRet = API.FT_OpenEx(pSerial, 1, _Handle)
             If lRet <> 0 Then
                 _Handle = 0
                 OnStatusChanged(DEV_STATUS.PROBLEM)
                 ProcessError(lRet)
-                Return 10
+                Return DEV_ERROR.DEVICE_OPEN_FAILED
             End If
 
             lRet = API.FT_GetDeviceInfo(_Handle, _FTType, lID, ptrSerial, ptrDescription, Nothing)
@@ -291,7 +291,7 @@ Namespace FTD2XX
         Public Overrides Function Close(Optional ByVal Force As Boolean = False) As Int32
             Dim lRet As Long
 
-            If pStatus <> DEV_STATUS.OPEN Then Return 13
+            If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
             lRet = API.FT_Close(_Handle)
 
@@ -301,7 +301,7 @@ Namespace FTD2XX
                 _Handle = 0
                 OnStatusChanged(DEV_STATUS.PROBLEM)
                 ProcessError(lRet)
-                Return 11
+                Return DEV_ERROR.DEVICE_CLOSE_FAILED
             End If
 
             _Handle = 0
@@ -320,12 +320,12 @@ Namespace FTD2XX
         Public Overrides Function Reset() As Int32
             Dim lRet As Long
 
-            If pStatus <> DEV_STATUS.OPEN Then Return 13
+            If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
             lRet = API.FT_ResetDevice(_Handle)
             If lRet <> 0 Then
                 ProcessError(lRet)
-                Return 12
+                Return DEV_ERROR.DEVICE_RESET_FAILED
             End If
 
             OnDeviceReset()
@@ -364,13 +364,13 @@ Namespace FTD2XX
         Public Overrides Function Write(ByVal Buffer() As Byte, Optional ByRef BytesWritten As Integer = 0) As Int32
             Dim lRet As Long
 
-            If pStatus <> DEV_STATUS.OPEN Then Return 13
+            If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
             lRet = API.FT_Write(_Handle, Buffer, Buffer.Length, BytesWritten)
 
             If lRet <> 0 Then
                 ProcessError(lRet)
-                Return 15
+                Return DEV_ERROR.WRITE_FAILED
             End If
 
             OnRawDataWritten(Buffer, BytesWritten)
@@ -382,7 +382,7 @@ Namespace FTD2XX
         Public Overrides Function Read(ByRef Buffer() As Byte, ByVal BytesToRead As Integer, Optional ByRef BytesRead As Integer = 0) As Int32
             Dim lRet As Long
 
-            If pStatus <> DEV_STATUS.OPEN Then Return 13
+            If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
             ' With nothing queued, the method returns 0 without reading, and Buffer and BytesRead
             ' stay as passed in.
@@ -393,7 +393,7 @@ Namespace FTD2XX
 
                 If (lRet <> 0) Then
                     ProcessError(lRet)
-                    Return 16
+                    Return DEV_ERROR.READ_FAILED
                 End If
 
                 ' Buffer is BytesToRead bytes long. Only the first BytesRead bytes hold received

@@ -68,7 +68,7 @@ Namespace FTD2XX
 
         Public Overrides Function RemoveDevice(ByVal Device As IDevice) As Int32
 
-            Return 5
+            Return DEV_ERROR.CANNOT_REMOVE_OBJECT_FROM_COLLECTION
 
         End Function
 
@@ -96,7 +96,7 @@ Namespace FTD2XX
                     Return iResult
                 End If
             Else
-                Return 17
+                Return DEV_ERROR.DRIVER_NOT_AVAILABLE
             End If
 
             For i = 0 To iNumDevices - 1

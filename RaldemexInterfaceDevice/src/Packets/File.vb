@@ -100,12 +100,12 @@ Namespace Packets
         End Function
 
         ''' <summary>
-        ''' Returns 8 when the file does not exist and 15 on any runtime error while opening or
-        ''' sending. Otherwise it returns the first nonzero write result, or 0.
+        ''' Returns FILE_NOT_FOUND when the file does not exist and WRITE_FAILED on any runtime error
+        ''' while opening or sending. Otherwise it returns the first nonzero write result, or 0.
         ''' </summary>
         Private Function IWritable_Write(ByVal ParameterData() As Byte) As Integer Implements IWritable.Write
             Dim FileInfo As New FileInfo(_Name)
-            If FileInfo.Exists = False Then Return 8
+            If FileInfo.Exists = False Then Return DEV_ERROR.FILE_NOT_FOUND
             ' From here any runtime error jumps to L0, which closes whatever was opened.
             On Error GoTo L0
             Dim FileStream As New FileStream(_Name, FileMode.Open, FileAccess.Read)
@@ -125,7 +125,7 @@ L0:
             If BinaryReader IsNot Nothing Then BinaryReader.Close()
             If FileStream IsNot Nothing Then FileStream.Close()
             If Not _Device Is Nothing Then _Device.OnPlaybackStopped()
-            Return 15
+            Return DEV_ERROR.WRITE_FAILED
         End Function
 
         ''' <summary>
@@ -145,7 +145,7 @@ L0:
                 Case DEFINITION_FORMAT.TERMINATED
                     ChunkSize = 255
                 Case Else
-                    Return 15
+                    Return DEV_ERROR.WRITE_FAILED
             End Select
             Buff = br.ReadBytes(ChunkSize)
             Dim I As Integer

@@ -142,7 +142,7 @@ Namespace Packets
                 End If
                 Return _PacketDef.PacketDefManager.Device.Write(FullPacket)
             Else
-                Return 15
+                Return DEV_ERROR.WRITE_FAILED
             End If
         End Function
 

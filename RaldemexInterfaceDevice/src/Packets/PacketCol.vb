@@ -144,7 +144,7 @@ Namespace Packets
         ''' <summary>
         ''' Order per run: start log line, the collection's own pause before, then for each item its
         ''' pause before, its write and its pause after. The end log line and final pause happen
-        ''' only when every item returns 0. An item with no writable gives 22; otherwise the first
+        ''' only when every item returns 0. An item with no writable gives ITEM_NOT_FOUND; otherwise the first
         ''' nonzero item result is returned.
         ''' </summary>
         Public Function Write(ByVal ParameterData() As Byte) As Integer Implements IWritable.Write
@@ -156,7 +156,7 @@ Namespace Packets
             For Each PacketColItem In Me
 
                 If PacketColItem.WaitBefore > 0 Then System.Threading.Thread.Sleep(PacketColItem.WaitBefore)
-                If PacketColItem.Item Is Nothing Then Return 22
+                If PacketColItem.Item Is Nothing Then Return DEV_ERROR.ITEM_NOT_FOUND
                 ' An item's own Data overrides the caller's ParameterData. Items without Data pass
                 ' the caller's parameters down, so nested collections receive them.
                 If PacketColItem.Data Is Nothing Then
@@ -341,7 +341,7 @@ Namespace Packets
             Catch ex As Exception
                 ' The message names the collection and the reader's current line. The original
                 ' exception is then rethrown unchanged.
-                _PacketColManager.Device.DeviceGroup.DeviceManager._ErrorInfo(18) = "The Packet Collection '" & _
+                _PacketColManager.Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = "The Packet Collection '" & _
                         _Name & "' (Line: " & xmlrd.LineNumber & ") failed to load correctly. Check that the PacketDefs and PacketCols it refers to are valid..."
                 Throw
             End Try

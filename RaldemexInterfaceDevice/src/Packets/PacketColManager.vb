@@ -4,8 +4,8 @@ Imports System.Xml
 Namespace Packets
 	''' <summary>
 	''' Holds the PacketCol objects loaded for one device, keyed by name. Loading returns a status
-	''' number: 0 for success, 8 when no reader could be made, and 18 for bad XML. The text for
-	''' error 18 goes into the device manager's error table.
+	''' number: 0 for success, FILE_NOT_FOUND when no reader could be made, and MALFORMED_XML for bad
+	''' XML. The text for MALFORMED_XML goes into the device manager's error table.
 	''' </summary>
 	Public Class PacketColManager
 		Implements Collections.IEnumerable, IDisposable, Collections.ICollection
@@ -75,7 +75,7 @@ Namespace Packets
 				If XmlRd IsNot Nothing Then
 					XmlRd.Close()
 				End If
-				Return 8
+				Return DEV_ERROR.FILE_NOT_FOUND
 			End If
 		End Function
 		Public Sub Clear()
@@ -150,10 +150,10 @@ Namespace Packets
 							'necessary.
 
 						Case Else
-							_Device.DeviceGroup.DeviceManager._ErrorInfo(18) = _
+							_Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 								"An invalid XML element (" & .LocalName.ToLower & _
 								") has been found in the XML file (" & FileName & ")."
-							Return 18
+							Return DEV_ERROR.MALFORMED_XML
 
 					End Select
 					.Read()
@@ -165,15 +165,15 @@ Namespace Packets
 L1:
 			' Slot 18 is filled only when it is empty, so a message already stored by a step
 			' inside the load is kept.
-			If _Device.DeviceGroup.DeviceManager._ErrorInfo(18) = "" Then
-				_Device.DeviceGroup.DeviceManager._ErrorInfo(18) = _
+			If _Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = "" Then
+				_Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 					"The XML (" & FileName & ") is not well formed."
 			End If
-			Return 18
+			Return DEV_ERROR.MALFORMED_XML
 		End Function
 		''' <summary>
 		''' FileName here only goes into error messages; unlike the file overload, this never stores
-		''' it. Returns 8 when the reader cannot be created.
+		''' it. Returns FILE_NOT_FOUND when the reader cannot be created.
 		''' </summary>
 		Friend Function LoadXML(ByVal XML As String, ByVal FileName As String, Optional ByVal Append As Boolean = False) As Integer
 			Dim xmlrd As XmlTextReader
@@ -184,7 +184,7 @@ L1:
 				sr = New IO.StringReader(XML)
 				xmlrd = New XmlTextReader(sr)
 			Catch Ex As Exception
-				Return 8
+				Return DEV_ERROR.FILE_NOT_FOUND
 			End Try
 			ErrNo = Load(xmlrd, FileName, Append)
 			xmlrd.Close()

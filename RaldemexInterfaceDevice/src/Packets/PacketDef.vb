@@ -295,7 +295,7 @@ Namespace Packets
 				End With
 
 			Catch Ex As Exception
-				_PacketDefManager.Device.DeviceGroup.DeviceManager._ErrorInfo(18) = _
+				_PacketDefManager.Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 					"The Packet Definition '" & _Name & "' (Line: " & xmlrd.LineNumber & _
 					") failed to load correctly."
 				Throw

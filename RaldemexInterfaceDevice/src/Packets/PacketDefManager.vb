@@ -193,7 +193,7 @@ Namespace Packets
 				If xmlRd IsNot Nothing Then
 					xmlRd.Close()
 				End If
-				Return 8
+				Return DEV_ERROR.FILE_NOT_FOUND
 			End If
 		End Function
 		''' <summary>
@@ -222,7 +222,7 @@ Namespace Packets
 				sr = New IO.StringReader(XML)
 				xmlrd = New XmlTextReader(sr)
 			Catch Ex As Exception
-				Return 8
+				Return DEV_ERROR.FILE_NOT_FOUND
 			End Try
 			ErrNo = Load(xmlrd, FileName, Append)
 			xmlrd.Close()
@@ -328,10 +328,10 @@ L0:
 							'necessary.
 
 						Case Else
-							_Device.DeviceGroup.DeviceManager._ErrorInfo(18) = _
+							_Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 								"An invalid XML element (" & .LocalName.ToLower & _
 								") has been found in the XML file (" & FileName & ")."
-							Return 18
+							Return DEV_ERROR.MALFORMED_XML
 					End Select
 
 					.Read()
@@ -343,9 +343,9 @@ L0:
 			Return 0
 
 L1:
-			_Device.DeviceGroup.DeviceManager._ErrorInfo(18) = _
+			_Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 				"The XML (" & FileName & ") is not well formed."
-			Return 18
+			Return DEV_ERROR.MALFORMED_XML
 		End Function
 		Private Sub AddByteToCurrentPacketData(ByVal b As Byte)
 			Dim lb As Byte
