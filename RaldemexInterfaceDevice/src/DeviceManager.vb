@@ -283,7 +283,7 @@ Imports Raldemex.[Interface].Device.REMOTE
 #Region "Private Functions"
 
        ''' <summary>
-       ''' Any runtime error from here on jumps to L2 and is reported as malformed XML. That
+       ''' Any runtime error from here on jumps to NotWellFormed and is reported as malformed XML. That
        ''' includes a non-numeric retries value, a missing direction attribute, a duplicate
        ''' definition name, and a reference to a packet definition that has not been read yet. So
        ''' packetdefmanager and packetcolmanager elements must come before the device elements that
@@ -310,7 +310,7 @@ Imports Raldemex.[Interface].Device.REMOTE
            FILE_NAME = FileName
 
            'if a file is not well formed, we return a special error.
-           On Error GoTo L2
+           On Error GoTo NotWellFormed
            With xmlrd
                .WhitespaceHandling = WhitespaceHandling.None
                .Normalization = False
@@ -440,7 +440,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                                    ' definition.
                                    If .GetAttribute("direction").ToLower = "read" Then
                                        ' Hashtable.Add throws on a repeated name, which ends the
-                                       ' load through L2.
+                                       ' load through NotWellFormed.
                                        PacketDefs.Add(.GetAttribute("name"), New ConfigData(xmlrdNew.ReadOuterXml(), FileName))
                                    Else
                                        WritePacketDefs.Add(.GetAttribute("name"), New ConfigData(xmlrdNew.ReadOuterXml(), FileName))
@@ -514,7 +514,7 @@ Imports Raldemex.[Interface].Device.REMOTE
 
            Return ErrorNo.OK
 
-L2:
+NotWellFormed:
            ' FileName may name an included file rather than the top-level one by the time an
            ' error lands here.
            _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "The XML (" & FileName & ") is not well formed."

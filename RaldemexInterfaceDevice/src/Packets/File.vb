@@ -106,8 +106,8 @@ Namespace Packets
         Private Function IWritable_Write(ByVal ParameterData() As Byte) As Integer Implements IWritable.Write
             Dim FileInfo As New FileInfo(_Name)
             If FileInfo.Exists = False Then Return DEV_ERROR.FILE_NOT_FOUND
-            ' From here any runtime error jumps to L0, which closes whatever was opened.
-            On Error GoTo L0
+            ' From here any runtime error jumps to WriteFailed, which closes whatever was opened.
+            On Error GoTo WriteFailed
             Dim FileStream As New FileStream(_Name, FileMode.Open, FileAccess.Read)
             Dim BinaryReader As New BinaryReader(FileStream)
             Dim Ret As Integer
@@ -121,7 +121,7 @@ Namespace Packets
             FileStream.Close()
             _Device.OnPlaybackStopped()
             Return Ret
-L0:
+WriteFailed:
             If BinaryReader IsNot Nothing Then BinaryReader.Close()
             If FileStream IsNot Nothing Then FileStream.Close()
             If Not _Device Is Nothing Then _Device.OnPlaybackStopped()

@@ -102,14 +102,11 @@ Namespace Packets
 		Private Function Load(ByVal xmlrd As Xml.XmlTextReader, ByVal FileName As String, Optional ByVal Append As Boolean = False) As Integer
 			Dim pc As PacketCol
 			Dim Element As String
-			Dim ToFind As String
 			Dim Category As String
-			Dim ErrNo As Integer = 255
-			Dim ErrCnt As Integer = 0
 
 			Category = ""
 
-			On Error GoTo L1
+			On Error GoTo NotWellFormed
 
 			If Not Append Then Clear()
 
@@ -162,9 +159,9 @@ Namespace Packets
 
 			Return 0
 
-L1:
-			' Slot 18 is filled only when it is empty, so a message already stored by a step
-			' inside the load is kept.
+NotWellFormed:
+			' The MALFORMED_XML slot is filled only when it is empty, so a message already stored by
+			' a step inside the load is kept.
 			If _Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = "" Then
 				_Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 					"The XML (" & FileName & ") is not well formed."

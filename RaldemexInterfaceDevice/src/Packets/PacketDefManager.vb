@@ -283,19 +283,19 @@ Namespace Packets
 			_Group = New PacketData(_MaxPacketSize - 1)
 		End Sub
 		Public Function Add(ByRef pd As PacketDef) As PacketDef
-			On Error GoTo L0
+			On Error GoTo AddFailed
 			' Any error while adding returns Nothing and leaves the definition out. Load ignores
 			' the result.
 			_PacketDefs.Add(pd.HeaderStr, pd)
 			Return pd
-L0:
+AddFailed:
 			Return Nothing
 		End Function
 		Private Function Load(ByVal xmlrd As Xml.XmlTextReader, ByVal FileName As String, Optional ByVal Append As Boolean = False) As Integer
 			Dim pd As PacketDef
 			Dim Element As String
 
-			On Error GoTo L1
+			On Error GoTo NotWellFormed
 
 			' Clearing comes before parsing, so a failed load that is not appending leaves only
 			' the definitions read before the error.
@@ -342,7 +342,7 @@ L0:
 			InitialisePacketData()
 			Return 0
 
-L1:
+NotWellFormed:
 			_Device.DeviceGroup.DeviceManager._ErrorInfo(DEV_ERROR.MALFORMED_XML) = _
 				"The XML (" & FileName & ") is not well formed."
 			Return DEV_ERROR.MALFORMED_XML
