@@ -112,37 +112,37 @@ Imports Raldemex.[Interface].Device.REMOTE
 
     Public ReadOnly Property TotalBytesRead() As Long Implements IDevice.TotalBytesRead
         Get
-            Return _TotalBytes(0)
+            Return _TotalBytes(DIRECTION.READ)
         End Get
     End Property
 
     Public ReadOnly Property TotalBytesWritten() As Long Implements IDevice.TotalBytesWritten
         Get
-            Return _TotalBytes(1)
+            Return _TotalBytes(DIRECTION.WRITE)
         End Get
     End Property
 
     Public ReadOnly Property TotalPacketsRead() As Long Implements IDevice.TotalPacketsRead
         Get
-            Return _TotalPackets(0)
+            Return _TotalPackets(DIRECTION.READ)
         End Get
     End Property
 
     Public ReadOnly Property TotalPacketsWritten() As Long Implements IDevice.TotalPacketsWritten
         Get
-            Return _TotalPackets(1)
+            Return _TotalPackets(DIRECTION.WRITE)
         End Get
     End Property
 
     Public ReadOnly Property TotalUnknownPacketBytesRead() As Long Implements IDevice.TotalUnknownPacketBytesRead
         Get
-            Return _TotalUnknownPacketBytes(0)
+            Return _TotalUnknownPacketBytes(DIRECTION.READ)
         End Get
     End Property
 
     Public ReadOnly Property TotalUnknownPacketBytesWritten() As Long Implements IDevice.TotalUnknownPacketBytesWritten
         Get
-            Return _TotalUnknownPacketBytes(1)
+            Return _TotalUnknownPacketBytes(DIRECTION.WRITE)
         End Get
     End Property
 
@@ -161,14 +161,14 @@ Imports Raldemex.[Interface].Device.REMOTE
             If DeviceOpenDuration = Nothing Then Return Nothing
             ' Dividing two Longs gives a Double, which is then rounded to a Long. For example,
             ' 1000 bytes over 3 seconds is 333.33, which becomes 333.
-            Return _TotalBytes(0) / DeviceOpenDuration
+            Return _TotalBytes(DIRECTION.READ) / DeviceOpenDuration
         End Get
     End Property
 
     Public ReadOnly Property AverageBytesWritten() As Long Implements IDevice.AverageBytesWritten
         Get
             If DeviceOpenDuration = Nothing Then Return Nothing
-            Return _TotalBytes(1) / DeviceOpenDuration
+            Return _TotalBytes(DIRECTION.WRITE) / DeviceOpenDuration
         End Get
     End Property
 
@@ -203,26 +203,26 @@ Imports Raldemex.[Interface].Device.REMOTE
 
     Public Property LogFileNameRead() As String Implements IDevice.LogFileNameRead
         Get
-            Return pLogFileName(0)
+            Return pLogFileName(DIRECTION.READ)
         End Get
         Set(ByVal Value As String)
             ' A new name is silently ignored while the device is open and logging, because the
             ' file for the old name may already be open.
             If pStatus = DEV_STATUS.OPEN And _LogMode <> DEV_LOG_MODE.NONE Then
             Else
-                pLogFileName(0) = Value
+                pLogFileName(DIRECTION.READ) = Value
             End If
         End Set
     End Property
 
     Public Property LogFileNameWrite() As String Implements IDevice.LogFileNameWrite
         Get
-            Return pLogFileName(1)
+            Return pLogFileName(DIRECTION.WRITE)
         End Get
         Set(ByVal Value As String)
             If pStatus = DEV_STATUS.OPEN And _LogMode <> DEV_LOG_MODE.NONE Then
             Else
-                pLogFileName(1) = Value
+                pLogFileName(DIRECTION.WRITE) = Value
             End If
         End Set
     End Property
@@ -525,12 +525,12 @@ Imports Raldemex.[Interface].Device.REMOTE
                 _DeviceOpenTime = Now
             Case DEV_STATUS.CLOSED, DEV_STATUS.PROBLEM
                 _DeviceOpenTime = Nothing
-                _TotalBytes(0) = Nothing
-                _TotalBytes(1) = Nothing
-                _TotalPackets(0) = Nothing
-                _TotalPackets(1) = Nothing
-                _TotalUnknownPacketBytes(0) = Nothing
-                _TotalUnknownPacketBytes(1) = Nothing
+                _TotalBytes(DIRECTION.READ) = Nothing
+                _TotalBytes(DIRECTION.WRITE) = Nothing
+                _TotalPackets(DIRECTION.READ) = Nothing
+                _TotalPackets(DIRECTION.WRITE) = Nothing
+                _TotalUnknownPacketBytes(DIRECTION.READ) = Nothing
+                _TotalUnknownPacketBytes(DIRECTION.WRITE) = Nothing
                 StopLogging()
         End Select
 
@@ -549,7 +549,7 @@ Imports Raldemex.[Interface].Device.REMOTE
         If BytesReceived <= 0 Then Exit Sub
         ' The order is count, log, raise the event, relay to the network server, and decode
         ' last. Packet events therefore always follow the raw event for the same bytes.
-        _TotalBytes(0) += BytesReceived
+        _TotalBytes(DIRECTION.READ) += BytesReceived
         LogRawData(DIRECTION.READ, Buffer, BytesReceived)
         RaiseEvent RawDataReceived(Me, New RawDataEventArgs(Buffer, BytesReceived))
         If Not _RxNetServer Is Nothing Then
@@ -567,7 +567,7 @@ Imports Raldemex.[Interface].Device.REMOTE
         'BytesWritten can be less than Buffer.Length
 
         If BytesWritten <= 0 Then Exit Sub
-        _TotalBytes(1) += BytesWritten
+        _TotalBytes(DIRECTION.WRITE) += BytesWritten
         LogRawData(DIRECTION.WRITE, Buffer, BytesWritten)
         RaiseEvent RawDataWritten(Me, New RawDataEventArgs(Buffer, BytesWritten))
         If Not _TxNetServer Is Nothing Then
@@ -587,7 +587,7 @@ Imports Raldemex.[Interface].Device.REMOTE
         If Not Def Is Nothing Then
             ' A Count above 1 means that many identical packets were reported in this single
             ' call.
-            _TotalPackets(0) += Count
+            _TotalPackets(DIRECTION.READ) += Count
 
             If Def.LogEnabled Then LogPacketData(DIRECTION.READ, Packet, Count)
 
@@ -609,7 +609,7 @@ Imports Raldemex.[Interface].Device.REMOTE
         Dim Packet As New Packet(Def, Data, "")
 
         If Not Def Is Nothing Then
-            _TotalPackets(1) += Count
+            _TotalPackets(DIRECTION.WRITE) += Count
 
             If Def.LogEnabled Then LogPacketData(DIRECTION.WRITE, Packet, Count)
 
@@ -622,12 +622,12 @@ Imports Raldemex.[Interface].Device.REMOTE
 
     Public Sub OnUnknownPacketByteReceived() Implements IDevice.OnUnknownPacketByteReceived
         'Must be Manually Called when an Unknown Byte is Received
-        _TotalUnknownPacketBytes(0) += 1
+        _TotalUnknownPacketBytes(DIRECTION.READ) += 1
     End Sub
 
     Public Sub OnUnknownPacketByteWritten() Implements IDevice.OnUnknownPacketByteWritten
         'Must be Manually Called when an Unknown Byte is Written
-        _TotalUnknownPacketBytes(1) += 1
+        _TotalUnknownPacketBytes(DIRECTION.WRITE) += 1
     End Sub
 
     ''' <summary>
@@ -809,23 +809,23 @@ Imports Raldemex.[Interface].Device.REMOTE
     End Sub
 
     Private Sub StopLogging()
-        If Not _FS(0) Is Nothing Then
+        If Not _FS(DIRECTION.READ) Is Nothing Then
             ' The writer is closed before the stream so that its buffered text is flushed. A
             ' writer whose stream can no longer write is not closed again.
-            If Not _SW(0) Is Nothing AndAlso Not _SW(0).BaseStream Is Nothing AndAlso _SW(0).BaseStream.CanWrite Then
-                _SW(0).Close()
-                _SW(0) = Nothing
+            If Not _SW(DIRECTION.READ) Is Nothing AndAlso Not _SW(DIRECTION.READ).BaseStream Is Nothing AndAlso _SW(DIRECTION.READ).BaseStream.CanWrite Then
+                _SW(DIRECTION.READ).Close()
+                _SW(DIRECTION.READ) = Nothing
             End If
-            _FS(0).Close()
-            _FS(0) = Nothing
+            _FS(DIRECTION.READ).Close()
+            _FS(DIRECTION.READ) = Nothing
         End If
-        If Not _FS(1) Is Nothing Then
-            If Not _SW(1) Is Nothing AndAlso Not _SW(1).BaseStream Is Nothing AndAlso _SW(1).BaseStream.CanWrite Then
-                _SW(1).Close()
-                _SW(1) = Nothing
+        If Not _FS(DIRECTION.WRITE) Is Nothing Then
+            If Not _SW(DIRECTION.WRITE) Is Nothing AndAlso Not _SW(DIRECTION.WRITE).BaseStream Is Nothing AndAlso _SW(DIRECTION.WRITE).BaseStream.CanWrite Then
+                _SW(DIRECTION.WRITE).Close()
+                _SW(DIRECTION.WRITE) = Nothing
             End If
-            _FS(1).Close()
-            _FS(1) = Nothing
+            _FS(DIRECTION.WRITE).Close()
+            _FS(DIRECTION.WRITE) = Nothing
         End If
     End Sub
 #End Region

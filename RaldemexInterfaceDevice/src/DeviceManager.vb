@@ -169,11 +169,11 @@ Imports Raldemex.[Interface].Device.REMOTE
 	End Function
 
 	Public Function Clear() As Integer
-		Dim I As Integer
+		Dim Type As DEV_TYPE
 
 		' Every group type is removed, and the result of each removal is ignored.
-		For I = 0 To 4
-			Me.RemoveDeviceGroup(CByte(I))
+		For Type = DEV_TYPE.EMULATION To DEV_TYPE.SERIAL
+			Me.RemoveDeviceGroup(Type)
 		Next
 	End Function
 
@@ -196,17 +196,17 @@ Imports Raldemex.[Interface].Device.REMOTE
        End Function
 
        Public Function Execute(ByVal Command As String) As Integer
-           Dim o As Command = _CommandManager(Command)
+           Dim Cmd As Command = _CommandManager(Command)
 
            ' An unknown command name gives INVALID_ARGUMENTS rather than an exception.
-           If Not o Is Nothing Then Return o.Execute(Nothing)
+           If Not Cmd Is Nothing Then Return Cmd.Execute(Nothing)
            Return Raldemex.[Interface].Device.ErrorNo.INVALID_ARGUMENTS
        End Function
 
        Public Function Execute(ByVal Command As String, ByRef Results As String()) As Integer
-           Dim o As Command = _CommandManager(Command)
+           Dim Cmd As Command = _CommandManager(Command)
 
-           If Not o Is Nothing Then Return o.Execute(Results)
+           If Not Cmd Is Nothing Then Return Cmd.Execute(Results)
            Return Raldemex.[Interface].Device.ErrorNo.INVALID_ARGUMENTS
        End Function
 
@@ -251,7 +251,7 @@ Imports Raldemex.[Interface].Device.REMOTE
 #Region "Friend Functions"
 
        Friend Function LoadXML(ByVal XML As String, Optional ByVal Append As Boolean = False) As Integer
-           Dim XMLRd As XmlTextReader, Str As StringReader, Length As Integer
+           Dim XMLRd As XmlTextReader, Str As StringReader, Ret As Integer
 
            Try
                Str = New System.IO.StringReader(XML)
@@ -262,12 +262,12 @@ Imports Raldemex.[Interface].Device.REMOTE
            Catch ex As Exception
                Return ErrorNo.INVALID_FILENAME
            End Try
-           Length = Load(XMLRd, Append)
+           Ret = Load(XMLRd, Append)
 
            XMLRd.Close()
            Str.Close()
 
-           Return Length
+           Return Ret
        End Function
 
 
@@ -300,14 +300,14 @@ Imports Raldemex.[Interface].Device.REMOTE
            Dim WritePacketDefs As Hashtable = New Hashtable
            Dim Retries As Integer = 0
            Dim Path As String
-           Dim FILE_NAME As String
+           Dim TopFileName As String
 
            ' Relative "file" attributes are resolved against the folder of this configuration
            ' file.
            Path = New FileInfo(FileName).DirectoryName
-           ' FileName is reassigned by each "file" attribute below. FILE_NAME keeps the top-level
+           ' FileName is reassigned by each "file" attribute below. TopFileName keeps the top-level
            ' name for the invalid-element messages.
-           FILE_NAME = FileName
+           TopFileName = FileName
 
            'if a file is not well formed, we return a special error.
            On Error GoTo NotWellFormed
@@ -415,7 +415,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                                            ' One unknown element stops the whole load with an
                                            ' error. Groups and definitions read before it stay in
                                            ' place.
-                                           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & FILE_NAME & ")."
+                                           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & TopFileName & ")."
                                            Return ErrorNo.INVALID_XML_ELEMENT
                                    End Select
 
@@ -501,7 +501,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                        Case ""
                            'nothing
                        Case Else
-                           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & FILE_NAME & ")."
+                           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & TopFileName & ")."
                            Return ErrorNo.INVALID_XML_ELEMENT
                    End Select
 

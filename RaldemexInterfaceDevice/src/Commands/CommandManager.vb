@@ -215,7 +215,7 @@ Namespace Commands
                 For Each err As CompilerError In cre
                     debug &= "Error N. " & err.ErrorNumber & " Message: " & err.ErrorText & " Line " & err.Line & vbCrLf
                 Next
-                ' Shows a modal message box on the calling thread before returning 21.
+                ' Shows a modal message box on the calling thread before returning XML_COMMANDS_COMPILE_FAIL.
                 MsgBox(debug, MsgBoxStyle.Exclamation, "Debug Compile Fail Warning")
             End If
             If cre.Count > 0 Then Return DEV_ERROR.XML_COMMANDS_COMPILE_FAIL

@@ -92,12 +92,12 @@ Namespace EMULATION
 
         ''' <summary>
         ''' Expects a root element whose optional "enabled" attribute sets Enabled. The loop ends at
-        ''' the root's end tag, named "emulator". An unexpected element returns 18 at once, leaving
-        ''' any monitors added so far in place.
+        ''' the root's end tag, named "emulator". An unexpected element returns MALFORMED_XML at
+        ''' once, leaving any monitors added so far in place.
         ''' </summary>
         Private Function Load(ByVal xmlrd As XmlTextReader, Optional ByVal Append As Boolean = False) As Integer
             ' Failed conversions, such as a non-Boolean "enabled" or a non-numeric "delay", land
-            ' at Fail and return 18.
+            ' at Fail and return MALFORMED_XML.
             On Error GoTo Fail
             ' Without Append, the monitor list is emptied before parsing starts, so a failed load
             ' also loses the earlier monitors.
@@ -142,7 +142,7 @@ Namespace EMULATION
                                             Case "response"
                                                 ' Delay and loop are converted with CType. A missing
                                                 ' attribute converts to 0, and non-numeric text
-                                                ' fails the whole load with 18.
+                                                ' fails the whole load with MALFORMED_XML.
                                                 emulatormon.Add(.GetAttribute("todef"), _
                                                                 .GetAttribute("todata"), _
                                                                 .GetAttribute("withdef"), _
@@ -254,8 +254,8 @@ Fail:
                 toPacket = New Packets.Packet(fromPacketDef, Data)
 
                 Data = Nothing
-                withDef_arr = WithDef.Split(CType(",", Char))
-                withData_arr = WithData.Split(CType(",", Char))
+                withDef_arr = WithDef.Split(","c)
+                withData_arr = WithData.Split(","c)
 
                 ReDim withPackets(withDef_arr.Length - 1)
                 For i = 0 To withDef_arr.Length - 1
@@ -368,7 +368,6 @@ Fail:
         Private _Device As Device
         Private _toPacket As Packets.Packet
         Private _withPackets() As Packets.Packet
-        Private _withPacketCol As Packets.PacketCol
         Private _Delay As Integer = 0
         Private _Loop As Integer = 0
 

@@ -51,8 +51,8 @@ Namespace FTD2XX
         Public Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Serial As String, ByVal Description As String)
             MyBase.New(DeviceGroup)
             pSerial = Serial
-            pLogFileName(0) = pSerial & "_rx.log"
-            pLogFileName(1) = pSerial & "_tx.log"
+            pLogFileName(DIRECTION.READ) = pSerial & "_rx.log"
+            pLogFileName(DIRECTION.WRITE) = pSerial & "_tx.log"
             pDescription = Description
         End Sub
 #End Region

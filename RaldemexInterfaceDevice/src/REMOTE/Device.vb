@@ -31,8 +31,8 @@ Partial Public Class Device
     Public Sub New(ByVal DeviceGroup As IDeviceGroup, ByVal Serial As String)
         MyBase.New(DeviceGroup)
         pSerial = Serial
-        pLogFileName(0) = pSerial & "_rx.log"
-        pLogFileName(1) = pSerial & "_tx.log"
+        pLogFileName(DIRECTION.READ) = pSerial & "_rx.log"
+        pLogFileName(DIRECTION.WRITE) = pSerial & "_tx.log"
         _RxClient = New NetClient(CType(Me, IDevice), NETCLIENT_TYPE.RX)
         _TxClient = New NetClient(CType(Me, IDevice), NETCLIENT_TYPE.TX)
     End Sub

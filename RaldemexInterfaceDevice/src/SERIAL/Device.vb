@@ -64,8 +64,8 @@ Partial Public Class Device
         MyBase.New(DeviceGroup)
         _Port = Port
         pSerial = Port.ToString
-        pLogFileName(0) = pSerial & "_rx.log"
-        pLogFileName(1) = pSerial & "_tx.log"
+        pLogFileName(DIRECTION.READ) = pSerial & "_rx.log"
+        pLogFileName(DIRECTION.WRITE) = pSerial & "_tx.log"
         _BaudRate = 9600
         _DataBits = 8
         _Parity = DATA_PARITY.NO_PARITY

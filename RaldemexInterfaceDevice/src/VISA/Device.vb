@@ -69,8 +69,8 @@ Partial Public Class Device
             Case CONNECTION_TYPE.TCPIP
                 _TCPIPAddress = Parts(1)
         End Select
-        pLogFileName(0) = pSerial & "_rx.log"
-        pLogFileName(1) = pSerial & "_tx.log"
+        pLogFileName(DIRECTION.READ) = pSerial & "_rx.log"
+        pLogFileName(DIRECTION.WRITE) = pSerial & "_tx.log"
     End Sub
 
 #End Region
