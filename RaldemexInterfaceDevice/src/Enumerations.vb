@@ -57,8 +57,7 @@ Public Enum MODEM_STATUS_BITS As Byte
 End Enum
 
 ''' <summary>
-''' PurgeComm takes these flags combined with Or. Serial Open passes 12, which is RXCLEAR (8) Or
-''' TXCLEAR (4).
+''' PurgeComm takes these flags combined with Or. Serial Open passes RXCLEAR Or TXCLEAR.
 ''' </summary>
 Public Enum PURGE_COMM_ERRORS As Integer
     PURGE_RXABORT = &H2

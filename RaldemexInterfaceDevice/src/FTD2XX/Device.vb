@@ -137,28 +137,28 @@ Namespace FTD2XX
         <Category("Queue Sizes"), Description("The current size (in bytes) of the FTD2XX receive buffer.")> _
         Public ReadOnly Property RxQueueSize() As Long
             Get
-                Dim i As Long
+                Dim RxBytes As Long
                 If pStatus = DEV_STATUS.OPEN Then
-                    API.FT_GetQueueStatus(_Handle, i)
+                    API.FT_GetQueueStatus(_Handle, RxBytes)
                 Else
-                    i = 0
+                    RxBytes = 0
                 End If
-                Return i
+                Return RxBytes
             End Get
         End Property
 
         <Category("Queue Sizes"), Description("The current size (in bytes) of the FTD2XX transmit buffer.")> _
         Public ReadOnly Property TxQueueSize() As Long
             Get
-                Dim iB As Long
-                Dim iE As Long
-                Dim iR As Long
+                Dim TxBytes As Long
+                Dim EventStatus As Long
+                Dim RxBytes As Long
                 If pStatus = DEV_STATUS.OPEN Then
-                    API.FT_GetStatus(_Handle, iR, iB, iE)
+                    API.FT_GetStatus(_Handle, RxBytes, TxBytes, EventStatus)
                 Else
-                    iB = 0
+                    TxBytes = 0
                 End If
-                Return iB
+                Return TxBytes
             End Get
         End Property
 
@@ -335,24 +335,24 @@ Namespace FTD2XX
         End Function
 
         Public Overrides Function Purge(ByVal Buffer As DEVICE_PURGE_BUFFER) As Int32
-            Dim iT As Int32
+            Dim Mask As Int32
             Dim iResult As Int32
 
             ' A closed device returns 0 here, the Int32 default, where the other methods return
-            ' 13.
+            ' DEVICE_NOT_OPEN.
             If pStatus <> DEV_STATUS.OPEN Then Exit Function
 
-            ' BOTH uses 3, which is 1 Or 2. Any other value leaves iT at 0.
+            ' BOTH uses 3, which is 1 Or 2. Any other value leaves Mask at 0.
             Select Case Buffer
                 Case DEVICE_PURGE_BUFFER.RX
-                    iT = 1
+                    Mask = 1
                 Case DEVICE_PURGE_BUFFER.TX
-                    iT = 2
+                    Mask = 2
                 Case DEVICE_PURGE_BUFFER.BOTH
-                    iT = 3
+                    Mask = 3
             End Select
 
-            iResult = API.FT_Purge(_Handle, iT)
+            iResult = API.FT_Purge(_Handle, Mask)
             If iResult <> 0 Then
                 ProcessError(iResult)
             End If
@@ -710,9 +710,9 @@ Namespace FTD2XX
             Select Case lRet
                 Case 0
                     _EEPROMStatus = FT_EEPROM.OK
-                Case 14
+                Case FT_EEPROM.NOT_PRESENT
                     _EEPROMStatus = FT_EEPROM.NOT_PRESENT
-                Case 15
+                Case FT_EEPROM.NOT_PROGRAMMED
                     _EEPROMStatus = FT_EEPROM.NOT_PROGRAMMED
             End Select
 

@@ -298,9 +298,8 @@ Partial Public Class Device
 
                     'Read and Purge the DCOM setup
                     retValue = API.ClearCommError(_RS, PendingBytes, Nothing)
-                    ' 12 is PURGE_RXCLEAR (8) Or PURGE_TXCLEAR (4), which discards stale bytes in
-                    ' both queues before configuring.
-                    retValue = API.PurgeComm(_RS, CType(12, PURGE_COMM_ERRORS))
+                    ' Discards stale bytes in both queues before configuring.
+                    retValue = API.PurgeComm(_RS, PURGE_COMM_ERRORS.PURGE_RXCLEAR Or PURGE_COMM_ERRORS.PURGE_TXCLEAR)
                     ' Loads the current settings so that fields the definition string does not
                     ' name keep the port's values.
                     retValue = API.GetCommState(_RS, dcb)
@@ -478,7 +477,7 @@ Partial Public Class Device
                     ' Declare sets SetLastError, so this is the WriteFile error. It must be read
                     ' before any other API call.
                     ErrNumber = Marshal.GetLastWin32Error
-                    If CType(ErrNumber, API.ERROR_CODES) <> 997 Then
+                    If CType(ErrNumber, API.ERROR_CODES) <> API.ERROR_CODES.ERROR_IO_PENDING Then
                         Return DEVICE_ERROR.DATA_SEND_ERROR
                     Else
                         'Wait until it's done.
@@ -546,7 +545,7 @@ Partial Public Class Device
 
                 If Result = 0 Then
                     ErrNumber = Marshal.GetLastWin32Error
-                    If CType(ErrNumber, API.ERROR_CODES) <> 997 Then
+                    If CType(ErrNumber, API.ERROR_CODES) <> API.ERROR_CODES.ERROR_IO_PENDING Then
                         Return DEVICE_ERROR.DATA_RECEIVE_ERROR
                     Else
                         'Wait for the reading operation to finish
