@@ -123,10 +123,10 @@ Namespace Packets
                     As PacketColItem
 
             Try
-                Dim Packet_ColItem As PacketColItem
-                Packet_ColItem = New PacketColItem(Me, Item, WaitBefore, WaitAfter, Data)
-                _PacketColItems.Add(Packet_ColItem)
-                Add = Packet_ColItem
+                Dim NewItem As PacketColItem
+                NewItem = New PacketColItem(Me, Item, WaitBefore, WaitAfter, Data)
+                _PacketColItems.Add(NewItem)
+                Add = NewItem
             Catch ex As Exception
                 Add = Nothing
             End Try

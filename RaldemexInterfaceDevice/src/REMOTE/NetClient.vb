@@ -55,7 +55,7 @@ Namespace REMOTE
         Public Event OnConnected(ByRef NetClient As NetClient)
 #End Region
 
-#Region "Proeprties"
+#Region "Properties"
         <Category("General"), _
         Description("States whether the NetServer is running or not")> _
         ReadOnly Property Connected() As Boolean

@@ -119,12 +119,12 @@ Namespace REMOTE
             _Running = False
             Me.StopServerThread()
 
-            Dim o As Integer
+            Dim I As Integer
             ' Each Disconnect raises OnDisconnected, which removes the client from _Clients.
             ' Walking backwards keeps the remaining indices valid.
-            For o = _Clients.Count - 1 To 0 Step -1
-                _Clients(o).Disconnect()
-            Next o
+            For I = _Clients.Count - 1 To 0 Step -1
+                _Clients(I).Disconnect()
+            Next I
             _Server.Close()
             ' A closed socket cannot be bound again, so a fresh one is made for the next Start.
             _Server = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.IP)

@@ -53,7 +53,7 @@ Public Class DeviceGroup
         ' GetDefaultCommConfig overwrites size.
         Dim size As Integer = System.Runtime.InteropServices.Marshal.SizeOf(Configuration)
         Dim valid As Boolean
-        Dim cell As Device
+        Dim NewDevice As Device
 
         'Disconnect all existing devices
         Do While pDevices.Count > 0
@@ -75,8 +75,8 @@ Public Class DeviceGroup
             valid = API.GetDefaultCommConfig("COM" & port.ToString, Configuration, size)
             ' CInt(True) is -1, so any successful call gives a nonzero value.
             If CInt(valid) <> 0 Then
-                cell = New Device(Me, CType(port, COM_PORT))
-                Me.OnDevice_Added(cell)
+                NewDevice = New Device(Me, CType(port, COM_PORT))
+                Me.OnDevice_Added(NewDevice)
             End If
             port += CByte(1)
         Loop Until port > 4

@@ -359,11 +359,11 @@ Partial Public Class Device
         Else
 
             ' Only BytesRead bytes are converted; the rest of the unmanaged buffer is ignored.
-            Dim pasoAsc As String = Marshal.PtrToStringAnsi(ReadBuffer, BytesRead)
+            Dim Received As String = Marshal.PtrToStringAnsi(ReadBuffer, BytesRead)
             Marshal.FreeCoTaskMem(ReadBuffer)
 
             ' Buffer is replaced with a new array; the caller's array is not filled in place.
-            Buffer = Ascii.GetBytes(pasoAsc)
+            Buffer = Ascii.GetBytes(Received)
 
             Me.OnRawDataReceived(Buffer, BytesRead)
             Return DEVICE_ERROR.COMMAND_SUCCESS

@@ -76,7 +76,7 @@ Public Class DeviceGroup
     ''' <remarks></remarks>
     Public Overrides Function Refresh() As Integer
 
-        Dim cell As Device
+        Dim NewDevice As Device
         Dim MatchCount As Integer
         Dim ListHandle As Integer
         Dim Buffer As IntPtr
@@ -110,10 +110,10 @@ Public Class DeviceGroup
                 Resource = Marshal.PtrToStringAnsi(Buffer, 1024) & vbNullChar
                 ' Length 1024 copies the whole buffer, so the name is followed by its terminating
                 ' null and whatever bytes lie after it.
-                cell = New Device(Me, Resource)
+                NewDevice = New Device(Me, Resource)
 
                 'Notify the Device Manager about the new device.
-                Me.OnDevice_Added(cell)
+                Me.OnDevice_Added(NewDevice)
 
                 'Handle additional devices
                 Do While Result = 0
@@ -126,10 +126,10 @@ Public Class DeviceGroup
 
                         'Create a class object.
                         Resource = Marshal.PtrToStringAnsi(Buffer, 1024) & vbNullChar
-                        cell = New Device(Me, Resource)
+                        NewDevice = New Device(Me, Resource)
 
                         'Notify the Device Manager about the new device.
-                        Me.OnDevice_Added(cell)
+                        Me.OnDevice_Added(NewDevice)
 
                     End If
                 Loop
