@@ -348,7 +348,7 @@ NotWellFormed:
 			Return DEV_ERROR.MALFORMED_XML
 		End Function
 		Private Sub AddByteToCurrentPacketData(ByVal b As Byte)
-			Dim lb As Byte
+			Dim LengthByte As Byte
 
 			_Current.Data(_Current.DataLength) = b
 			_Current.DataLength += 1
@@ -373,12 +373,12 @@ NotWellFormed:
 						' matches, so such a packet ends only when the buffer fills and is
 						' flushed.
 						If _Current.PacketDef.LengthBytePos = _Current.DataLength Then
-							lb = b And _Current.PacketDef.LengthByteMask
+							LengthByte = b And _Current.PacketDef.LengthByteMask
 							' Example: position 2, mask 3F, multiplier 2 and a length byte of &H45
 							' give &H45 And &H3F = 5, then 5 * 2 + 2 = 12 bytes after the header.
 							' A masked value of 0 at position 1 ends the packet on the length byte
 							' itself.
-							_Current.ExpectedDataLength = lb * _Current.PacketDef.LengthByteMultiplier + _Current.PacketDef.LengthBytePos
+							_Current.ExpectedDataLength = LengthByte * _Current.PacketDef.LengthByteMultiplier + _Current.PacketDef.LengthBytePos
 						End If
 					End If
 
@@ -422,8 +422,6 @@ NotWellFormed:
 
 		End Sub
 		Private Sub StartPacket(ByRef def As PacketDef, ByVal b As Byte)
-			Dim data As Byte() = Nothing
-
 			'empty the unknown buffer
 			_Unknown.Clear()
 
@@ -537,7 +535,7 @@ NotWellFormed:
 
 #End Region
 
-#Region " IList Members "
+#Region " ICollection Members "
 
 		Sub CopyTo(ByVal array As Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
 		End Sub
