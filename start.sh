@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 make -s -C stubs
-dotnet build 002_BririLin/src -nologo -v q -clp:ErrorsOnly
+dotnet build BririLin/src -nologo -v q -clp:ErrorsOnly
 export MONO_IOMAP=all MONO_THREADS_SUSPEND=preemptive LD_LIBRARY_PATH="$PWD/stubs/bin" PATH="$PWD/stubs:$PATH"
-cd 002_BririLin/src/bin/Debug/net48
+cd BririLin/src/bin/Debug/net48
 exec mono BririLin.exe "$@"
