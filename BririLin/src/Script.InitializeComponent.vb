@@ -1,7 +1,7 @@
-Imports Raldemex.Traffic
+Imports Raldemex.Interface.Databus.Traffic
 Imports System.IO
-Imports Zenrilin.Hardware
-Imports Raldemex.Databus
+Imports Zeus_Hardware
+Imports Raldemex.Interface.Databus
 
 Partial Public Class Script
     Inherits System.Windows.Forms.Form
