@@ -8,19 +8,19 @@ Partial Public Class Script
 
     Private Sub ProcessGenBitStreamThread()
 
-        Dim Address As Integer
-        Dim AddressLength As Integer
+        Dim WordValue As Integer
+        Dim TokenIndex As Integer
         Dim CurrentBus As M1553.BUS
         Dim WordBus As M1553.BUS
         Dim Cmd() As String
-        Dim DecodeMode As Integer
+        Dim State As SIGNAL_STATE
         Dim ErrorCount As Integer
         Dim InvalidCommandCount As Integer
-        Dim ItmProtocol As Integer
-        Dim LineAddress As Integer
+        Dim LineOffset As Integer
+        Dim Repeat As Integer
         Dim LineNumber As Integer
         Dim RepeatCount As Integer
-        Dim m As Marker
+        Dim MessageMarker As Marker
         Dim TimeMarker As Marker
         Dim WordParity As PARITY
         Dim Pos As Double
@@ -39,10 +39,10 @@ RestartGen:
 
         ' A restarted generation reads the text from its start again, with no counts kept from
         ' the pass it replaces.
-        ItmProtocol = 0
+        LineOffset = 0
         ErrorCount = 0
         InvalidCommandCount = 0
-        CurrentBus = CType(0, M1553.BUS)
+        CurrentBus = M1553.BUS.A
         LineNumber = GetTextBoxCurrentLine(txtScript) - 1
 
         ' The generator is emptied and its length zeroed so that a rebuild starts from nothing.
@@ -82,26 +82,26 @@ RestartGen:
                 Pos = Math.Max(_TG.Streams(0).Position, _TG.Streams(1).Position)
             End If
 
-            Dim ItmError As String = Nothing
+            Dim ErrorText As String = Nothing
             ' Each word starts with good parity; a "p" token sets bad parity for its own line.
-            WordParity = CType(0, PARITY)
+            WordParity = PARITY.NONE
 
-            Dim ItmData As String = Lines(n).Trim
+            Dim LineText As String = Lines(n).Trim
 
-            If ItmData = "" OrElse ItmData(0) = ";" Then
+            If LineText = "" OrElse LineText(0) = ";" Then
                 GoTo NextLine
             End If
 
             ' Runs of spaces are collapsed so that Split yields no empty tokens.
-            While InStr(ItmData, "  ") <> 0
-                ItmData = ItmData.Replace("  ", " ")
+            While InStr(LineText, "  ") <> 0
+                LineText = LineText.Replace("  ", " ")
             End While
 
-            RemoveTrailingComment(ItmData)
+            RemoveTrailingComment(LineText)
 
             ' Tokens are lowercased, so commands and bus letters match in any case. The ToUpper
             ' subtype test further down still works on these tokens.
-            Cmd = ItmData.ToLower.Split(CType(" ", Char))
+            Cmd = LineText.ToLower.Split(CType(" ", Char))
 
             Select Case Cmd(0).Trim
                 Case "cyclecount", "cc"
@@ -129,9 +129,9 @@ RestartGen:
                     If Cmd.Length > 1 Then
                         Select Case Cmd(1)
                             Case "a"
-                                CurrentBus = CType(0, M1553.BUS)
+                                CurrentBus = M1553.BUS.A
                             Case "b"
-                                CurrentBus = CType(1, M1553.BUS)
+                                CurrentBus = M1553.BUS.B
                             Case Else
                                 ErrorCount += 1
                         End Select
@@ -146,51 +146,51 @@ RestartGen:
 
                     If Cmd.Length > 1 Then
 
-                        AddressLength = 1
+                        TokenIndex = 1
 
-                        ' An optional "a" or "b" selects the bus for this word only. AddressLength
+                        ' An optional "a" or "b" selects the bus for this word only. TokenIndex
                         ' then points at the next unread token.
-                        Select Case Cmd(AddressLength)
+                        Select Case Cmd(TokenIndex)
                             Case "a"
-                                WordBus = CType(0, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.A
+                                TokenIndex = TokenIndex + 1
                             Case "b"
-                                WordBus = CType(1, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.B
+                                TokenIndex = TokenIndex + 1
                             Case Else
                                 WordBus = CurrentBus
                         End Select
 
-                        If Cmd.Length > AddressLength Then
+                        If Cmd.Length > TokenIndex Then
 
                             ' Both / and \ are accepted as field separators. For example, "cw
                             ' 5/t/3/2" gives the fields 5, t, 3 and 2, with the numeric fields
                             ' read as decimal bytes. A token with no separator is read as a hex
                             ' word, so "2c43" becomes &H2C43.
-                            Cmd(AddressLength) = Cmd(AddressLength).Replace("/", "\")
+                            Cmd(TokenIndex) = Cmd(TokenIndex).Replace("/", "\")
 
-                            If InStr(Cmd(AddressLength), "\") <> 0 Then
+                            If InStr(Cmd(TokenIndex), "\") <> 0 Then
 
-                                Values = Cmd(AddressLength).Split(CType("\", Char))
-                                AddressLength = AddressLength + 1
+                                Values = Cmd(TokenIndex).Split(CType("\", Char))
+                                TokenIndex = TokenIndex + 1
                                 ' At least four fields are needed. Any fields after the fourth are
                                 ' ignored.
                                 If Values.Length > 3 Then
 
-                                    If Cmd.Length > AddressLength Then
-                                        WordParity = CType(0, PARITY)
+                                    If Cmd.Length > TokenIndex Then
+                                        WordParity = PARITY.NONE
                                         ' A trailing token starting with "p" sets parity. Any
                                         ' other token is passed on as the error text, and a
                                         ' further token replaces it.
-                                        Select Case Mid(Cmd(AddressLength), 1, 1)
+                                        Select Case Mid(Cmd(TokenIndex), 1, 1)
                                             Case "p"
-                                                WordParity = CType(1, PARITY)
+                                                WordParity = PARITY.BAD
                                             Case Else
-                                                ItmError = Cmd(AddressLength)
+                                                ErrorText = Cmd(TokenIndex)
                                         End Select
-                                        AddressLength = AddressLength + 1
-                                        If Cmd.Length > AddressLength Then
-                                            ItmError = Cmd(AddressLength)
+                                        TokenIndex = TokenIndex + 1
+                                        If Cmd.Length > TokenIndex Then
+                                            ErrorText = Cmd(TokenIndex)
                                         End If
                                     End If
 
@@ -199,9 +199,9 @@ RestartGen:
                                             ' The tag passed to the generator is "line
                                             ' index,character offset", for example "3,41". It ties
                                             ' each generated word back to its script line.
-                                            _LineMap(n) = _TG.AddCommandWord(WordBus, CType(Values(0), Byte), CType(1, DIRECTION), CType(Values(2), Byte), CType(Values(3), Byte), WordParity, ItmError, CStr(n) & "," & CStr(ItmProtocol))
+                                            _LineMap(n) = _TG.AddCommandWord(WordBus, CType(Values(0), Byte), DIRECTION.TRANSMIT, CType(Values(2), Byte), CType(Values(3), Byte), WordParity, ErrorText, CStr(n) & "," & CStr(LineOffset))
                                         Case "r", "rx", "receive"
-                                            _LineMap(n) = _TG.AddCommandWord(WordBus, CType(Values(0), Byte), CType(0, DIRECTION), CType(Values(2), Byte), CType(Values(3), Byte), WordParity, ItmError, CStr(n) & "," & CStr(ItmProtocol))
+                                            _LineMap(n) = _TG.AddCommandWord(WordBus, CType(Values(0), Byte), DIRECTION.RECEIVE, CType(Values(2), Byte), CType(Values(3), Byte), WordParity, ErrorText, CStr(n) & "," & CStr(LineOffset))
                                         Case Else
                                             ErrorCount += 1
                                     End Select
@@ -211,22 +211,22 @@ RestartGen:
 
                             Else
 
-                                Address = CInt("&H" & Cmd(AddressLength))
-                                AddressLength = AddressLength + 1
-                                If Cmd.Length > AddressLength Then
-                                    WordParity = CType(0, PARITY)
-                                    Select Case Mid(Cmd(AddressLength), 1, 1)
+                                WordValue = CInt("&H" & Cmd(TokenIndex))
+                                TokenIndex = TokenIndex + 1
+                                If Cmd.Length > TokenIndex Then
+                                    WordParity = PARITY.NONE
+                                    Select Case Mid(Cmd(TokenIndex), 1, 1)
                                         Case "p"
-                                            WordParity = CType(1, PARITY)
+                                            WordParity = PARITY.BAD
                                         Case Else
-                                            ItmError = Cmd(AddressLength)
+                                            ErrorText = Cmd(TokenIndex)
                                     End Select
-                                    AddressLength = AddressLength + 1
-                                    If Cmd.Length > AddressLength Then
-                                        ItmError = Cmd(AddressLength)
+                                    TokenIndex = TokenIndex + 1
+                                    If Cmd.Length > TokenIndex Then
+                                        ErrorText = Cmd(TokenIndex)
                                     End If
                                 End If
-                                _LineMap(n) = _TG.AddCommandWord(WordBus, Address, WordParity, ItmError, CStr(n) & "," & CStr(ItmProtocol))
+                                _LineMap(n) = _TG.AddCommandWord(WordBus, WordValue, WordParity, ErrorText, CStr(n) & "," & CStr(LineOffset))
 
                             End If
 
@@ -242,51 +242,51 @@ RestartGen:
 
                     If Cmd.Length > 1 Then
 
-                        AddressLength = 1
-                        Select Case Cmd(AddressLength)
+                        TokenIndex = 1
+                        Select Case Cmd(TokenIndex)
                             Case "a"
-                                WordBus = CType(0, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.A
+                                TokenIndex = TokenIndex + 1
                             Case "b"
-                                WordBus = CType(1, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.B
+                                TokenIndex = TokenIndex + 1
                             Case Else
                                 WordBus = CurrentBus
                         End Select
 
-                        If Cmd.Length > AddressLength Then
+                        If Cmd.Length > TokenIndex Then
 
-                            Address = CInt("&H" & Cmd(AddressLength))
-                            AddressLength = AddressLength + 1
-                            WordParity = CType(0, PARITY)
+                            WordValue = CInt("&H" & Cmd(TokenIndex))
+                            TokenIndex = TokenIndex + 1
+                            WordParity = PARITY.NONE
                             RepeatCount = 1
                             ' Parity must come before the repeat count, for example "dw 1f p x4".
                             ' An "x" token with no number, or a zero, adds no words.
-                            If Cmd.Length > AddressLength Then
-                                Select Case Mid(Cmd(AddressLength), 1, 1)
+                            If Cmd.Length > TokenIndex Then
+                                Select Case Mid(Cmd(TokenIndex), 1, 1)
                                     Case "p"
-                                        WordParity = CType(1, PARITY)
-                                        AddressLength = AddressLength + 1
-                                        If Cmd.Length > AddressLength Then
-                                            Select Case Mid(Cmd(AddressLength), 1, 1)
+                                        WordParity = PARITY.BAD
+                                        TokenIndex = TokenIndex + 1
+                                        If Cmd.Length > TokenIndex Then
+                                            Select Case Mid(Cmd(TokenIndex), 1, 1)
                                                 Case "x"
-                                                    RepeatCount = CInt(Val(Mid(Cmd(AddressLength), 2)))
-                                                    AddressLength = AddressLength + 1
-                                                    If Cmd.Length > AddressLength Then
-                                                        ItmError = Cmd(AddressLength)
+                                                    RepeatCount = CInt(Val(Mid(Cmd(TokenIndex), 2)))
+                                                    TokenIndex = TokenIndex + 1
+                                                    If Cmd.Length > TokenIndex Then
+                                                        ErrorText = Cmd(TokenIndex)
                                                     End If
                                                 Case Else
-                                                    ItmError = Cmd(AddressLength)
+                                                    ErrorText = Cmd(TokenIndex)
                                             End Select
                                         End If
                                     Case "x"
-                                        RepeatCount = CInt(Val(Mid(Cmd(AddressLength), 2)))
-                                        AddressLength = AddressLength + 1
-                                        If Cmd.Length > AddressLength Then
-                                            ItmError = Cmd(AddressLength)
+                                        RepeatCount = CInt(Val(Mid(Cmd(TokenIndex), 2)))
+                                        TokenIndex = TokenIndex + 1
+                                        If Cmd.Length > TokenIndex Then
+                                            ErrorText = Cmd(TokenIndex)
                                         End If
                                     Case Else
-                                        ItmError = Cmd(AddressLength)
+                                        ErrorText = Cmd(TokenIndex)
                                 End Select
                             End If
 
@@ -296,8 +296,8 @@ RestartGen:
                                 RepeatCount = 40
                             End If
 
-                            For LineAddress = 1 To RepeatCount
-                                _LineMap(n) = _TG.AddDataWord(WordBus, Address, WordParity, ItmError, CStr(n) & "," & CStr(ItmProtocol))
+                            For Repeat = 1 To RepeatCount
+                                _LineMap(n) = _TG.AddDataWord(WordBus, WordValue, WordParity, ErrorText, CStr(n) & "," & CStr(LineOffset))
                             Next
 
                         Else
@@ -312,62 +312,62 @@ RestartGen:
 
                     If Cmd.Length > 1 Then
 
-                        AddressLength = 1
-                        Select Case Cmd(AddressLength)
+                        TokenIndex = 1
+                        Select Case Cmd(TokenIndex)
                             Case "a"
-                                WordBus = CType(0, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.A
+                                TokenIndex = TokenIndex + 1
                             Case "b"
-                                WordBus = CType(1, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.B
+                                TokenIndex = TokenIndex + 1
                             Case Else
                                 WordBus = CurrentBus
                         End Select
 
-                        If Cmd.Length > AddressLength Then
+                        If Cmd.Length > TokenIndex Then
 
-                            Cmd(AddressLength) = Cmd(AddressLength).Replace("/", "\")
+                            Cmd(TokenIndex) = Cmd(TokenIndex).Replace("/", "\")
 
-                            If InStr(Cmd(AddressLength), "\") <> 0 Then
+                            If InStr(Cmd(TokenIndex), "\") <> 0 Then
 
-                                Values = Cmd(AddressLength).Split(CType("\", Char))
-                                AddressLength = AddressLength + 1
-                                If Cmd.Length > AddressLength Then
-                                    WordParity = CType(0, PARITY)
-                                    Select Case Mid(Cmd(AddressLength), 1, 1)
+                                Values = Cmd(TokenIndex).Split(CType("\", Char))
+                                TokenIndex = TokenIndex + 1
+                                If Cmd.Length > TokenIndex Then
+                                    WordParity = PARITY.NONE
+                                    Select Case Mid(Cmd(TokenIndex), 1, 1)
                                         Case "p"
-                                            WordParity = CType(1, PARITY)
+                                            WordParity = PARITY.BAD
                                         Case Else
-                                            ItmError = Cmd(AddressLength)
+                                            ErrorText = Cmd(TokenIndex)
                                     End Select
-                                    AddressLength = AddressLength + 1
-                                    If Cmd.Length > AddressLength Then
-                                        ItmError = Cmd(AddressLength)
+                                    TokenIndex = TokenIndex + 1
+                                    If Cmd.Length > TokenIndex Then
+                                        ErrorText = Cmd(TokenIndex)
                                     End If
                                 End If
 
                                 ' In the slash form, the first field is a decimal byte and the
                                 ' second is hex. For example, "sw 5/800" passes 5 and &H800.
-                                _LineMap(n) = _TG.AddStatusWord(WordBus, CType(Values(0), Byte), CInt("&H" & Values(1)), WordParity, ItmError, CStr(n) & "," & CStr(ItmProtocol))
+                                _LineMap(n) = _TG.AddStatusWord(WordBus, CType(Values(0), Byte), CInt("&H" & Values(1)), WordParity, ErrorText, CStr(n) & "," & CStr(LineOffset))
 
                             Else
 
-                                Address = CInt("&H" & Cmd(AddressLength))
-                                AddressLength = AddressLength + 1
-                                If Cmd.Length > AddressLength Then
-                                    WordParity = CType(0, PARITY)
-                                    Select Case Mid(Cmd(AddressLength), 1, 1)
+                                WordValue = CInt("&H" & Cmd(TokenIndex))
+                                TokenIndex = TokenIndex + 1
+                                If Cmd.Length > TokenIndex Then
+                                    WordParity = PARITY.NONE
+                                    Select Case Mid(Cmd(TokenIndex), 1, 1)
                                         Case "p"
-                                            WordParity = CType(1, PARITY)
+                                            WordParity = PARITY.BAD
                                         Case Else
-                                            ItmError = Cmd(AddressLength)
+                                            ErrorText = Cmd(TokenIndex)
                                     End Select
-                                    AddressLength = AddressLength + 1
-                                    If Cmd.Length > AddressLength Then
-                                        ItmError = Cmd(AddressLength)
+                                    TokenIndex = TokenIndex + 1
+                                    If Cmd.Length > TokenIndex Then
+                                        ErrorText = Cmd(TokenIndex)
                                     End If
                                 End If
-                                _LineMap(n) = _TG.AddStatusWord(WordBus, Address, WordParity, ItmError, CStr(n) & "," & CStr(ItmProtocol))
+                                _LineMap(n) = _TG.AddStatusWord(WordBus, WordValue, WordParity, ErrorText, CStr(n) & "," & CStr(LineOffset))
 
                             End If
 
@@ -386,38 +386,38 @@ RestartGen:
                     ' counts no error.
                     If Cmd.Length > 2 Then
 
-                        AddressLength = 1
-                        Select Case Cmd(AddressLength)
+                        TokenIndex = 1
+                        Select Case Cmd(TokenIndex)
                             Case "a"
-                                WordBus = CType(0, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.A
+                                TokenIndex = TokenIndex + 1
                             Case "b"
-                                WordBus = CType(1, M1553.BUS)
-                                AddressLength = AddressLength + 1
+                                WordBus = M1553.BUS.B
+                                TokenIndex = TokenIndex + 1
                             Case Else
                                 WordBus = CurrentBus
                         End Select
 
-                        If Cmd.Length > AddressLength Then
+                        If Cmd.Length > TokenIndex Then
 
-                            V = Val(Cmd(AddressLength))
+                            V = Val(Cmd(TokenIndex))
                             If V <= 3 Then
 
-                                AddressLength = AddressLength + 1
-                                If Cmd.Length > AddressLength Then
+                                TokenIndex = TokenIndex + 1
+                                If Cmd.Length > TokenIndex Then
 
-                                    Select Case Cmd(AddressLength)
+                                    Select Case Cmd(TokenIndex)
                                         Case "h", "hi", "high"
-                                            DecodeMode = CInt(1)
+                                            State = SIGNAL_STATE.HIGH
                                         Case "l", "lo", "low"
-                                            DecodeMode = CInt(2)
+                                            State = SIGNAL_STATE.LOW
                                         Case Else
-                                            DecodeMode = CInt(0)
+                                            State = SIGNAL_STATE.IDLE
                                     End Select
 
                                     ' The period is appended directly to the chosen stream rather
                                     ' than through AddGap.
-                                    _TG.Streams(CInt(WordBus)).Periods.Add(CType(DecodeMode, SIGNAL_STATE), V)
+                                    _TG.Streams(CInt(WordBus)).Periods.Add(State, V)
 
                                 End If
                             Else
@@ -461,10 +461,10 @@ RestartGen:
                         V = Val(Cmd(1))
                         ' Toggling the bus changes CurrentBus for every following line, not just
                         ' this command.
-                        If CurrentBus = CType(0, M1553.BUS) Then
-                            CurrentBus = CType(1, M1553.BUS)
+                        If CurrentBus = M1553.BUS.A Then
+                            CurrentBus = M1553.BUS.B
                         Else
-                            CurrentBus = CType(0, M1553.BUS)
+                            CurrentBus = M1553.BUS.A
                         End If
                         _TG.AddSupersededValidCommand(CurrentBus, V)
                     Else
@@ -476,31 +476,32 @@ RestartGen:
                     If Cmd.Length > 1 Then
                         ' The marker text is everything after the first space, taken with its
                         ' original case. Any ";" and what follows was already removed.
-                        m = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(6, MARKER_TYPE), Mid(ItmData, InStr(ItmData, " ") + 1), CStr(n) & "," & CStr(ItmProtocol))
-                        _LineMap(n) = m
+                        MessageMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, MARKER_TYPE.MESSAGE, Mid(LineText, InStr(LineText, " ") + 1), CStr(n) & "," & CStr(LineOffset))
+                        _LineMap(n) = MessageMarker
                     Else
                         ErrorCount += 1
                     End If
 
                 ' This closes the most recent msg marker at the current position and classifies it
-                ' by the first type 3 or type 2 marker inside its span. Type 3 first gives type 8.
-                ' Type 2 immediately followed by 3 gives type 9. Any other type 2 gives type 7. If
-                ' neither is found, the marker stays type 6. With no earlier msg, m is Nothing and
-                ' the handler counts an error.
+                ' by the first transmit or receive command word marker inside its span. A transmit
+                ' command first gives RT to BC. A receive command immediately followed by a transmit
+                ' command gives RT to RT, and any other receive command gives BC to RT. If neither
+                ' is found, the marker stays a MESSAGE. With no earlier msg, MessageMarker is
+                ' Nothing and the handler counts an error.
                 Case "eom"
 
-                    m.Length = _TG.Streams(CInt(CurrentBus)).Position - m.Start
-                    Dim MessageMarkers As MarkerCollection = _TG.Streams(CInt(CurrentBus)).Markers.GetMarkers(m.Start, m.End)
-                    For AddressLength = 0 To MessageMarkers.Count - 1
-                        Select Case MessageMarkers.Marker(AddressLength).Type
-                            Case CType(3, MARKER_TYPE)
-                                m.Type = CType(8, MARKER_TYPE)
+                    MessageMarker.Length = _TG.Streams(CInt(CurrentBus)).Position - MessageMarker.Start
+                    Dim MessageMarkers As MarkerCollection = _TG.Streams(CInt(CurrentBus)).Markers.GetMarkers(MessageMarker.Start, MessageMarker.End)
+                    For TokenIndex = 0 To MessageMarkers.Count - 1
+                        Select Case MessageMarkers.Marker(TokenIndex).Type
+                            Case MARKER_TYPE.TX_COMMAND_WORD
+                                MessageMarker.Type = MARKER_TYPE.MESSAGE_RT2BC
                                 Exit For
-                            Case CType(2, MARKER_TYPE)
-                                If AddressLength + 1 < MessageMarkers.Count AndAlso MessageMarkers.Marker(AddressLength + 1).Type = CType(3, MARKER_TYPE) Then
-                                    m.Type = CType(9, MARKER_TYPE)
+                            Case MARKER_TYPE.RX_COMMAND_WORD
+                                If TokenIndex + 1 < MessageMarkers.Count AndAlso MessageMarkers.Marker(TokenIndex + 1).Type = MARKER_TYPE.TX_COMMAND_WORD Then
+                                    MessageMarker.Type = MARKER_TYPE.MESSAGE_RT2RT
                                 Else
-                                    m.Type = CType(7, MARKER_TYPE)
+                                    MessageMarker.Type = MARKER_TYPE.MESSAGE_BC2RT
                                 End If
                                 Exit For
                         End Select
@@ -511,24 +512,24 @@ RestartGen:
                     'tm t|m|b message
 
                     If Cmd.Length > 1 Then
-                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(1, MARKER_TYPE), Mid(ItmData, InStr(ItmData, " ") + 1), CStr(n) & "," & CStr(ItmProtocol))
+                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, MARKER_TYPE.TIME, Mid(LineText, InStr(LineText, " ") + 1), CStr(n) & "," & CStr(LineOffset))
                         Select Case Cmd(1).ToUpper
                             Case "T"
-                                TimeMarker.SubType = CType(1, MARKER_SUBTYPE)
+                                TimeMarker.SubType = MARKER_SUBTYPE.TOP
                                 ' Adding 3 skips the command, the space and the one-letter
                                 ' subtype. For example, "tm t Start" gives text "Start". Any other
                                 ' subtype letter keeps the full remainder as text with the default
                                 ' subtype.
-                                TimeMarker.Text = Mid(ItmData, InStr(ItmData, " ") + 3)
+                                TimeMarker.Text = Mid(LineText, InStr(LineText, " ") + 3)
                             Case "B"
-                                TimeMarker.SubType = CType(2, MARKER_SUBTYPE)
-                                TimeMarker.Text = Mid(ItmData, InStr(ItmData, " ") + 3)
+                                TimeMarker.SubType = MARKER_SUBTYPE.BOTTOM
+                                TimeMarker.Text = Mid(LineText, InStr(LineText, " ") + 3)
                             Case "M"
-                                TimeMarker.SubType = CType(0, MARKER_SUBTYPE)
-                                TimeMarker.Text = Mid(ItmData, InStr(ItmData, " ") + 3)
+                                TimeMarker.SubType = MARKER_SUBTYPE.MIDDLE
+                                TimeMarker.Text = Mid(LineText, InStr(LineText, " ") + 3)
                         End Select
                     Else
-                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, CType(1, MARKER_TYPE), "", CStr(n) & "," & CStr(ItmProtocol))
+                        TimeMarker = _TG.Streams(CInt(CurrentBus)).Markers.Add(_TG.Streams(CInt(CurrentBus)).Position, 0, MARKER_TYPE.TIME, "", CStr(n) & "," & CStr(LineOffset))
                     End If
 
                 Case "end"
@@ -547,7 +548,7 @@ NextLine:
             ' starts after this line's line feed, whether the line ends in CR LF or LF alone. For
             ' example, after "cc 2" and CR LF the next line starts at offset 6. Blank and comment
             ' lines still pass through here, so the offset stays aligned.
-            ItmProtocol = Text.IndexOf(vbLf, ItmProtocol) + 1
+            LineOffset = Text.IndexOf(vbLf, LineOffset) + 1
 
             ' Only the current bus is checked. Lines after the one that crosses the limit are not
             ' parsed.
@@ -621,7 +622,7 @@ Exception:
 
     Private Sub PadBus()
 
-        Dim p As Period
+        Dim LastPeriod As Period
 
         If _TG.Streams(0).Position = _TG.Streams(1).Position Then
             _TGLength = _TG.Streams(0).Position
@@ -629,20 +630,20 @@ Exception:
         End If
 
         If _TG.Streams(0).Position > _TG.Streams(1).Position Then
-            ' If the shorter stream already ends in a state 0 period, that period is lengthened
+            ' If the shorter stream already ends in an IDLE period, that period is lengthened
             ' rather than a new gap being added, so adjacent idle periods merge.
-            If _TG.Streams(1).Periods.Count > 0 AndAlso _TG.Streams(1).Periods(_TG.Streams(1).Periods.Count - 1).Value = CType(0, SIGNAL_STATE) Then
-                p = _TG.Streams(1).Periods(_TG.Streams(1).Periods.Count - 1)
-                p.Length = p.Length + (_TG.Streams(0).Position - _TG.Streams(1).Position)
+            If _TG.Streams(1).Periods.Count > 0 AndAlso _TG.Streams(1).Periods(_TG.Streams(1).Periods.Count - 1).Value = SIGNAL_STATE.IDLE Then
+                LastPeriod = _TG.Streams(1).Periods(_TG.Streams(1).Periods.Count - 1)
+                LastPeriod.Length = LastPeriod.Length + (_TG.Streams(0).Position - _TG.Streams(1).Position)
             Else
-                _TG.AddGap(CType(1, M1553.BUS), _TG.Streams(0).Position - _TG.Streams(1).Position)
+                _TG.AddGap(M1553.BUS.B, _TG.Streams(0).Position - _TG.Streams(1).Position)
             End If
         Else
-            If _TG.Streams(0).Periods.Count > 0 AndAlso _TG.Streams(0).Periods(_TG.Streams(0).Periods.Count - 1).Value = CType(0, SIGNAL_STATE) Then
-                p = _TG.Streams(0).Periods(_TG.Streams(0).Periods.Count - 1)
-                p.Length = p.Length + (_TG.Streams(1).Position - _TG.Streams(0).Position)
+            If _TG.Streams(0).Periods.Count > 0 AndAlso _TG.Streams(0).Periods(_TG.Streams(0).Periods.Count - 1).Value = SIGNAL_STATE.IDLE Then
+                LastPeriod = _TG.Streams(0).Periods(_TG.Streams(0).Periods.Count - 1)
+                LastPeriod.Length = LastPeriod.Length + (_TG.Streams(1).Position - _TG.Streams(0).Position)
             Else
-                _TG.AddGap(CType(0, M1553.BUS), _TG.Streams(1).Position - _TG.Streams(0).Position)
+                _TG.AddGap(M1553.BUS.A, _TG.Streams(1).Position - _TG.Streams(0).Position)
             End If
         End If
 
