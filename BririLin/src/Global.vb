@@ -65,16 +65,16 @@ Module [Global]
         TextBoxCursorPos = SendMessageLong(tb.Handle.ToInt32, EM_CHARFROMPOS, 0, MyPoint.X + (MyPoint.Y * 65536)) And 65535
     End Function
     Public Sub ShowHelp()
-        Dim hlpMessage As String
-        hlpMessage = "hh.exe " & Mid$(Application.ExecutablePath, 1, InStrRev(Application.ExecutablePath, "\")) + "BririLin.chm"
+        Dim HelpCommand As String
+        HelpCommand = "hh.exe " & Mid$(Application.ExecutablePath, 1, InStrRev(Application.ExecutablePath, "\")) + "BririLin.chm"
         Try
-            Shell(hlpMessage, AppWinStyle.NormalFocus)
+            Shell(HelpCommand, AppWinStyle.NormalFocus)
         Catch ex As Exception
             MsgBox("An error occured loading the Help file, please check the installation and try again.", MsgBoxStyle.Critical, "Cannot Find Help File")
         End Try
     End Sub
     Public Sub ParseCommandLine()
-        Dim Index1 As Integer
+        Dim SwitchPos As Integer
         Dim CmdLine As String
         ' Padding with spaces lets a switch match at the start or end of the line.
         CmdLine = " " & Command() & " "
@@ -95,33 +95,33 @@ Module [Global]
             CmdLine = CmdLine.Replace(" -x ", " ")
         End If
         If InStr(CmdLine, " -d ") > 0 Then
-            Index1 = InStr(CmdLine, " -d ")
+            SwitchPos = InStr(CmdLine, " -d ")
             ' The device name runs from after " -d " to the next space, e.g. " -d A1 s " gives
             ' "A1".
-            PreferredDevice = Mid$(CmdLine, Index1 + 4, InStr(Index1 + 5, CmdLine, " ") - Index1 - 4)
+            PreferredDevice = Mid$(CmdLine, SwitchPos + 4, InStr(SwitchPos + 5, CmdLine, " ") - SwitchPos - 4)
             ' Only the switch and the name that follows it are taken out, so a script path that
             ' holds the same text keeps it.
             CmdLine = CmdLine.Replace(" -d ", " ")
-            CmdLine = CmdLine.Remove(Index1, PreferredDevice.Length)
+            CmdLine = CmdLine.Remove(SwitchPos, PreferredDevice.Length)
         End If
 
         CmdLine = CmdLine.Replace("""", "")
         AutoScript = CmdLine.Trim()
     End Sub
     Public Sub SendKillAppMessage()
-        Dim myProcessName() As Process
+        Dim Processes() As Process
         Dim myProcess As Process
-        Dim KillStr As String, zChar As Integer
-        myProcessName = Process.GetProcesses
+        Dim KillStr As String, CharIndex As Integer
+        Processes = Process.GetProcesses
         KillStr = Trim("x" & " " & PreferredDevice) + vbLf
-        For Each myProcess In myProcessName
+        For Each myProcess In Processes
             If myProcess.HandleCount > 0 Then
                 If Not (myProcess.MainWindowTitle = "") Then
                     If (myProcess.ProcessName = "BririLin") Then
-                        For zChar = 0 To KillStr.Length - 1
+                        For CharIndex = 0 To KillStr.Length - 1
                             ' The text is posted one character per WM_USER message to the main
                             ' window of each running copy, ending with a line feed.
-                            PostMessage(myProcess.MainWindowHandle.ToInt32, &H400, 0, Asc(KillStr(zChar)))
+                            PostMessage(myProcess.MainWindowHandle.ToInt32, &H400, 0, Asc(KillStr(CharIndex)))
                         Next
                     End If
                 End If

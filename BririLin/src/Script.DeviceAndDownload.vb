@@ -149,7 +149,6 @@ CannotSave:
         Const DetectFD As Boolean = True
 
         Dim dev As FTD2XX.Device = GetSelectedDevice()
-        Dim intTGResult As Integer
         Dim Counter As Integer
         Dim bytLoadHigh As Byte
         Dim bytLoadLow As Byte

@@ -488,7 +488,7 @@ Partial Public Class Script
         Dim trafficOffset(1) As Single
         Dim showGaps As Boolean
         Dim i, bus As Integer
-        Dim this As Stream
+        Dim BusStream As Stream
 
         showGaps = True
 
@@ -514,29 +514,29 @@ Partial Public Class Script
 
         ' Draw graph...
         For bus = 0 To 1
-            this = _TG.Streams(bus)
+            BusStream = _TG.Streams(bus)
             ' At zoom 80 and above, each period is drawn as a horizontal run at the level indexed
             ' by its Value. Each run is joined to the previous run's end by a connecting line. For
             ' example, lengths 1 and 2 with values 1 and 0 give (0,y1)-(1,y1), then (1,y1)-(1,y0),
             ' then (1,y0)-(3,y0).
             If tbrZoom.Value >= 80 Then ' display bits
-                For i = 0 To this.Periods.Count - 1
+                For i = 0 To BusStream.Periods.Count - 1
 
                     topLeft(bus).X = trafficOffset(bus)
-                    topLeft(bus).Y = _VertPos(bus)(this.Periods(i).Value)
+                    topLeft(bus).Y = _VertPos(bus)(BusStream.Periods(i).Value)
 
                     ' bottomRight starts at (0,0), so the first period gets no connecting line.
                     If Not bottomRight(bus).IsEmpty Then
                         _Path(bus).AddLine(bottomRight(bus), topLeft(bus))
                     End If
 
-                    bottomRight(bus).X = trafficOffset(bus) + this.Periods(i).Length
-                    bottomRight(bus).Y = _VertPos(bus)(this.Periods(i).Value)
+                    bottomRight(bus).X = trafficOffset(bus) + BusStream.Periods(i).Length
+                    bottomRight(bus).Y = _VertPos(bus)(BusStream.Periods(i).Value)
 
                     ' Add Line to Display
                     _Path(bus).AddLine(topLeft(bus), bottomRight(bus))
 
-                    trafficOffset(bus) += this.Periods(i).Length
+                    trafficOffset(bus) += BusStream.Periods(i).Length
 
                 Next
 
@@ -552,25 +552,25 @@ Partial Public Class Script
             End If
 
             ' See if View Markers
-            For i = 0 To this.Markers.Count - 1
+            For i = 0 To BusStream.Markers.Count - 1
 
                 ' trafficOffset is reused here as the marker's X position. Its value from the bit
                 ' drawing is no longer needed.
-                trafficOffset(bus) = this.Markers.Marker(i).Start + offset
+                trafficOffset(bus) = BusStream.Markers.Marker(i).Start + offset
 
                 ' Toggle Visibility
-                this.Markers.Marker(i).Visible = showGaps
+                BusStream.Markers.Marker(i).Visible = showGaps
 
                 ' Update the Display Position
-                this.Markers.Marker(i).Rect = New RectangleF(trafficOffset(bus), _VertPos(bus)(1), this.Markers.Marker(i).Length, _VertPos(bus)(2) - _
+                BusStream.Markers.Marker(i).Rect = New RectangleF(trafficOffset(bus), _VertPos(bus)(1), BusStream.Markers.Marker(i).Length, _VertPos(bus)(2) - _
                   _VertPos(bus)(1))
 
 
                 ' Store Marker as Appropriate
-                Select Case this.Markers.Marker(i).Type
+                Select Case BusStream.Markers.Marker(i).Type
 
                     Case MARKER_TYPE.RX_COMMAND_WORD, MARKER_TYPE.TX_COMMAND_WORD, MARKER_TYPE.DATA_WORD, MARKER_TYPE.STATUS_WORD      ' Add to Word Collection
-                        _WordMarkers.Add(this.Markers.Marker(i))
+                        _WordMarkers.Add(BusStream.Markers.Marker(i))
 
                     Case MARKER_TYPE.MESSAGE, MARKER_TYPE.MESSAGE_BC2RT, MARKER_TYPE.MESSAGE_RT2BC, MARKER_TYPE.MESSAGE_RT2RT, MARKER_TYPE.GAP
 
@@ -579,33 +579,33 @@ Partial Public Class Script
                         ' navigation applies from 20 up.
                         If tbrZoom.Value < 20 Then
 
-                            this.Markers.Marker(i).Visible = True
+                            BusStream.Markers.Marker(i).Visible = True
 
                         Else
 
-                            this.Markers.Marker(i).Visible = False
+                            BusStream.Markers.Marker(i).Visible = False
 
                         End If
 
-                        _MessageMarkers.Add(this.Markers.Marker(i))
+                        _MessageMarkers.Add(BusStream.Markers.Marker(i))
 
                     Case MARKER_TYPE.TIME       ' Add Cycle Time to Collection
-                        this.Markers.Marker(i).Visible = True
+                        BusStream.Markers.Marker(i).Visible = True
 
-                        _TimeMarkers.Add(this.Markers.Marker(i))
+                        _TimeMarkers.Add(BusStream.Markers.Marker(i))
                 End Select
             Next
 
             ' The marker collections were just rebuilt, so the first selected marker of each
             ' stream is passed back to SelectMarker to carry the selection across the redraw.
-            For i = 0 To this.Markers.Count - 1
-                If this.Markers.Marker(i).Selected Then
-                    SelectMarker(this.Markers.Marker(i), False)
+            For i = 0 To BusStream.Markers.Count - 1
+                If BusStream.Markers.Marker(i).Selected Then
+                    SelectMarker(BusStream.Markers.Marker(i), False)
                     Exit For
                 End If
             Next
 
-            this = Nothing
+            BusStream = Nothing
 
         Next
 

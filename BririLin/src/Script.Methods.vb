@@ -26,17 +26,16 @@ Partial Public Class Script
 
     Private Sub ConvertPacketToScript(ByVal FileName As String)
 
-        Dim ZX As New Zeus_Hardware.HW
+        Dim Hardware As New Zeus_Hardware.HW
         Dim BController As Zeus_Hardware.M1553.BusController.Set = Nothing
         Dim ImportDialog As Import
-        Dim F As Double
+        Dim GapLength As Double
         Dim TransmitItem As Zeus_Hardware.M1553.BusController.TransmitItem
         Dim MinorCycle As Zeus_Hardware.M1553.BusController.MinorCycle
         Dim SequenceItem As Zeus_Hardware.M1553.BusController.SequenceItem
         Dim DataWord As Zeus_Hardware.M1553.BusController.DataWord
         Dim RTDataWord As Zeus_Hardware.M1553.RTEmulator.DataWord
         Dim r As Integer
-        Dim ReportOutput As String
         ' -1 matches no bus half, so the first sequence item always writes a bus line. LastBus is
         ' not reset per minor cycle, so a cycle that starts on the bus the previous one ended on
         ' gets no bus line.
@@ -44,15 +43,13 @@ Partial Public Class Script
         Dim Line As String = ""
         Dim UseRTData, UseGaps As Boolean
         Dim RTResponseTime As Integer = 8
-        Dim HasErrors As Boolean = False
 
         'Ok load package and use standard commands
         Cursor.Current = Cursors.WaitCursor
         Application.DoEvents()
 
         'Load the script
-        ReportOutput = ""
-        r = ZX.Package.Open(FileName, False)
+        r = Hardware.Package.Open(FileName, False)
 
         ' Open returns nonzero on failure, and any nonzero value counts as an error here.
         If r Then
@@ -62,9 +59,9 @@ Partial Public Class Script
         Else
 
             'Finally fetch an active BC set from the package
-            If ZX.M1553_Channels.Count > 0 AndAlso _
-            ZX.M1553_Channels(0).AllowBusControl Then
-                BController = ZX.M1553_Channels(0).BusController.ActiveSet
+            If Hardware.M1553_Channels.Count > 0 AndAlso _
+            Hardware.M1553_Channels(0).AllowBusControl Then
+                BController = Hardware.M1553_Channels(0).BusController.ActiveSet
             End If
 
             If BController Is Nothing Then
@@ -84,10 +81,10 @@ Partial Public Class Script
                     UseRTData = ImportDialog.UseRTData
                     UseGaps = ImportDialog.UseGaps
                     'check that the selected BC can actualy have RT data imported
-                    If UseRTData AndAlso ZX.M1553_Channels(0).AllowRTEmulation AndAlso _
-                    ZX.M1553_Channels(0).RTEmulator.Enabled Then
+                    If UseRTData AndAlso Hardware.M1553_Channels(0).AllowRTEmulation AndAlso _
+                    Hardware.M1553_Channels(0).RTEmulator.Enabled Then
                         'set the response time
-                        RTResponseTime = CInt(ZX.M1553_Channels(0).RTEmulator.RTResponseTime)
+                        RTResponseTime = CInt(Hardware.M1553_Channels(0).RTEmulator.RTResponseTime)
                     Else
                         'can't be on can they, it would seem
                         UseRTData = False
@@ -101,8 +98,8 @@ Partial Public Class Script
                     'paste it into the text window....
                     'start at the top and work directly through it until its done
                     'so the first thing we need to do is grab the package and set headers
-                    Line &= "; Package:" & vbTab & ZX.Package.Name & vbCrLf
-                    Line &= "; Author: " & vbTab & ZX.Package.Author & vbCrLf
+                    Line &= "; Package:" & vbTab & Hardware.Package.Name & vbCrLf
+                    Line &= "; Author: " & vbTab & Hardware.Package.Author & vbCrLf
                     Line &= "; Date:   " & vbTab & Format(Now, "dd/MM/yyyy") & vbCrLf
                     Line &= "; -----------------------------------------------------------------" & vbCrLf
                     Line &= "; Channel:" & vbTab & BController.Channel.ToString & "(" & BController.Channel.Number & ")" & vbCrLf
@@ -299,13 +296,13 @@ Partial Public Class Script
                             End If
                         Next
                         'study the used period
-                        F = (MinorCycle.Period - MinorCycle.UsedPeriod) * 1000
+                        GapLength = (MinorCycle.Period - MinorCycle.UsedPeriod) * 1000
                         'round to the nearest 0.5 milliseconds (UI resolution)
-                        F -= F Mod 0.5
-                        ' F is cut toward zero to a multiple of 0.5, not rounded, so 12.37 becomes
-                        ' 12.0 and prints as "gap 12.0". If the used period exceeds the period the
-                        ' gap is negative, and -1.3 becomes -1.0.
-                        Line &= "gap " & Format(F, "0.0") & _
+                        GapLength -= GapLength Mod 0.5
+                        ' GapLength is cut toward zero to a multiple of 0.5, not rounded, so 12.37
+                        ' becomes 12.0 and prints as "gap 12.0". If the used period exceeds the
+                        ' period the gap is negative, and -1.3 becomes -1.0.
+                        Line &= "gap " & Format(GapLength, "0.0") & _
                             vbTab & "; Minor Cycle Padding" & vbCrLf
                         Line &= vbCrLf
                     Next
@@ -418,9 +415,9 @@ Partial Public Class Script
 
         End Select
 
-        Dim C As String() = CType(Marker.Tag.split(","), String())
-        txtScript.SelectionStart = CInt(C(1))
-        txtScript.SelectionLength = txtScript.Lines(CInt(C(0))).Length
+        Dim TagParts As String() = CType(Marker.Tag.split(","), String())
+        txtScript.SelectionStart = CInt(TagParts(1))
+        txtScript.SelectionLength = txtScript.Lines(CInt(TagParts(0))).Length
         txtScript.ScrollToCaret()
 
         If GotoMarker Then SetTime(Marker.Start)
@@ -431,9 +428,9 @@ Partial Public Class Script
 
     Private Sub TrafficStart()
 
-        Dim D As Raldemex.Interface.Device.FTD2XX.Device = GetSelectedDevice()
+        Dim SelectedDevice As Raldemex.Interface.Device.FTD2XX.Device = GetSelectedDevice()
         'save the configuration prior to performing the initialisation
-        If D IsNot Nothing Then
+        If SelectedDevice IsNot Nothing Then
             ' Traffic must download successfully before the start byte goes out. A failed download
             ' leaves the menus and status untouched.
             If Not DownloadTraffic(False) Then Exit Sub
@@ -446,7 +443,7 @@ Partial Public Class Script
             Next
             ' Start and stop both write the single byte &H5. In this class, the menu enable states
             ' are the only record of which one was last sent.
-            D.Write(New Byte() {&H5S}, 0)
+            SelectedDevice.Write(New Byte() {&H5S}, 0)
 
             mnuTrafficStop.Enabled = True
             mnuTrafficRestart.Enabled = True
@@ -466,11 +463,11 @@ Partial Public Class Script
 
     Private Sub TrafficStop(Optional ByVal SupressDeviceCommand As Boolean = False)
 
-        Dim D As Raldemex.Interface.Device.FTD2XX.Device = GetSelectedDevice()
+        Dim SelectedDevice As Raldemex.Interface.Device.FTD2XX.Device = GetSelectedDevice()
         'save the configuration prior to performing the initialisation
-        If D IsNot Nothing Then
+        If SelectedDevice IsNot Nothing Then
             If Not SupressDeviceCommand Then
-                D.Write(New Byte() {&H5S}, 0)
+                SelectedDevice.Write(New Byte() {&H5S}, 0)
             End If
             mnuTrafficStop.Enabled = False
             mnuTrafficRestart.Enabled = False
