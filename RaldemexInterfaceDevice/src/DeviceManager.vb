@@ -150,10 +150,10 @@ Imports Raldemex.[Interface].Device.REMOTE
                _DeviceGroups.Remove(CStr(Type))
 
            Catch ex As Exception
-               Return ErrorNo.EXCEPTION
+               Return DEV_ERROR.CANNOT_REMOVE_OBJECT_FROM_COLLECTION
            End Try
 
-           Return ErrorNo.OK
+           Return DEV_ERROR.OK
        End Function
 
 	Public Function CloseAllDevices() As Integer
@@ -165,7 +165,7 @@ Imports Raldemex.[Interface].Device.REMOTE
 			If Ret Then Return Ret
 		Next
 
-		Return ErrorNo.OK
+		Return DEV_ERROR.OK
 	End Function
 
 	Public Function Clear() As Integer
@@ -198,16 +198,16 @@ Imports Raldemex.[Interface].Device.REMOTE
        Public Function Execute(ByVal Command As String) As Integer
            Dim Cmd As Command = _CommandManager(Command)
 
-           ' An unknown command name gives INVALID_ARGUMENTS rather than an exception.
+           ' An unknown command name gives COMMAND_NOT_FOUND rather than an exception.
            If Not Cmd Is Nothing Then Return Cmd.Execute(Nothing)
-           Return Raldemex.[Interface].Device.ErrorNo.INVALID_ARGUMENTS
+           Return DEV_ERROR.COMMAND_NOT_FOUND
        End Function
 
        Public Function Execute(ByVal Command As String, ByRef Results As String()) As Integer
            Dim Cmd As Command = _CommandManager(Command)
 
            If Not Cmd Is Nothing Then Return Cmd.Execute(Results)
-           Return Raldemex.[Interface].Device.ErrorNo.INVALID_ARGUMENTS
+           Return DEV_ERROR.COMMAND_NOT_FOUND
        End Function
 
        Public Function Load(ByVal FileName As String) As Integer
@@ -225,7 +225,7 @@ Imports Raldemex.[Interface].Device.REMOTE
            End If
 
            If Not xmlrd Is Nothing Then xmlrd.Close()
-           Return ErrorNo.INVALID_FILENAME
+           Return DEV_ERROR.FILE_NOT_FOUND
        End Function
 
 
@@ -260,7 +260,7 @@ Imports Raldemex.[Interface].Device.REMOTE
                ' fetched.
                XMLRd.XmlResolver = Nothing
            Catch ex As Exception
-               Return ErrorNo.INVALID_FILENAME
+               Return DEV_ERROR.FILE_NOT_FOUND
            End Try
            Ret = Load(XMLRd, Append)
 
@@ -415,8 +415,8 @@ Imports Raldemex.[Interface].Device.REMOTE
                                            ' One unknown element stops the whole load with an
                                            ' error. Groups and definitions read before it stay in
                                            ' place.
-                                           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & TopFileName & ")."
-                                           Return ErrorNo.INVALID_XML_ELEMENT
+                                           _ErrorInfo(DEV_ERROR.MALFORMED_XML) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & TopFileName & ")."
+                                           Return DEV_ERROR.MALFORMED_XML
                                    End Select
 
                                    .Read()
@@ -501,8 +501,8 @@ Imports Raldemex.[Interface].Device.REMOTE
                        Case ""
                            'nothing
                        Case Else
-                           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & TopFileName & ")."
-                           Return ErrorNo.INVALID_XML_ELEMENT
+                           _ErrorInfo(DEV_ERROR.MALFORMED_XML) = "An invalid XML element (" & .LocalName.ToLower & ") has been found in the XML file (" & TopFileName & ")."
+                           Return DEV_ERROR.MALFORMED_XML
                    End Select
 
                    ' An inline manager read out whole has already moved the reader past its element.
@@ -512,13 +512,13 @@ Imports Raldemex.[Interface].Device.REMOTE
                Loop
            End With
 
-           Return ErrorNo.OK
+           Return DEV_ERROR.OK
 
 NotWellFormed:
            ' FileName may name an included file rather than the top-level one by the time an
            ' error lands here.
-           _ErrorInfo(ErrorNo.INVALID_XML_ELEMENT) = "The XML (" & FileName & ") is not well formed."
-           Return ErrorNo.INVALID_XML_ELEMENT
+           _ErrorInfo(DEV_ERROR.MALFORMED_XML) = "The XML (" & FileName & ") is not well formed."
+           Return DEV_ERROR.MALFORMED_XML
        End Function
 #End Region
 

@@ -38,33 +38,6 @@ Public Enum DEV_ERROR As Integer
 End Enum
 
 ''' <summary>
-''' The device manager's names for the DEV_ERROR codes it returns.
-''' </summary>
-Public Enum ErrorNo As Integer
-    OK = DEV_ERROR.OK
-    EXCEPTION = DEV_ERROR.CANNOT_REMOVE_OBJECT_FROM_COLLECTION
-    INVALID_FILENAME = DEV_ERROR.FILE_NOT_FOUND
-    INVALID_XML_ELEMENT = DEV_ERROR.MALFORMED_XML
-    INVALID_ARGUMENTS = DEV_ERROR.COMMAND_NOT_FOUND
-End Enum
-
-''' <summary>
-''' The device classes' names for the DEV_ERROR codes they return.
-''' </summary>
-Public Enum DEVICE_ERROR As Integer
-    COMMAND_SUCCESS = DEV_ERROR.OK
-    REMOVE_DEVICE_NOT_AVAILABLE = DEV_ERROR.CANNOT_REMOVE_OBJECT_FROM_COLLECTION
-    OPEN_FAILED = DEV_ERROR.DEVICE_OPEN_FAILED
-    CLOSE_FAILED = DEV_ERROR.DEVICE_CLOSE_FAILED
-    DEVICE_NOT_OPEN = DEV_ERROR.DEVICE_NOT_OPEN
-    DEVICE_ALREADY_OPEN = DEV_ERROR.DEVICE_NOT_CLOSED
-    DATA_SEND_ERROR = DEV_ERROR.WRITE_FAILED
-    DATA_RECEIVE_ERROR = DEV_ERROR.READ_FAILED
-    DRIVER_NOT_AVAILABLE = DEV_ERROR.DRIVER_NOT_AVAILABLE
-    DATA_RECEIVE_TIMEOUT = DEV_ERROR.READ_TIMEOUT
-End Enum
-
-''' <summary>
 ''' RAW_READ_WRITE equals RAW_READ Or RAW_WRITE, but the packet values do not combine that way.
 ''' Compare these as whole values, not as bits.
 ''' </summary>

@@ -78,7 +78,7 @@ Partial Public Class Device
     ''' </summary>
     Public Overrides Function Open() As Integer
         'Checks to see if the device is already open
-        If pStatus = DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_ALREADY_OPEN
+        If pStatus = DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_CLOSED
 
         'Attempt to connect both TCP Clients. 
         If _RxClient.Connect Or _TxClient.Connect Then
@@ -88,7 +88,7 @@ Partial Public Class Device
         Else
             ' The status becomes PROBLEM only when neither client connected.
             Me.OnStatusChanged(DEV_STATUS.PROBLEM)
-            Return DEVICE_ERROR.OPEN_FAILED
+            Return DEV_ERROR.DEVICE_OPEN_FAILED
         End If
 
     End Function
@@ -97,7 +97,7 @@ Partial Public Class Device
     ''' Closes the interface with the Device
     ''' </summary>
     Public Overrides Function Close(Optional ByVal Force As Boolean = False) As Integer
-        If pStatus = DEV_STATUS.CLOSED Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus = DEV_STATUS.CLOSED Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
         ' If the Rx disconnect throws, the Tx client stays connected and the base Close is
         ' skipped, so the device keeps its current status.
@@ -105,7 +105,7 @@ Partial Public Class Device
             _RxClient.Disconnect()
             _TxClient.Disconnect()
         Catch ex As Exception
-            Return DEVICE_ERROR.CLOSE_FAILED
+            Return DEV_ERROR.DEVICE_CLOSE_FAILED
         End Try
 
         Return MyBase.Close
@@ -120,13 +120,13 @@ Partial Public Class Device
     Public Overrides Function Reset() As Integer
         'Check to see if the device is open.
         If pStatus <> DEV_STATUS.OPEN Then
-            Return DEVICE_ERROR.DEVICE_NOT_OPEN
+            Return DEV_ERROR.DEVICE_NOT_OPEN
         End If
 
         'Simply invoke the DeviceReset event.
         Me.OnDeviceReset()
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -151,7 +151,7 @@ Partial Public Class Device
         Then
         End If
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -165,7 +165,7 @@ Partial Public Class Device
         Optional ByRef BytesWritten As Integer = 0) As Integer
 
         ' Status is checked first so a closed device never reaches the network client.
-        If pStatus <> DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
         'Loads data into the buffer. This buffer will then be
         'pushed through to the remote unit. 
@@ -175,13 +175,13 @@ Partial Public Class Device
                 ' take data back from the central reader.
                 _RxClient.Write(Buffer, Buffer.Length)
             Catch ex As Exception
-                Return DEVICE_ERROR.DATA_SEND_ERROR
+                Return DEV_ERROR.WRITE_FAILED
             End Try
 
             OnRawDataWritten(Buffer, BytesWritten)
-            Return DEVICE_ERROR.COMMAND_SUCCESS
+            Return DEV_ERROR.OK
         Else
-            Return DEVICE_ERROR.DATA_SEND_ERROR
+            Return DEV_ERROR.WRITE_FAILED
         End If
 
     End Function
@@ -195,7 +195,7 @@ Partial Public Class Device
     ''' <remarks></remarks>
     Public Overrides Function Read(ByRef Buffer() As Byte, ByVal BytesToRead As Integer, _
         Optional ByRef BytesRead As Integer = 0) As Integer
-        If pStatus <> DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
         'Reads data from the remote unit into the buffer.
         If Me.CheckNetClient Then
@@ -203,13 +203,13 @@ Partial Public Class Device
                 ' The Rx client also serves reads, so it carries traffic in both directions.
                 Me._RxClient.Read(Buffer, BytesToRead, BytesRead)
             Catch ex As Exception
-                Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+                Return DEV_ERROR.READ_FAILED
             End Try
 
             OnRawDataReceived(Buffer, BytesRead)
-            Return DEVICE_ERROR.COMMAND_SUCCESS
+            Return DEV_ERROR.OK
         Else
-            Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+            Return DEV_ERROR.READ_FAILED
         End If
 
     End Function
@@ -238,7 +238,7 @@ Partial Public Class Device
         ' Base settings are read after the network attributes, from the same reader position.
         Call MyBase.LoadXML(xmlrd)
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 

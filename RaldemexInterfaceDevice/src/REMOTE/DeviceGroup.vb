@@ -60,7 +60,7 @@ Public Class DeviceGroup
         Call Device.Close(True)
         OnDevice_Removed(Device)
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -70,7 +70,7 @@ Public Class DeviceGroup
     ''' <remarks>No need to refresh the remote devices. </remarks>
     Public Overrides Function Refresh() As Integer
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 

@@ -331,7 +331,7 @@ Partial Public Class Device
                         _RS = New IntPtr(0)
                         OnStatusChanged(DEV_STATUS.PROBLEM)
                         OnDeviceError(retValue, "Error Setting Comm State")
-                        Return DEVICE_ERROR.OPEN_FAILED
+                        Return DEV_ERROR.DEVICE_OPEN_FAILED
                     Else
                         'Config the serial port internal buffers.
                         retValue = API.SetupComm(_RS, CType(_ReadMonitorMaxBufferSize, Integer), CType(_ReadMonitorMaxBufferSize, Integer))
@@ -346,8 +346,8 @@ Partial Public Class Device
                 Else
 
                     OnStatusChanged(DEV_STATUS.PROBLEM)
-                    OnDeviceError(DEVICE_ERROR.OPEN_FAILED, "Open Failed")
-                    Return DEVICE_ERROR.OPEN_FAILED
+                    OnDeviceError(DEV_ERROR.DEVICE_OPEN_FAILED, "Open Failed")
+                    Return DEV_ERROR.DEVICE_OPEN_FAILED
 
                 End If
 
@@ -355,15 +355,15 @@ Partial Public Class Device
                 If _RS.ToInt32 > 0 Then API.CloseHandle(_RS)
                 _RS = New IntPtr(0)
                 OnStatusChanged(DEV_STATUS.PROBLEM)
-                OnDeviceError(DEVICE_ERROR.OPEN_FAILED, "Open Failed")
-                Return DEVICE_ERROR.OPEN_FAILED
+                OnDeviceError(DEV_ERROR.DEVICE_OPEN_FAILED, "Open Failed")
+                Return DEV_ERROR.DEVICE_OPEN_FAILED
             End Try
 
         Else
 
             OnStatusChanged(DEV_STATUS.PROBLEM)
-            OnDeviceError(DEVICE_ERROR.OPEN_FAILED, "Open Failed")
-            Return DEVICE_ERROR.OPEN_FAILED
+            OnDeviceError(DEV_ERROR.DEVICE_OPEN_FAILED, "Open Failed")
+            Return DEV_ERROR.DEVICE_OPEN_FAILED
 
         End If
 
@@ -403,13 +403,13 @@ Partial Public Class Device
 
         'Check to see if the device is open.
         If pStatus <> DEV_STATUS.OPEN Then
-            Return DEVICE_ERROR.DEVICE_NOT_OPEN
+            Return DEV_ERROR.DEVICE_NOT_OPEN
         End If
 
         'Simply invoke the DeviceReset event.
         Me.OnDeviceReset()
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -440,7 +440,7 @@ Partial Public Class Device
         End If
 
         ' Returns success even when the port is closed and nothing was purged.
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -466,7 +466,7 @@ Partial Public Class Device
                 ' CreateEvent returns 0 on failure. The Return inside Try still runs Finally,
                 ' which closes the event and frees the pin.
                 If _OvlW.hEvent.ToInt32 = 0 Then
-                    Return DEVICE_ERROR.DATA_SEND_ERROR
+                    Return DEV_ERROR.WRITE_FAILED
                 End If
 
                 ' A write that completes at once sets BytesWritten here; a pending one gets the
@@ -478,19 +478,19 @@ Partial Public Class Device
                     ' before any other API call.
                     ErrNumber = Marshal.GetLastWin32Error
                     If CType(ErrNumber, API.ERROR_CODES) <> API.ERROR_CODES.ERROR_IO_PENDING Then
-                        Return DEVICE_ERROR.DATA_SEND_ERROR
+                        Return DEV_ERROR.WRITE_FAILED
                     Else
                         'Wait until it's done.
                         Result = API.GetOverlappedResult(_RS, _OvlW, BytesWritten, 1)
                         ' bWait 1 blocks until the write ends, bounded by the write timeouts of 10
                         ' ms per byte plus 100 ms. For example, 50 bytes allow 600 ms.
                         If Result = 0 Then
-                            Return DEVICE_ERROR.DATA_SEND_ERROR
+                            Return DEV_ERROR.WRITE_FAILED
                         End If
                         ' A short write, such as one cut off by the write timeout, counts as a
                         ' send error.
                         If BytesWritten <> Buffer.Length Then
-                            Return DEVICE_ERROR.DATA_SEND_ERROR
+                            Return DEV_ERROR.WRITE_FAILED
                         End If
                     End If
                 End If
@@ -504,10 +504,10 @@ Partial Public Class Device
             OnRawDataWritten(Buffer, BytesWritten)
 
         Else
-            Return DEVICE_ERROR.DEVICE_NOT_OPEN
+            Return DEV_ERROR.DEVICE_NOT_OPEN
         End If
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -533,7 +533,7 @@ Partial Public Class Device
                 _OvlR.hEvent = API.CreateEvent(CType(Nothing, System.IntPtr), 1, 0, Nothing)
 
                 If _OvlR.hEvent.ToInt32 = 0 Then
-                    Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+                    Return DEV_ERROR.READ_FAILED
                 End If
 
                 ' Sized to exactly BytesToRead bytes. It must stay alive until the overlapped read
@@ -546,7 +546,7 @@ Partial Public Class Device
                 If Result = 0 Then
                     ErrNumber = Marshal.GetLastWin32Error
                     If CType(ErrNumber, API.ERROR_CODES) <> API.ERROR_CODES.ERROR_IO_PENDING Then
-                        Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+                        Return DEV_ERROR.READ_FAILED
                     Else
                         'Wait for the reading operation to finish
                         RetValue = API.WaitForSingleObject(_OvlR.hEvent, _Timeout)
@@ -560,10 +560,10 @@ Partial Public Class Device
                                 Result = API.GetOverlappedResult(_RS, _OvlR, BytesRead, 0)
 
                                 If Result = 0 Then
-                                    Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+                                    Return DEV_ERROR.READ_FAILED
                                 Else
                                     OnRawDataReceived(Buffer, BytesRead)
-                                    Return DEVICE_ERROR.COMMAND_SUCCESS
+                                    Return DEV_ERROR.OK
                                 End If
 
                             Case &H102S 'Time-Out condition found
@@ -571,17 +571,17 @@ Partial Public Class Device
                                 ' writes to the buffer or the OVERLAPPED once they are released.
                                 API.PurgeComm(_RS, PURGE_COMM_ERRORS.PURGE_RXABORT)
                                 API.GetOverlappedResult(_RS, _OvlR, BytesRead, 1)
-                                Return DEVICE_ERROR.DATA_RECEIVE_TIMEOUT
+                                Return DEV_ERROR.READ_TIMEOUT
 
                             Case Else 'Failure
-                                Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+                                Return DEV_ERROR.READ_FAILED
 
                         End Select
                     End If
                 Else
                     ' ReadFile finished at once, and the call itself set BytesRead.
                     OnRawDataReceived(Buffer, BytesRead)
-                    Return DEVICE_ERROR.COMMAND_SUCCESS
+                    Return DEV_ERROR.OK
                 End If
 
             Finally
@@ -590,7 +590,7 @@ Partial Public Class Device
                 If Handle.IsAllocated Then Handle.Free()
             End Try
         Else
-            Return DEVICE_ERROR.DEVICE_NOT_OPEN
+            Return DEV_ERROR.DEVICE_NOT_OPEN
         End If
 
     End Function
@@ -610,7 +610,7 @@ Partial Public Class Device
             If Not (.GetAttribute("readmonitor") Is Nothing) Then _ReadMonitor = CBool(.GetAttribute("readmonitor"))
         End With
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 

@@ -40,7 +40,7 @@ Public Class DeviceGroup
     ''' Removes a Device from our collection of Devices
     ''' </summary>
     Public Overrides Function RemoveDevice(ByVal Device As IDevice) As Integer
-        Return DEVICE_ERROR.REMOVE_DEVICE_NOT_AVAILABLE
+        Return DEV_ERROR.CANNOT_REMOVE_OBJECT_FROM_COLLECTION
     End Function
 
     ''' <summary>
@@ -81,7 +81,7 @@ Public Class DeviceGroup
             port += CByte(1)
         Loop Until port > 4
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 

@@ -192,7 +192,7 @@ Partial Public Class Device
 
         Dim RetCount As Integer
 
-        If pStatus = DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_ALREADY_OPEN
+        If pStatus = DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_CLOSED
 
         'Attempt to Open up this item.
         Dim Result As Integer
@@ -240,7 +240,7 @@ Partial Public Class Device
         Me.OnStatusChanged(DEV_STATUS.PROBLEM)
         Me.OnDeviceError(Result, "Error Opening VI Device")
 
-        Return DEVICE_ERROR.OPEN_FAILED
+        Return DEV_ERROR.DEVICE_OPEN_FAILED
 
     End Function
 
@@ -252,7 +252,7 @@ Partial Public Class Device
 
         Dim Result As Integer
 
-        If pStatus <> DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
         Result = API.viClose(Me._Vi)
 
@@ -260,7 +260,7 @@ Partial Public Class Device
         If (Result <> 0) AndAlso (Not Force) Then
             Me.OnStatusChanged(DEV_STATUS.PROBLEM)
             Me.OnDeviceError(Result, "Error Closing VI Device")
-            Return DEVICE_ERROR.CLOSE_FAILED
+            Return DEV_ERROR.DEVICE_CLOSE_FAILED
         End If
 
         Return MyBase.Close()
@@ -273,7 +273,7 @@ Partial Public Class Device
     ''' <remarks></remarks>
     Public Overrides Function Reset() As Integer
 
-        If pStatus <> DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
         ' Sends the standard *RST command and returns the Write result.
         Return Me.Write("*RST")
 
@@ -301,7 +301,7 @@ Partial Public Class Device
 
         End If
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
@@ -318,7 +318,7 @@ Partial Public Class Device
         ' equals Buffer.Length.
         Dim Ascii As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
 
-        If pStatus <> DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
         Dim WriteBuffer As String = Ascii.GetString(Buffer)
 
@@ -326,10 +326,10 @@ Partial Public Class Device
 
         If Result <> 0 Then
             ProcessError(Result, "Error Writing to VI Device")
-            Return DEVICE_ERROR.DATA_SEND_ERROR
+            Return DEV_ERROR.WRITE_FAILED
         Else
             Me.OnRawDataWritten(Buffer, BytesWritten)
-            Return DEVICE_ERROR.COMMAND_SUCCESS
+            Return DEV_ERROR.OK
         End If
 
     End Function
@@ -341,7 +341,7 @@ Partial Public Class Device
         Dim Result As Integer
         Dim Ascii As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
 
-        If pStatus <> DEV_STATUS.OPEN Then Return DEVICE_ERROR.DEVICE_NOT_OPEN
+        If pStatus <> DEV_STATUS.OPEN Then Return DEV_ERROR.DEVICE_NOT_OPEN
 
         Dim ReadBuffer As IntPtr = Marshal.AllocCoTaskMem(BytesToRead)
 
@@ -355,7 +355,7 @@ Partial Public Class Device
         If Result < 0 And Not (Result = -1073807339) Then
             Marshal.FreeCoTaskMem(ReadBuffer)
             ProcessError(Result, "Error Reading from VI Device")
-            Return DEVICE_ERROR.DATA_RECEIVE_ERROR
+            Return DEV_ERROR.READ_FAILED
         Else
 
             ' Only BytesRead bytes are converted; the rest of the unmanaged buffer is ignored.
@@ -366,7 +366,7 @@ Partial Public Class Device
             Buffer = Ascii.GetBytes(Received)
 
             Me.OnRawDataReceived(Buffer, BytesRead)
-            Return DEVICE_ERROR.COMMAND_SUCCESS
+            Return DEV_ERROR.OK
 
         End If
 
@@ -383,7 +383,7 @@ Partial Public Class Device
 
         End With
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 

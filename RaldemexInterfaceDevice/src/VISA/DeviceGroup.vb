@@ -67,7 +67,7 @@ Public Class DeviceGroup
     End Function
 
     Public Overrides Function RemoveDevice(ByVal Device As IDevice) As Integer
-        Return DEVICE_ERROR.REMOVE_DEVICE_NOT_AVAILABLE
+        Return DEV_ERROR.CANNOT_REMOVE_OBJECT_FROM_COLLECTION
     End Function
 
     ''' <summary>
@@ -143,10 +143,10 @@ Public Class DeviceGroup
 
         Else
             ' Existing devices were already closed and removed, so the group is left empty.
-            Return DEVICE_ERROR.DRIVER_NOT_AVAILABLE
+            Return DEV_ERROR.DRIVER_NOT_AVAILABLE
         End If
 
-        Return DEVICE_ERROR.COMMAND_SUCCESS
+        Return DEV_ERROR.OK
 
     End Function
 
