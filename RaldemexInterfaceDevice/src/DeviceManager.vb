@@ -31,7 +31,7 @@ Imports Raldemex.[Interface].Device.REMOTE
 	''' </summary>
 	Private _LastNetPort As Integer = 5700
 	''' <summary>
-	''' Indexed by ErrorNo values, so valid error numbers are 0 to 23. Messages stay until
+	''' Indexed by DEV_ERROR values, so valid error numbers are 0 to 23. Messages stay until
 	''' ClearErrorInfo.
 	''' </summary>
 	Friend _ErrorInfo(23) As String

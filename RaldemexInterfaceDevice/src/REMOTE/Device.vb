@@ -159,7 +159,7 @@ Partial Public Class Device
     ''' Sends data to the device via the network client
     ''' </summary>
     ''' <param name="Buffer">The data that is to be sent to the device</param>
-    ''' <returns>A DEVICE_ERROR code</returns>
+    ''' <returns>A DEV_ERROR code</returns>
     ''' <remarks></remarks>
     Public Overrides Function Write(ByVal Buffer() As Byte, _
         Optional ByRef BytesWritten As Integer = 0) As Integer
@@ -191,7 +191,7 @@ Partial Public Class Device
     ''' </summary>
     ''' <param name="Buffer">A byte array with the specified amout of data</param>
     ''' <param name="BytesToRead">The number of bytes to read</param>
-    ''' <returns>A DEVICE_ERROR code</returns>
+    ''' <returns>A DEV_ERROR code</returns>
     ''' <remarks></remarks>
     Public Overrides Function Read(ByRef Buffer() As Byte, ByVal BytesToRead As Integer, _
         Optional ByRef BytesRead As Integer = 0) As Integer
