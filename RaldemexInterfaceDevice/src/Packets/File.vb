@@ -155,7 +155,7 @@ WriteFailed:
                 ' ReDim TempBuff(n) creates n + 1 elements: slot 0 holds the length and the rest
                 ' hold the chunk.
                 ReDim TempBuff(Buff.Length)
-                Buff.Copy(Buff, 0, TempBuff, 1, Buff.Length)
+                Array.Copy(Buff, 0, TempBuff, 1, Buff.Length)
                 ' CByte throws for lengths above 255, so a FIXED DataLength must stay within 255.
                 TempBuff(0) = CByte(Buff.Length)
                 P.Data = TempBuff
